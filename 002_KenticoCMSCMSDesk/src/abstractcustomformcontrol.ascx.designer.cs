@@ -1,0 +1,6 @@
+namespace Kentico.CMS.CMSDesk {
+    
+    
+    public partial class AbstractCustomFormControl {
+    }
+}

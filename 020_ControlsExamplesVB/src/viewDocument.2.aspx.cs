@@ -1,0 +1,43 @@
+using System;
+using System.Runtime.CompilerServices;
+
+namespace ControlsExamplesVB
+{
+    public partial class viewDocument : System.Web.UI.Page
+    {
+        public viewDocument()
+        {
+            this.Load += new EventHandler(Page_Load);
+            this.Init += new EventHandler(Page_Init);
+        }
+
+        private void InitializeComponent()
+        {
+        }
+
+        protected virtual global::Kentico.CMS.CMSControls.CMSViewer CMSViewer1
+        {
+            get
+            {
+                return _CMSViewer1;
+            }
+            [MethodImpl(MethodImplOptions.Synchronized)]
+            set
+            {
+                _CMSViewer1 = value;
+            }
+        }
+
+        private void Page_Init(object sender, EventArgs e)
+        {
+            InitializeComponent();
+        }
+
+        private void Page_Load(object sender, EventArgs e)
+        {
+            CMSViewer1.SelectNodesPath = Request.QueryString["idpath"];
+            CMSViewer1.SelectNodesPathType = global::Kentico.CMS.TreeEngine.TreePathTypeEnum.Single;
+            CMSViewer1.ViewMode = global::Kentico.CMS.CMSControls.CMSViewerViewModeEnum.LiveSite;
+        }
+    }
+}

@@ -1,0 +1,10 @@
+namespace Kentico.CMS.Forums
+{
+    /// <summary>
+    /// Holds no members.
+    /// </summary>
+    public class NamespaceDoc
+    {
+        
+    }
+}
