@@ -131,11 +131,11 @@ namespace Kentico.CMS.DataProviderSQL
             // Any other query type leaves CommandType at its default, Text.
             switch (queryType)
             {
-                case MetadataQueryTypeEnum.QUERYTYPE_TEXT:
+                case MetadataQueryTypeEnum.SQLQuery:
                     cmd.CommandType = CommandType.Text;
                     break;
 
-                case MetadataQueryTypeEnum.QUERYTYPE_STOREDPROCEDURE:
+                case MetadataQueryTypeEnum.StoredProcedure:
                     cmd.CommandType = CommandType.StoredProcedure;
                     break;
             }
