@@ -405,19 +405,19 @@ namespace Kentico.CMS.CMSDesk
             MetadataQuery query = null;
 
             // Get the SELECT query
-            query = QueryGenerator.GetQuery(className, BasicQueriesEnum.BasicSelectAll);
+            query = QueryGenerator.GetQuery(className, BasicQueriesEnum.SelectQuery);
             MetadataProvider.SetQuery(className + ".select", query);
 
             // Get the INSER query
-            query = QueryGenerator.GetQuery(className, BasicQueriesEnum.BasicInsert);
+            query = QueryGenerator.GetQuery(className, BasicQueriesEnum.InsertQuery);
             MetadataProvider.SetQuery(className + ".insert", query);
 
             // Get the UPDATE query
-            query = QueryGenerator.GetQuery(className, BasicQueriesEnum.BasicUpdate);
+            query = QueryGenerator.GetQuery(className, BasicQueriesEnum.UpdateQuery);
             MetadataProvider.SetQuery(className + ".update", query);
 
             // Get the DELETE query
-            query = QueryGenerator.GetQuery(className, BasicQueriesEnum.BasicDelete);
+            query = QueryGenerator.GetQuery(className, BasicQueriesEnum.DeleteQuery);
             MetadataProvider.SetQuery(className + ".delete", query);
 
             // Reload the form to include new attributes
@@ -503,19 +503,19 @@ namespace Kentico.CMS.CMSDesk
             MetadataQuery query = null;
 
             // Get the SELECT query
-            query = QueryGenerator.GetQuery(className, BasicQueriesEnum.BasicSelectAll);
+            query = QueryGenerator.GetQuery(className, BasicQueriesEnum.SelectQuery);
             MetadataProvider.SetQuery(className + ".select", query);
 
             // Get the INSER query
-            query = QueryGenerator.GetQuery(className, BasicQueriesEnum.BasicInsert);
+            query = QueryGenerator.GetQuery(className, BasicQueriesEnum.InsertQuery);
             MetadataProvider.SetQuery(className + ".insert", query);
 
             // Get the UPDATE query
-            query = QueryGenerator.GetQuery(className, BasicQueriesEnum.BasicUpdate);
+            query = QueryGenerator.GetQuery(className, BasicQueriesEnum.UpdateQuery);
             MetadataProvider.SetQuery(className + ".update", query);
 
             // Get the DELETE query
-            query = QueryGenerator.GetQuery(className, BasicQueriesEnum.BasicDelete);
+            query = QueryGenerator.GetQuery(className, BasicQueriesEnum.DeleteQuery);
             MetadataProvider.SetQuery(className + ".delete", query);
 
             // Load the default schema

@@ -183,7 +183,7 @@ namespace Kentico.CMS.CMSDesk
 			GeneralConnection generalConnection = new GeneralConnection(Functions.GetConnectionString());			
 			// Doubling "]" keeps the name inside one bracketed identifier. For example, "a]b"
 			// becomes [a]]b].
-			generalConnection.DataConnection.ExecuteQuery("DROP TABLE [" + tableName.Replace("]", "]]") + "]", null, MetadataQueryTypeEnum.TableQuery);
+			generalConnection.DataConnection.ExecuteQuery("DROP TABLE [" + tableName.Replace("]", "]]") + "]", null, MetadataQueryTypeEnum.SQLQuery);
 		}
 	}
 }

@@ -321,11 +321,11 @@ namespace Kentico.CMS.CMSDesk
 
                             //selectbypath 
                             metaQuery = null;
-                            metaQuery = Kentico.CMS.MetadataEngine.QueryGenerator.GetQuery(newClassName, Kentico.CMS.MetadataEngine.BasicQueriesEnum.SelectByPath);
+                            metaQuery = Kentico.CMS.MetadataEngine.QueryGenerator.GetQuery(newClassName, Kentico.CMS.MetadataEngine.BasicQueriesEnum.SelectByPathQuery);
                             Kentico.CMS.MetadataEngine.MetadataProvider.SetQuery(newClassName + ".selectbypath", metaQuery);
 
                             //searchtree
-                            metaQuery = Kentico.CMS.MetadataEngine.QueryGenerator.GetQuery(newClassName, Kentico.CMS.MetadataEngine.BasicQueriesEnum.SearchTree);
+                            metaQuery = Kentico.CMS.MetadataEngine.QueryGenerator.GetQuery(newClassName, Kentico.CMS.MetadataEngine.BasicQueriesEnum.SearchTreeQuery);
                             Kentico.CMS.MetadataEngine.MetadataProvider.SetQuery(newClassName + ".searchtree", metaQuery);
                         } // END RENAME                        
                     }

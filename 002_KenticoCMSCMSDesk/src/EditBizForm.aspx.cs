@@ -416,7 +416,7 @@ namespace Kentico.CMS.CMSDesk
 			sql += " CONSTRAINT [PK_" + tableName.Replace("]", "]]") + "] PRIMARY KEY CLUSTERED ([ItemID])) ";
 						
 			GeneralConnection generalConnection = new GeneralConnection(Functions.GetConnectionString());			
-			generalConnection.DataConnection.ExecuteQuery(sql, null, MetadataQueryTypeEnum.TableQuery);
+			generalConnection.DataConnection.ExecuteQuery(sql, null, MetadataQueryTypeEnum.SQLQuery);
 		}
 
 		private enum FormActionEnum { DisplayText, RedirectToUrl, ClearAfterSave, NoAction }

@@ -499,7 +499,7 @@ namespace Kentico.CMS.CMSDesk {
 
             if (!newColumn) {
                 try {
-                    gc.DataConnection.ExecuteQuery("ALTER TABLE [" + tableName + "] " + "DROP constraint [DEFAULT_" + tableName + "_" + columnName + "] ", null, MetadataQueryTypeEnum.Sql);
+                    gc.DataConnection.ExecuteQuery("ALTER TABLE [" + tableName + "] " + "DROP constraint [DEFAULT_" + tableName + "_" + columnName + "] ", null, MetadataQueryTypeEnum.SQLQuery);
                 } catch {
                 }
             }
@@ -545,13 +545,13 @@ namespace Kentico.CMS.CMSDesk {
             }
 
             try {
-                gc.DataConnection.ExecuteQuery(sql, null, MetadataQueryTypeEnum.Sql);
+                gc.DataConnection.ExecuteQuery(sql, null, MetadataQueryTypeEnum.SQLQuery);
             } catch {
             }
 
             if (sqlConstraint != null) {
                 try {
-                    gc.DataConnection.ExecuteQuery("ALTER TABLE [" + tableName + "] " + "ADD constraint [DEFAULT_" + tableName + "_" + columnName + "] " + sqlConstraint + " for [" + columnName + "] ", null, MetadataQueryTypeEnum.Sql);
+                    gc.DataConnection.ExecuteQuery("ALTER TABLE [" + tableName + "] " + "ADD constraint [DEFAULT_" + tableName + "_" + columnName + "] " + sqlConstraint + " for [" + columnName + "] ", null, MetadataQueryTypeEnum.SQLQuery);
                 } catch {
                 }
             }

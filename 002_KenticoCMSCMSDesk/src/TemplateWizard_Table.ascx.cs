@@ -93,7 +93,7 @@ namespace Kentico.CMS.CMSDesk {
                     sql = "" + sql + " CONSTRAINT [PK_" + txtTableName.Text + "] PRIMARY KEY CLUSTERED ([" + txtPKName.Text + "])) ";
     
                     Kentico.CMS.DataEngine.GeneralConnection ogcConn = new Kentico.CMS.DataEngine.GeneralConnection(Functions.GetConnectionString());
-                    ogcConn.DataConnection.ExecuteQuery(sql, null, Kentico.CMS.MetadataEngine.MetadataQueryTypeEnum.SQL);
+                    ogcConn.DataConnection.ExecuteQuery(sql, null, Kentico.CMS.MetadataEngine.MetadataQueryTypeEnum.SQLQuery);
                 } catch (System.Exception ex) {
                     // If there was a general error
                     lblError.Text = ResMan.GetString("TemplateWizard_Table.ErrorCreateTable") + " " + ex.Message;

@@ -1508,7 +1508,7 @@ namespace Kentico.CMS.CMSDesk
             columnCommand = "ALTER TABLE [" + tableName + "] DROP CONSTRAINT [DEFAULT_" + tableName + "_" + columnName + "] ";
             try
             {
-                treeObj.Connection.DataConnection.ExecuteQuery(columnCommand, null, MetadataQueryTypeEnum.Text);
+                treeObj.Connection.DataConnection.ExecuteQuery(columnCommand, null, MetadataQueryTypeEnum.SQLQuery);
             }
             catch
             {
@@ -1517,7 +1517,7 @@ namespace Kentico.CMS.CMSDesk
             columnCommand = "ALTER TABLE [" + tableName + "] DROP COLUMN [" + columnName + "]";
             try
             {
-                treeObj.Connection.DataConnection.ExecuteQuery(columnCommand, null, MetadataQueryTypeEnum.Text);
+                treeObj.Connection.DataConnection.ExecuteQuery(columnCommand, null, MetadataQueryTypeEnum.SQLQuery);
                 SqlConnection cn = (SqlConnection)treeObj.Connection.DataConnection.NativeConnection;
                 SqlTransaction trans = null;
                 SaveXMLSchema(ref cn, ref trans);
@@ -1555,19 +1555,19 @@ namespace Kentico.CMS.CMSDesk
             MetadataProvider.SetXMLSchema(className, Strings.Replace(ds.GetXmlSchema() + "", "utf-16", "utf-8", 1, -1, Microsoft.VisualBasic.CompareMethod.Binary));
 
             MetadataQuery query = null;
-            query = QueryGenerator.GetQuery(className, BasicQueriesEnum.Select);
+            query = QueryGenerator.GetQuery(className, BasicQueriesEnum.SelectQuery);
             MetadataProvider.SetQuery(className + ".select", query);
-            query = QueryGenerator.GetQuery(className, BasicQueriesEnum.Insert);
+            query = QueryGenerator.GetQuery(className, BasicQueriesEnum.InsertQuery);
             MetadataProvider.SetQuery(className + ".insert", query);
-            query = QueryGenerator.GetQuery(className, BasicQueriesEnum.Update);
+            query = QueryGenerator.GetQuery(className, BasicQueriesEnum.UpdateQuery);
             MetadataProvider.SetQuery(className + ".update", query);
-            query = QueryGenerator.GetQuery(className, BasicQueriesEnum.Delete);
+            query = QueryGenerator.GetQuery(className, BasicQueriesEnum.DeleteQuery);
             MetadataProvider.SetQuery(className + ".delete", query);
             if (systemClass == false)
             {
-                query = QueryGenerator.GetQuery(className, BasicQueriesEnum.SelectByPath);
+                query = QueryGenerator.GetQuery(className, BasicQueriesEnum.SelectByPathQuery);
                 MetadataProvider.SetQuery(className + ".selectbypath", query);
-                query = QueryGenerator.GetQuery(className, BasicQueriesEnum.SearchTree);
+                query = QueryGenerator.GetQuery(className, BasicQueriesEnum.SearchTreeQuery);
                 MetadataProvider.SetQuery(className + ".searchtree", query);
             }
         }

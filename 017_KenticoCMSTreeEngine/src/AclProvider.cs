@@ -173,6 +173,7 @@ namespace Kentico.CMS.TreeEngine
         /// <param name="pathType">Path type</param>
         public virtual DataRow GetNodeAndAcl(string path, TreePathTypeEnum pathType)
         {
+            pathType = TreeProvider.GetPathType(path, pathType);
             // Prepare the parameters
             object[,] parameters = new object[2, 3];
             DataSet ds = null;
@@ -934,6 +935,7 @@ namespace Kentico.CMS.TreeEngine
         /// <param name="newAclId">ID of new acl which will be assigned to all nodes in this path</param>
         public virtual void ClearPermissions(string path, TreePathTypeEnum pathType, int newAclId)
         {
+            pathType = TreeProvider.GetPathType(path, pathType);
             // Prepare the parameters
             object[,] parameters = new object[3, 3];
 

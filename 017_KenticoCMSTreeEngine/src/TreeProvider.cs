@@ -127,6 +127,7 @@ public class TreeProvider {
 	/// through that class's own query so that all document columns are present.
 	/// </summary>
 	public virtual TreeNode SelectSingleNode(string path, TreePathTypeEnum pathType) {
+		pathType = GetPathType(path, pathType);
 		DataSet ds = null;
 
 		string className = null;
@@ -170,6 +171,7 @@ public class TreeProvider {
 	}
 
 	public virtual TreeNode SelectSingleNode(string path, TreePathTypeEnum pathType, string className, bool selectOnlyPublished) {
+		pathType = GetPathType(path, pathType);
 		DataSet ds = null;
 
 		TreeNode result = null;
@@ -228,6 +230,7 @@ public class TreeProvider {
 	}
 		
 	public virtual DataSet SelectNodes(string path, TreePathTypeEnum pathType) {
+		pathType = GetPathType(path, pathType);
 		DataSet ds = null;
 
 		object[,] paramsIdent = new object[2,3];
@@ -288,6 +291,7 @@ public class TreeProvider {
 	/// tree view, and a blank orderBy sorts by NodeName.
 	/// </summary>
 	public virtual DataSet SelectNodes(string path, TreePathTypeEnum pathType, string className, string where, string orderBy, int maxRelativeLevel, bool selectOnlyPublished) {
+		pathType = GetPathType(path, pathType);
 		DataSet ds = null;
 		string pathWhere = null;
 		string nameOfDataSource = null;
@@ -871,6 +875,7 @@ public class TreeProvider {
 	/// found under the start node.
 	/// </summary>
 	public virtual DataSet Search(string searchNodePath, TreePathTypeEnum pathType, string searchExpression, SearchModeEnum searchMode, bool searchChildNodes, string[] classNames, bool filterResultsByReadPermission, bool searchOnlyPublished) {
+		pathType = GetPathType(searchNodePath, pathType);
 		DataRow dr = null;
 
 		string searchAll = "CMS.Tree";
@@ -1289,6 +1294,18 @@ public class TreeProvider {
 	/// </summary>
 	public virtual string GetDefaultCultureCode() {
 		return ((ConfigurationManager.AppSettings["CMSDefaultCultureCode"] + "").ToLower());
+	}
+
+	/// <summary>
+	/// Returns the type of the given path: for TreePathTypeEnum.Explicit (Single, Children), which
+	/// callers pass with either kind of path, a path of node IDs ("/", "/5/12", "/5/%") is an ID
+	/// path and any other an alias path; other types are returned as they are.
+	/// </summary>
+	public static TreePathTypeEnum GetPathType(string path, TreePathTypeEnum pathType) {
+		if (pathType != TreePathTypeEnum.Explicit) {
+			return pathType;
+		}
+		return System.Text.RegularExpressions.Regex.IsMatch(path + "", "^[/%0-9]*$") ? TreePathTypeEnum.IDPath : TreePathTypeEnum.AliasPath;
 	}
 	
 	///<summary>

@@ -142,6 +142,7 @@ namespace Kentico.CMS.TreeEngine
         /// <returns>True if user has permission for operation to the node</returns>
         public virtual bool IsAuthorizedPerNode(string path, TreePathTypeEnum pathType, NodePermissionsEnum permission, int userID)
         {
+            pathType = TreeProvider.GetPathType(path, pathType);
             DataSet ds = null;
             Object[,] QueryParams = new object[4, 3];
             bool result = false;
