@@ -1,0 +1,216 @@
+using System;
+using System.Collections;
+using System.Collections.Specialized;
+using System.Diagnostics;
+using System.IO;
+using System.Reflection;
+using System.Text;
+using System.Web;
+using System.Web.Hosting;
+using System.Xml;
+
+namespace Kentico.TestHost
+{
+    /// <summary>
+    /// A web application of the repository run in-process by ASP.NET's own host, for the tests:
+    /// requests go through the real pages. The application runs in a folder of its own whose
+    /// entries link to those of the application's root, with the application's web.config set to
+    /// a new copy of the sample database. An instance lives in the application's domain.
+    /// </summary>
+    public class WebApplication : MarshalByRefObject
+    {
+        /// <summary>
+        /// The repository's root folder.
+        /// </summary>
+        public static string RepositoryRoot
+        {
+            get { return FindRoot(); }
+        }
+
+        readonly Hashtable cookies = new Hashtable();
+
+        static string FindRoot()
+        {
+            string dir = AppDomain.CurrentDomain.BaseDirectory;
+            while (!File.Exists(Path.Combine(dir, "Kentico.slnx")))
+            {
+                dir = Path.GetDirectoryName(dir.TrimEnd('/'));
+            }
+            return dir;
+        }
+
+        /// <summary>
+        /// Starts the application of the folder (e.g. "015_APIExamplesCS") as a user starts it.
+        /// </summary>
+        public static WebApplication Start(string folder)
+        {
+            return Start(folder, null);
+        }
+
+        /// <summary>
+        /// Starts the application of the folder; with a product code (e.g. "CS"), begun behind the
+        /// licence check: the test's own act marks the check as passed (no key is made), and the
+        /// product code is the licence key setting that the engines read it from.
+        /// </summary>
+        public static WebApplication Start(string folder, string productCode)
+        {
+            string root = Path.Combine(RepositoryRoot, folder, "src");
+            string host = Path.Combine(root, "bin", "Kentico.TestHost.dll");
+            if (!File.Exists(host) || File.GetLastWriteTime(host) != File.GetLastWriteTime(typeof(WebApplication).Assembly.Location))
+            {
+                File.Copy(typeof(WebApplication).Assembly.Location, host, true);
+            }
+
+            string site = Path.Combine(Path.GetTempPath(), "kentico-site-" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(site);
+            foreach (string entry in Directory.GetFileSystemEntries(root))
+            {
+                if (Path.GetFileName(entry) != "web.config")
+                {
+                    Process.Start("ln", "-s \"" + entry + "\" \"" + site + "\"").WaitForExit();
+                }
+            }
+            string database = Path.Combine(site, "test.db");
+            SqlServerStandIn.DataConnection.CreateDatabase(database, Path.Combine(RepositoryRoot, "002_KenticoCMSCMSDesk", "src", "cmsdesk", "SQL"));
+            XmlDocument config = new XmlDocument();
+            config.Load(Path.Combine(root, "web.config"));
+            SetAppSetting(config, "CMSConnectionString", "Data Source=" + database);
+            if (productCode != null)
+            {
+                SetAppSetting(config, "CMSLicenseKey", productCode);
+            }
+            config.Save(Path.Combine(site, "web.config"));
+
+            WebApplication app = (WebApplication)ApplicationHost.CreateApplicationHost(typeof(WebApplication), "/", site);
+            if (productCode != null)
+            {
+                app.PassLicenseCheck();
+            }
+            return app;
+        }
+
+        static void SetAppSetting(XmlDocument config, string key, string value)
+        {
+            XmlElement add = (XmlElement)config.SelectSingleNode("/configuration/appSettings/add[@key='" + key + "']");
+            if (add == null)
+            {
+                add = config.CreateElement("add");
+                add.SetAttribute("key", key);
+                config.SelectSingleNode("/configuration/appSettings").AppendChild(add);
+            }
+            add.SetAttribute("value", value);
+        }
+
+        public override object InitializeLifetimeService()
+        {
+            return null;
+        }
+
+        /// <summary>
+        /// Marks the licence check as passed for the host's address, in the application's domain.
+        /// </summary>
+        void PassLicenseCheck()
+        {
+            Type manager = Type.GetType("Kentico.LicenseProvider.LicenseManager, Kentico.LicenseProvider");
+            const BindingFlags flags = BindingFlags.NonPublic | BindingFlags.Static;
+            manager.GetField("mLicenseWasCheckedOK", flags).SetValue(null, true);
+            Hashtable results = (Hashtable)manager.GetField("mCheckedURLsResults", flags).GetValue(null);
+            results[new Worker("", null, this, null).Address] = Enum.Parse(Type.GetType("Kentico.LicenseProvider.LicenseValidityResultEnum, Kentico.LicenseProvider"), "OK");
+        }
+
+        /// <summary>
+        /// Requests the page (path and query below the application, e.g. "runSample.aspx?x=1"),
+        /// posting the form fields when given; cookies are kept between requests. Returns the
+        /// status code, a line per header and the body.
+        /// </summary>
+        public string Request(string pathAndQuery, NameValueCollection form)
+        {
+            StringWriter output = new StringWriter();
+            Worker worker = new Worker(pathAndQuery, form, this, output);
+            HttpRuntime.ProcessRequest(worker);
+            worker.Done.WaitOne(TimeSpan.FromSeconds(60));
+            return worker.Status + "\n" + worker.Headers + "\n" + output;
+        }
+
+        class Worker : SimpleWorkerRequest
+        {
+            readonly byte[] body;
+            readonly WebApplication app;
+            readonly TextWriter output;
+            public int Status = 200;
+            public StringBuilder Headers = new StringBuilder();
+            public System.Threading.ManualResetEvent Done = new System.Threading.ManualResetEvent(false);
+
+            public Worker(string pathAndQuery, NameValueCollection form, WebApplication app, TextWriter output)
+                : base(pathAndQuery.Split('?')[0], pathAndQuery.Contains("?") ? pathAndQuery.Substring(pathAndQuery.IndexOf('?') + 1) : "", output)
+            {
+                this.app = app;
+                this.output = output;
+                if (form != null)
+                {
+                    StringBuilder data = new StringBuilder();
+                    foreach (string key in form)
+                    {
+                        data.Append(data.Length > 0 ? "&" : "").Append(HttpUtility.UrlEncode(key)).Append("=").Append(HttpUtility.UrlEncode(form[key]));
+                    }
+                    body = Encoding.UTF8.GetBytes(data.ToString());
+                }
+            }
+
+            /// <summary>
+            /// The scheme, host and port of the requests.
+            /// </summary>
+            public string Address
+            {
+                get { return "http://" + GetServerName() + ":" + GetLocalPort(); }
+            }
+
+            public override string GetServerName() { return "localhost"; }
+            public override int GetLocalPort() { return 8080; }
+            public override string GetHttpVerbName() { return body == null ? "GET" : "POST"; }
+            public override byte[] GetPreloadedEntityBody() { return body; }
+            public override bool IsEntireEntityBodyIsPreloaded() { return true; }
+
+            public override string GetKnownRequestHeader(int index)
+            {
+                if (index == HeaderContentType && body != null) return "application/x-www-form-urlencoded";
+                if (index == HeaderContentLength && body != null) return body.Length.ToString();
+                if (index == HeaderHost) return GetServerName() + ":" + GetLocalPort();
+                if (index == HeaderCookie && app.cookies.Count > 0)
+                {
+                    StringBuilder cookie = new StringBuilder();
+                    foreach (DictionaryEntry c in app.cookies) cookie.Append(c.Key).Append("=").Append(c.Value).Append("; ");
+                    return cookie.ToString();
+                }
+                return base.GetKnownRequestHeader(index);
+            }
+
+            public override void SendStatus(int statusCode, string statusDescription) { Status = statusCode; }
+
+            public override void SendKnownResponseHeader(int index, string value)
+            {
+                SendUnknownResponseHeader(GetKnownResponseHeaderName(index), value);
+            }
+
+            public override void SendUnknownResponseHeader(string name, string value)
+            {
+                Headers.Append(name).Append(": ").Append(value).Append("\n");
+                if (name.ToLower() == "set-cookie")
+                {
+                    string pair = value.Split(';')[0];
+                    app.cookies[pair.Substring(0, pair.IndexOf('='))] = pair.Substring(pair.IndexOf('=') + 1);
+                }
+            }
+
+            public override void SendResponseFromFile(string filename, long offset, long length)
+            {
+                using (StreamReader file = new StreamReader(filename))
+                {
+                    output.Write(file.ReadToEnd());
+                }
+            }
+
+            public override void EndOfRequest() { Done.Set(); }
+        }
+    }
+}
