@@ -349,7 +349,7 @@ namespace SqlServerStandIn
                     if (s[end] == '(') depth++;
                     if (s[end] == ')' && depth-- == 0) break;
                 }
-                s = s.Substring(0, top.Index) + "SELECT" + top.Groups[1].Value + s.Substring(top.Index + top.Length, end - top.Index - top.Length) + " LIMIT " + top.Groups[2].Value + s.Substring(end);
+                s = s.Substring(0, top.Index) + "SELECT" + top.Groups[1].Value + " " + s.Substring(top.Index + top.Length, end - top.Index - top.Length) + " LIMIT " + top.Groups[2].Value + s.Substring(end);
             }
             return s;
         }

@@ -23,7 +23,8 @@ CREATE TABLE [CMS_Tree] (
     [WorkflowStepID] int NULL,
     [PublishFrom] datetime NULL,
     [PublishTo] datetime NULL,
-    [ComProductID] int NULL
+    [ComProductID] int NULL,
+    [LastAttachmentID] int NULL
 );
 
 CREATE TABLE [CMS_Class] (
@@ -315,7 +316,8 @@ CREATE TABLE [COM_Customer] (
     [CustomerUserID] int NULL,
     [CustomerFirstName] nvarchar(100) NULL,
     [CustomerLastName] nvarchar(100) NULL,
-    [CustomerEmail] nvarchar(100) NULL
+    [CustomerEmail] nvarchar(100) NULL,
+    [CustomerCompany] nvarchar(200) NULL
 );
 
 CREATE TABLE [COM_Address] (

@@ -1,0 +1,2 @@
+CREATE PROCEDURE [Proc_CMS_Tree_Delete] @ID int AS
+SELECT @ID AS [ID] WHERE 1 = 0

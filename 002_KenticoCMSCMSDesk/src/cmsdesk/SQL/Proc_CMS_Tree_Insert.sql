@@ -1,0 +1,2 @@
+CREATE PROCEDURE [Proc_CMS_Tree_Insert] @NodeID int = NULL AS
+SELECT @NodeID AS [NodeID] WHERE 1 = 0
