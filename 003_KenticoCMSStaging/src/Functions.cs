@@ -12,6 +12,7 @@ using Microsoft.Web.Services3.Security.Tokens;
 using Microsoft.Web.Services3.Security;
 using Microsoft.Web.Services3.Addressing;
 using Microsoft.Web.Services3;
+using Action = Microsoft.Web.Services3.Addressing.Action;
 using System.Globalization;
 using Microsoft.VisualBasic;
 using Kentico.DirectoryUtilities;

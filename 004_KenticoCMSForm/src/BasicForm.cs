@@ -716,7 +716,7 @@ namespace Kentico.CMS.Form
                         if (currentNode.SelectNodes("settings/query").Count > 0)
                         {
                             string querytext = currentNode.SelectSingleNode("settings/query").InnerText;
-                            DataSet ds = this.GeneralConnection.DataConnection.ExecuteQuery(querytext, null);
+                            DataSet ds = this.GeneralConnection.DataConnection.ExecuteQuery(querytext, null, Kentico.CMS.MetadataEngine.MetadataQueryTypeEnum.SQLQuery);
                             DataRow row = null;
 
                             foreach (DataRow row_loopVariable in ds.Tables[0].Rows)
@@ -902,7 +902,7 @@ namespace Kentico.CMS.Form
                         else if (currentNode.SelectNodes("settings/query").Count > 0)
                         {
                             string querytext = currentNode.SelectSingleNode("settings/query").InnerText;
-                            DataSet ds = this.GeneralConnection.DataConnection.ExecuteQuery(querytext, null);
+                            DataSet ds = this.GeneralConnection.DataConnection.ExecuteQuery(querytext, null, Kentico.CMS.MetadataEngine.MetadataQueryTypeEnum.SQLQuery);
                             DataRow row = null;
 
                             foreach (DataRow row_loopVariable in ds.Tables[0].Rows)
@@ -955,7 +955,7 @@ namespace Kentico.CMS.Form
                         if (currentNode.SelectNodes("settings/query").Count > 0)
                         {
                             string querytext = currentNode.SelectSingleNode("settings/query").InnerText;
-                            DataSet ds = this.GeneralConnection.DataConnection.ExecuteQuery(querytext, null);
+                            DataSet ds = this.GeneralConnection.DataConnection.ExecuteQuery(querytext, null, Kentico.CMS.MetadataEngine.MetadataQueryTypeEnum.SQLQuery);
                             DataRow row = null;
 
                             foreach (DataRow row_loopVariable in ds.Tables[0].Rows)

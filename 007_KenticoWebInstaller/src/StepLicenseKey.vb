@@ -39,8 +39,8 @@ Public Class StepLicenseKey
       Return False
     End If
 
-    ' Any result other than Valid blocks the step.
-    If Not LicenseProvider.LicenseValidator.ValidateLicense(Me.LicenseKey, "") = LicenseProvider.LicenseValidityResultEnum.Valid Then
+    ' Any result other than OK blocks the step.
+    If Not LicenseProvider.LicenseValidator.ValidateLicense(Me.LicenseKey, "") = LicenseProvider.LicenseValidityResultEnum.OK Then
       MsgBox(ResMan.GetString("StepLicenseKey.ErrorInvalidKey"))
       Return False
     End If

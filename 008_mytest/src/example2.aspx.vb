@@ -7,7 +7,7 @@ Public Class example2
     <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
 
     End Sub
-    Protected WithEvents Menu1 As skmMenu.Menu
+    Protected WithEvents Menu1 As Kentico.CMS.skmMenuControl.Menu
 
     Private Sub Page_Init(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Init
         'CODEGEN: This method call is required by the Web Form Designer

@@ -344,7 +344,7 @@ namespace Kentico.CMS.NewsletterControls
             if (IsValid())
             {
                 bool Failed = false;
-                Kentico.CMS.Newsletter.SubscriptionResultEnum Result = Kentico.CMS.Newsletter.SubscriptionResultEnum.SubscriptionCreated;
+                Kentico.CMS.Newsletter.SubscriptionResultEnum Result = Kentico.CMS.Newsletter.SubscriptionResultEnum.SubscriptionSuccessful;
 
                 // An empty path skips the lookup and reports the failure message.
                 if ((NewsletterNodePath + "") != "")
@@ -431,12 +431,12 @@ namespace Kentico.CMS.NewsletterControls
                     switch (Result)
                     {
                         // Subscription created
-                        case CMS.Newsletter.SubscriptionResultEnum.SubscriptionCreated:
+                        case CMS.Newsletter.SubscriptionResultEnum.SubscriptionSuccessful:
                             mInfoLabel.Text = ResMan.GetString("NewsletterSubscription.SubscriptionCreated");
                             break;
 
                         // Subscription exists
-                        case CMS.Newsletter.SubscriptionResultEnum.SubscriptionExists:
+                        case CMS.Newsletter.SubscriptionResultEnum.UserAlreadySubscribed:
                             mInfoLabel.Text = ResMan.GetString("NewsletterSubscription.SubscriptionExists");
                             break;
                     }

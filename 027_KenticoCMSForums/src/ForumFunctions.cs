@@ -219,7 +219,7 @@ namespace Kentico.CMS.Forums
         /// <returns>Text w/o diacritic characters</returns>
         public static string RemoveDiacritic(string str)
         {
-            const string charsDiacritic = "z?";
+            const string charsDiacritic = "áäčďéěíľĺňóôöőŕšťúůüűýřž" + "ÁÄČĎÉĚÍĽĹŇÓÔÖŐŔŠŤÚŮÜŰÝŘŽ";
             const string charsNewValue = "aacdeeillnoooorstuuuuyrz" + "AACDEEILLNOOOORSTUUUUYRZ";
 
             // Works one character at a time. A character's position in the first table picks its
@@ -325,12 +325,12 @@ namespace Kentico.CMS.Forums
             /// <summary>
             /// Zero means no filter.
             /// </summary>
-            None = 0,
-            ID = 1,
-            CodeName = 2,
-            IDPath = 3,
-            ParentID = 4,
-            ParentCodeName = 5
+            NotSpecified = 0,
+            ByID = 1,
+            ByCodeName = 2,
+            ByIDPath = 3,
+            InsertNewByForumGroupID = 4,
+            InsertNewByForumGroupCodeName = 5
         }
     }
 }

@@ -7,6 +7,7 @@ using System.Web.UI.WebControls;
 using System.Text.RegularExpressions;
 using System.Threading;
 using Microsoft.VisualBasic;
+using Kentico.CMS.TreeEngine;
 	
 namespace Kentico.CMS.CMSControls
 {

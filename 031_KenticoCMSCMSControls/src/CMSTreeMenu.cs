@@ -866,60 +866,7 @@ namespace Kentico.CMS.CMSControls
 					imgUrl = this.MenuItemOpenImageUrl;
 				}
 
-				// When the menu-item columns are missing, or all three link sources are DBNull,
-				// the link falls back to the node's alias-path URL.
-				if ((dr.Table.Columns["MenuItemPageTemplate"] == null) || ((dr["MenuItemPageTemplate"] == System.DBNull.Value) & (dr["MenuItemURL"] == System.DBNull.Value) & (dr["MenuItemJavaScript"] == System.DBNull.Value)))
-				{
-					// If MenuItemPageTemplate isn't found or all its properties are DBNull
-					url = CommonControlFunctions.GetUrlForAliasPath(CommonControlFunctions.RemoveCultureFromAliasPath(System.Convert.ToString(dr["AliasPath"])), dr["UrlPath"]);
-				}
-				else
-				{
-					// Try to get URL from MenuItemPageTemplate
-					if ((dr["MenuItemPageTemplate"] != System.DBNull.Value) && (Microsoft.VisualBasic.Strings.Trim(System.Convert.ToString(dr["MenuItemPageTemplate"])) + "" != ""))
-					{
-						// Friendly URLs
-						if (this.UseFriendlyUrls)
-						{
-							url = CommonControlFunctions.GetUrlForAliasPath(CommonControlFunctions.RemoveCultureFromAliasPath(System.Convert.ToString(dr["AliasPath"])), dr["UrlPath"]);
-						}
-						// If MenuItemPageTemplate is set
-						else
-						{
-							// Without friendly URLs, the template page receives the culture-free
-							// alias path through the aliaspath query parameter.
-							// HighlightedNodePath reads that same parameter.
-							url = this.ResolveUrl("~/" + System.Convert.ToString(dr["MenuItemPageTemplate"]) + "?aliaspath=" + CommonControlFunctions.RemoveCultureFromAliasPath(System.Convert.ToString(dr["AliasPath"])));
-						}
-					}
-					else
-					{
-						// If MenuItemURL is set
-						if ((dr["MenuItemURL"] != System.DBNull.Value) && (Microsoft.VisualBasic.Strings.Trim(System.Convert.ToString(dr["MenuItemURL"])) + "" != ""))
-						{
-							string linkUrl = CommonControlFunctions.ResolveMacros(dr, "MenuItemURL");
-							// Handle path relative to the root
-							if ((linkUrl + "" != "") && linkUrl.StartsWith("~/"))
-							{
-								// Only the first "~" is replaced with the application root. For
-								// example, "~/a" under "/app" becomes "/app/a".
-								linkUrl = Microsoft.VisualBasic.Strings.Replace(linkUrl, "~", this.Page.Request.ApplicationPath, 1, -1, Microsoft.VisualBasic.CompareMethod.Binary);
-							}
-							url = linkUrl;
-						}
-						else
-						{
-							// MenuItemJavaScript is set
-							if ((dr["MenuItemJavaScript"] != System.DBNull.Value) && (Microsoft.VisualBasic.Strings.Trim(System.Convert.ToString(dr["MenuItemJavaScript"])) + "" != ""))
-							{
-								JSUrl = CommonControlFunctions.ResolveMacros(dr, "MenuItemJavaScript");
-
-								// Fill empty URL not to display id
-								url = "#";
-							}
-						}
-					}
-				}
+				url = CommonControlFunctions.GetMenuItemUrl(this, dr, this.UseFriendlyUrls, ref JSUrl);
 
 				// Link code (use span to display as highlighted text)
 				if ((highLightAndSelected) & (!this.DisplayHighlightedItemAsLink))

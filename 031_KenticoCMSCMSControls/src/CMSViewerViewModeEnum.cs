@@ -15,7 +15,17 @@ namespace Kentico.CMS.CMSControls
 		/// Selects between showing one item or a list of items.
 		/// </summary>
 		SingleItem = 0,
-		MultipleItems = 1
+		MultipleItems = 1,
+
+		/// <summary>
+		/// The mode of a viewer where none is set: one item, as SingleItem.
+		/// </summary>
+		Default = SingleItem,
+
+		/// <summary>
+		/// One item as the live site shows it: only a published document is selected.
+		/// </summary>
+		LiveSite = 2
 	}
 				
 }

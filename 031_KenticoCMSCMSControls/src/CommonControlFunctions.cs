@@ -672,6 +672,152 @@ namespace Kentico.CMS.CMSControls
             return System.Web.HttpContext.Current.Server.UrlPathEncode(url);
         }
 
+        /// <summary>
+        /// Gets the URL of the menu item: the page template, the URL or the JavaScript of the menu
+        /// item, or the URL of its alias path.
+        /// </summary>
+        /// <param name="control">Control that renders the link</param>
+        /// <param name="dr">Menu item data row</param>
+        /// <param name="useFriendlyUrls">Indicates whether a page template item links to its friendly URL</param>
+        /// <param name="jsUrl">Receives the JavaScript of the menu item (the URL is then "#")</param>
+        public static string GetMenuItemUrl(System.Web.UI.Control control, System.Data.DataRow dr, bool useFriendlyUrls, ref string jsUrl)
+        {
+            string url = null;
+            // When the menu-item columns are missing, or all three link sources are DBNull,
+            // the link falls back to the node's alias-path URL.
+            if ((dr.Table.Columns["MenuItemPageTemplate"] == null) || ((dr["MenuItemPageTemplate"] == System.DBNull.Value) & (dr["MenuItemURL"] == System.DBNull.Value) & (dr["MenuItemJavaScript"] == System.DBNull.Value)))
+            {
+                // If MenuItemPageTemplate isn't found or all its properties are DBNull
+                url = CommonControlFunctions.GetUrlForAliasPath(CommonControlFunctions.RemoveCultureFromAliasPath(System.Convert.ToString(dr["AliasPath"])), dr["UrlPath"]);
+            }
+            else
+            {
+                // Try to get URL from MenuItemPageTemplate
+                if ((dr["MenuItemPageTemplate"] != System.DBNull.Value) && (Microsoft.VisualBasic.Strings.Trim(System.Convert.ToString(dr["MenuItemPageTemplate"])) + "" != ""))
+                {
+                    // Friendly URLs
+                    if (useFriendlyUrls)
+                    {
+                        url = CommonControlFunctions.GetUrlForAliasPath(CommonControlFunctions.RemoveCultureFromAliasPath(System.Convert.ToString(dr["AliasPath"])), dr["UrlPath"]);
+                    }
+                    // If MenuItemPageTemplate is set
+                    else
+                    {
+                        // Without friendly URLs, the template page receives the culture-free
+                        // alias path through the aliaspath query parameter.
+                        // HighlightedNodePath reads that same parameter.
+                        url = control.ResolveUrl("~/" + System.Convert.ToString(dr["MenuItemPageTemplate"]) + "?aliaspath=" + CommonControlFunctions.RemoveCultureFromAliasPath(System.Convert.ToString(dr["AliasPath"])));
+                    }
+                }
+                else
+                {
+                    // If MenuItemURL is set
+                    if ((dr["MenuItemURL"] != System.DBNull.Value) && (Microsoft.VisualBasic.Strings.Trim(System.Convert.ToString(dr["MenuItemURL"])) + "" != ""))
+                    {
+                        string linkUrl = CommonControlFunctions.ResolveMacros(dr, "MenuItemURL");
+                        // Handle path relative to the root
+                        if ((linkUrl + "" != "") && linkUrl.StartsWith("~/"))
+                        {
+                            // Only the first "~" is replaced with the application root. For
+                            // example, "~/a" under "/app" becomes "/app/a".
+                            linkUrl = Microsoft.VisualBasic.Strings.Replace(linkUrl, "~", control.Page.Request.ApplicationPath, 1, -1, Microsoft.VisualBasic.CompareMethod.Binary);
+                        }
+                        url = linkUrl;
+                    }
+                    else
+                    {
+                        // MenuItemJavaScript is set
+                        if ((dr["MenuItemJavaScript"] != System.DBNull.Value) && (Microsoft.VisualBasic.Strings.Trim(System.Convert.ToString(dr["MenuItemJavaScript"])) + "" != ""))
+                        {
+                            jsUrl = CommonControlFunctions.ResolveMacros(dr, "MenuItemJavaScript");
+
+                            // Fill empty URL not to display id
+                            url = "#";
+                        }
+                    }
+                }
+            }
+            return url;
+        }
+
+
+        /// <summary>
+        /// Loads the ASCX transformation as an item template. A name such as "app.cls.view" maps to
+        /// "app/cls/Transformations/view.ascx" under the CMSMetadataFolder; it needs at least three
+        /// dot-separated parts, and any further parts are ignored.
+        /// </summary>
+        /// <param name="page">Page that loads the template</param>
+        /// <param name="transformationName">Transformation name in format application.class.transformation</param>
+        public static System.Web.UI.ITemplate LoadTransformation(System.Web.UI.Page page, string transformationName)
+        {
+            string[] names = Microsoft.VisualBasic.Strings.Split(transformationName, ".", -1, Microsoft.VisualBasic.CompareMethod.Binary);
+            string transformationWebPath = names[0] + "/" + names[1] + "/Transformations/" + names[2] + ".ascx";
+            // The CMSMetadataFolder app setting must be present whenever a transformation name is set.
+            return page.LoadTemplate(System.Configuration.ConfigurationManager.AppSettings["CMSMetadataFolder"].ToString() + "/" + transformationWebPath);
+        }
+
+
+        /// <summary>
+        /// Selects the documents for the data controls and filters them by the read permission of the given user.
+        /// </summary>
+        /// <param name="treeProvider">Tree provider</param>
+        /// <param name="path">Path of the documents</param>
+        /// <param name="pathType">Path type; an alias path is made culture relative when multilingual support is on</param>
+        /// <param name="preferredCultureCode">Culture code put before an alias path</param>
+        /// <param name="className">Class name, empty for all documents</param>
+        /// <param name="where">Where condition</param>
+        /// <param name="orderBy">Order by expression</param>
+        /// <param name="maxRelativeLevel">Max relative level, -1 for all levels</param>
+        /// <param name="selectOnlyPublished">Indicates whether only published documents are selected</param>
+        /// <param name="checkPermissionsForUserID">User whose read permission filters the result, 0 for none</param>
+        public static System.Data.DataSet SelectDocuments(Kentico.CMS.TreeEngine.TreeProvider treeProvider, string path, Kentico.CMS.TreeEngine.TreePathTypeEnum pathType, string preferredCultureCode, string className, string where, string orderBy, int maxRelativeLevel, bool selectOnlyPublished, int checkPermissionsForUserID)
+        {
+            pathType = Kentico.CMS.TreeEngine.TreeProvider.GetPathType(path, pathType);
+            // With culture en-us the path /news/% becomes /en-us/news/%
+            if ((pathType == Kentico.CMS.TreeEngine.TreePathTypeEnum.AliasPath) && UseMultilingualSupport())
+            {
+                path = "/" + preferredCultureCode + path;
+            }
+            System.Data.DataSet ds = treeProvider.SelectNodes(path, pathType, className, where, orderBy, maxRelativeLevel, selectOnlyPublished);
+            if (checkPermissionsForUserID != 0)
+            {
+                ds = new Kentico.CMS.TreeEngine.TreeSecurityProvider(treeProvider).FilterDataSetByPermissions(ds, Kentico.CMS.TreeEngine.NodePermissionsEnum.Read, checkPermissionsForUserID);
+            }
+            return ds;
+        }
+
+
+        /// <summary>
+        /// Returns the data from the cache or loads them and caches them for cacheMinutes (absolute expiration).
+        /// The default cache key joins the request URL, the preferred culture and the ClientID of the control.
+        /// </summary>
+        /// <param name="control">Control that shows the data</param>
+        /// <param name="cacheMinutes">Minutes to cache the data, 0 loads them on every request</param>
+        /// <param name="cacheItemName">Cache key, empty for the default key</param>
+        /// <param name="loadData">Loads the data</param>
+        public static object GetCachedData(System.Web.UI.Control control, int cacheMinutes, string cacheItemName, System.Func<object> loadData)
+        {
+            if (cacheMinutes == 0)
+            {
+                return loadData();
+            }
+            string cacheKey = cacheItemName;
+            if (cacheKey + "" == "")
+            {
+                cacheKey = control.Page.Request.Url.ToString() + "|" + GetPreferredCulture() + "|" + control.ClientID;
+            }
+            object data = System.Web.HttpContext.Current.Cache[cacheKey];
+            if (data == null)
+            {
+                data = loadData();
+                if (data != null)
+                {
+                    System.Web.HttpContext.Current.Cache.Insert(cacheKey, data, null, Microsoft.VisualBasic.DateAndTime.Now.AddMinutes(cacheMinutes), System.Web.Caching.Cache.NoSlidingExpiration);
+                }
+            }
+            return data;
+        }
+
     }
 
 }

@@ -8,7 +8,6 @@ using System.Configuration;
 using System.Web.Security;
 
 using Kentico.CMS.TreeEngine;
-using Kentico.CMS.CMSHelper;
 
 namespace Kentico.CMS.CMSControls
 {

@@ -166,23 +166,10 @@ namespace Kentico.CMS.CMSControls {
         private void LoadItemTemplate() {
             // Item template and alternating item template
             if ((TransformationName + "") != "") {
-                string[] Names = Microsoft.VisualBasic.Strings.Split(TransformationName, ".", -1, Microsoft.VisualBasic.CompareMethod.Binary);
-                // A name such as "app.cls.view" maps to "app/cls/Transformations/view.ascx" under
-                // the metadata folder. It needs at least three dot-separated parts, and any
-                // further parts are ignored.
-                string TransformationWebPath = (Names[0].ToString() + ("/" + (Names[1].ToString() + ("/Transformations/" + (Names[2].ToString() + ".ascx")))));
-                // The CMSMetadataFolder app setting must be present whenever a transformation name
-                // is set.
-                string CMSMetaDataFolder = (ConfigurationManager.AppSettings["CMSMetadataFolder"].ToString() + "/");
-                string CMSItemTemplate = (CMSMetaDataFolder + TransformationWebPath);
-                ItemTemplate = Page.LoadTemplate(CMSItemTemplate);
+                ItemTemplate = CommonControlFunctions.LoadTransformation(Page, TransformationName);
             }
             if ((AlternatingTransformationName + "") != "") {
-                string[] Names = Microsoft.VisualBasic.Strings.Split(AlternatingTransformationName, ".", -1, Microsoft.VisualBasic.CompareMethod.Binary);
-                string TransformationWebPath = (Names[0].ToString() + ("/" + (Names[1].ToString() + ("/Transformations/" + (Names[2].ToString() + ".ascx")))));
-                string CMSMetaDataFolder = (ConfigurationManager.AppSettings["CMSMetadataFolder"].ToString() + "/");
-                string CMSAlternatingItemTemplate = (CMSMetaDataFolder + TransformationWebPath);
-                AlternatingItemTemplate = Page.LoadTemplate(CMSAlternatingItemTemplate);
+                AlternatingItemTemplate = CommonControlFunctions.LoadTransformation(Page, AlternatingTransformationName);
             }
         }
         private void LoadData() {

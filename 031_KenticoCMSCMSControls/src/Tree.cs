@@ -3,7 +3,6 @@ using System.ComponentModel;
 using System.Web.UI;
 using System.Web.UI.WebControls;
 
-using Kentico.CMS.CMSHelper;
 
 namespace Kentico.CMS.CMSControls
 {

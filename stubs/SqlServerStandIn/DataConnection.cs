@@ -12,7 +12,6 @@ using System.Collections;
 using System.Data;
 using System.IO;
 using System.Text.RegularExpressions;
-using System.Web.Hosting;
 using Mono.Data.Sqlite;
 using Kentico.CMS.IDataConnectionLibrary;
 using Kentico.CMS.MetadataEngine;
@@ -59,8 +58,8 @@ namespace SqlServerStandIn
             {
                 return file;
             }
-            string root = HostingEnvironment.IsHosted ? HostingEnvironment.ApplicationPhysicalPath : AppDomain.CurrentDomain.BaseDirectory;
-            return Path.GetFullPath(Path.Combine(root, file.TrimStart('~', '/')));
+            // An ASP.NET application's domain has the application's root as its base folder.
+            return Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, file.TrimStart('~', '/')));
         }
 
         public virtual void Open()
