@@ -12,6 +12,7 @@ using System.Configuration;
 using Microsoft.VisualBasic;
 
 using Kentico.CMS.TreeEngine;
+using TreeNode = Kentico.CMS.TreeEngine.TreeNode;
 
 namespace Kentico.CMS.CMSDesk
 {

@@ -9,8 +9,8 @@ namespace Kentico.CMS.CMSDesk
 	using System.Web.UI.HtmlControls;
 
 	using Kentico.CMS.TreeEngine;
+	using TreeNode = Kentico.CMS.TreeEngine.TreeNode;
 	using Kentico.CMS.CMSControls;
-	using Kentico.CMS.Utilities;
 
 	using Microsoft.VisualBasic;
 

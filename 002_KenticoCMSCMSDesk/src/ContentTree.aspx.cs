@@ -5,8 +5,6 @@ using System.Web.UI;
 using System.Web.UI.WebControls;
 using System.Web.UI.HtmlControls;
 
-using Kentico.CMS.Requests;
-using Kentico.CMS.ExtendedControls;
 using Kentico.CMS.DataEngine;
 using Kentico.CMS.TreeEngine;
 using Kentico.CMS.CMSControls;
@@ -17,7 +15,7 @@ namespace Kentico.CMS.CMSDesk
 {
 	public class ContentTree : Page
 	{
-		protected Tree Tree1;
+		protected Kentico.CMS.CMSControls.Tree Tree1;
 		protected Literal ltlRootNode;
 		protected Literal ltlInitialScript;
 

@@ -18,8 +18,6 @@ namespace Kentico.CMS.CMSDesk
 	using Kentico.CMS.DataEngine;
 	using Kentico.CMS.MetadataEngine;
 
-	using DataClassFactory = Kentico.CMS.MetadataEngine.DataClassFactory;
-	using MetadataType = Kentico.CMS.MetadataEngine.MetadataType;
 
 	/// <summary>
 	/// Page for creating a form (no "id" in the query) or editing one. Fields can be designed only

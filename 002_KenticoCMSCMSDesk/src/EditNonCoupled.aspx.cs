@@ -7,8 +7,8 @@ using System.Web.UI.HtmlControls;
 using System.ComponentModel;
 using System.Xml.Serialization;
 
-using Kentico.CMS.CMSHelper;
 using Kentico.CMS.TreeEngine;
+using TreeNode = Kentico.CMS.TreeEngine.TreeNode;
 using Kentico.CMS.MetadataEngine;
 using Kentico.CMS.DataEngine;
 
@@ -69,7 +69,7 @@ namespace Kentico.CMS.CMSDesk
             //Redirect to access denied if not authorized
             if (action == "edit")
             {
-                if (!(Functions.IsAuthorizedPerNode("" + Request.QueryString["idpath"], TreePathTypeEnum.Explicit, "Read") |
+                if (!(Functions.IsAuthorizedPerNode("" + Request.QueryString["idpath"], TreePathTypeEnum.Explicit, NodePermissionsEnum.Read) |
                     Functions.IsAuthorizedPerResource("CMS.Content", "Read")))
                 {
                     Functions.RedirectToAccessDenied("" + Request.QueryString["idpath"], "Read");
@@ -131,7 +131,7 @@ namespace Kentico.CMS.CMSDesk
             }
             else
             {
-                if (!(Functions.IsAuthorizedPerNode(Convert.ToString(ViewState["IDPath"]), TreePathTypeEnum.Explicit, "Modify") |
+                if (!(Functions.IsAuthorizedPerNode(Convert.ToString(ViewState["IDPath"]), TreePathTypeEnum.Explicit, NodePermissionsEnum.Modify) |
                     Functions.IsAuthorizedPerResource("CMS.Content", "Modify")))
                 {
                     Functions.RedirectToAccessDenied(Convert.ToString(ViewState["IDPath"]), "Modify");

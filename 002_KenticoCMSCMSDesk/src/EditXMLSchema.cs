@@ -6,7 +6,6 @@ namespace Kentico.CMS.CMSDesk
 	using System.Web.UI.WebControls;
 	using System.Web.UI.HtmlControls;
 	using System.Text.RegularExpressions;
-	using Kentico.CMS.GlobalHelper;
 	using Kentico.CMS.DataEngine;
 	using Kentico.CMS.MetadataEngine;
 	

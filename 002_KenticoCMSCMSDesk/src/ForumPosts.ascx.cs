@@ -996,6 +996,13 @@ public partial class ForumPosts : System.Web.UI.UserControl, IForumPosts
         base.OnInit(e);
     }
 
+    private void InitializeComponent()
+    {
+        this.Load += new System.EventHandler(this.Page_Load);
+        this.CMSForumPostsRepeater.ItemCommand += new System.Web.UI.WebControls.DataGridCommandEventHandler(this.CMSForumPostsRepeater_ItemCommand);
+        this.CMSForumPostsRepeater.ItemDataBound += new System.Web.UI.WebControls.DataGridItemEventHandler(this.CMSForumPostsRepeater_ItemDataBound);
+    }
+
     #endregion
 
 

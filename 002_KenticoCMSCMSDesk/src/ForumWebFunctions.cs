@@ -471,7 +471,7 @@ namespace Kentico.CMS.CMSDesk
 		public static void ReloadPage(HttpContext currentContext, ref ForumFunctions.SelectionTypeEnum selectionType, ref string keyPrefix, ref string keyValue)
         {
             // If required refresh path
-            if (selectionType == ForumFunctions.SelectionTypeEnum.CodeName)
+            if (selectionType == ForumFunctions.SelectionTypeEnum.ByCodeName)
             {
                 string query = currentContext.Request.Url.Query;
                 string codeName = keyPrefix + "codename";
@@ -510,7 +510,7 @@ namespace Kentico.CMS.CMSDesk
                 {
                     return null;
                 }
-                selectionType = ForumFunctions.SelectionTypeEnum.Path;
+                selectionType = ForumFunctions.SelectionTypeEnum.ByIDPath;
             }
             else
             {
@@ -522,7 +522,7 @@ namespace Kentico.CMS.CMSDesk
                     {
                         return null;
                     }
-                    selectionType = ForumFunctions.SelectionTypeEnum.ID;
+                    selectionType = ForumFunctions.SelectionTypeEnum.ByID;
                 }
                 else
                 {
@@ -534,7 +534,7 @@ namespace Kentico.CMS.CMSDesk
                         {
                             return null;
                         }
-                        selectionType = ForumFunctions.SelectionTypeEnum.CodeName;
+                        selectionType = ForumFunctions.SelectionTypeEnum.ByCodeName;
                     }
                     else if (!CanCreateRedirect())
                     {
@@ -569,7 +569,7 @@ namespace Kentico.CMS.CMSDesk
                 {
                     return null;
                 }
-                selectionType = ForumFunctions.SelectionTypeEnum.Path;
+                selectionType = ForumFunctions.SelectionTypeEnum.ByIDPath;
             }
             else
             {
@@ -581,7 +581,7 @@ namespace Kentico.CMS.CMSDesk
                     {
                         return null;
                     }
-                    selectionType = ForumFunctions.SelectionTypeEnum.ID;
+                    selectionType = ForumFunctions.SelectionTypeEnum.ByID;
                 }
                 else
                 {
@@ -595,7 +595,7 @@ namespace Kentico.CMS.CMSDesk
                         {
                             return null;
                         }
-                        selectionType = ForumFunctions.SelectionTypeEnum.CodeName;
+                        selectionType = ForumFunctions.SelectionTypeEnum.ByCodeName;
                     }
                     else
                     {
@@ -605,7 +605,7 @@ namespace Kentico.CMS.CMSDesk
                         if ((keyValue != null) && (keyValue + "") != "" && Microsoft.VisualBasic.Information.IsNumeric(keyValue))
                         {
                             // Always new item
-                            selectionType = ForumFunctions.SelectionTypeEnum.ParentID;
+                            selectionType = ForumFunctions.SelectionTypeEnum.InsertNewByForumGroupID;
                         }
                         else
                         {
@@ -613,7 +613,7 @@ namespace Kentico.CMS.CMSDesk
                             keyValue = currentRequest.QueryString[keyPrefixParent + "codename"];
                             if ((keyValue != null) && (keyValue + "") != "")
                             {
-                                selectionType = ForumFunctions.SelectionTypeEnum.ParentCodeName;
+                                selectionType = ForumFunctions.SelectionTypeEnum.InsertNewByForumGroupCodeName;
                             }
                         }
 
@@ -651,7 +651,7 @@ namespace Kentico.CMS.CMSDesk
             keyValue = currentRequest.QueryString["idpath"];
             if ((keyValue != null) && (keyValue + "") != "")
             {
-                selectionType = ForumFunctions.SelectionTypeEnum.Path;
+                selectionType = ForumFunctions.SelectionTypeEnum.ByIDPath;
             }
             else
             {
@@ -659,7 +659,7 @@ namespace Kentico.CMS.CMSDesk
                 keyValue = currentRequest.QueryString[keyPrefix + "id"];
                 if ((keyValue != null) && (keyValue + "") != "")
                 {
-                    selectionType = ForumFunctions.SelectionTypeEnum.ID;
+                    selectionType = ForumFunctions.SelectionTypeEnum.ByID;
                 }
                 else
                 {
@@ -669,7 +669,7 @@ namespace Kentico.CMS.CMSDesk
                     keyValue = currentRequest.QueryString[keyPrefix + "codename"];
                     if ((keyValue != null) && (keyValue + "") != "")
                     {
-                        selectionType = ForumFunctions.SelectionTypeEnum.CodeName;
+                        selectionType = ForumFunctions.SelectionTypeEnum.ByCodeName;
                     }
                     else
                     {
@@ -685,7 +685,7 @@ namespace Kentico.CMS.CMSDesk
             if ((keyValue != null) && (keyValue + "") != "" && Microsoft.VisualBasic.Information.IsNumeric(keyValue))
             {
                 // Always new item
-                selectionType = ForumFunctions.SelectionTypeEnum.ParentID;
+                selectionType = ForumFunctions.SelectionTypeEnum.InsertNewByForumGroupID;
             }
             else
             {
@@ -693,7 +693,7 @@ namespace Kentico.CMS.CMSDesk
                 keyValue = currentRequest.QueryString[keyPrefixParent + "codename"];
                 if ((keyValue != null) && (keyValue + "") != "")
                 {
-                    selectionType = ForumFunctions.SelectionTypeEnum.ParentCodeName;
+                    selectionType = ForumFunctions.SelectionTypeEnum.InsertNewByForumGroupCodeName;
                 }
                 else
                 {

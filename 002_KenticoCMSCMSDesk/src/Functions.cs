@@ -16,7 +16,6 @@ using Kentico.CMS.DataEngine;
 using Kentico.CMS.EventLog;
 using Kentico.CMS.TreeEngine;
 using Kentico.CMS.MetadataEngine;
-using Kentico.Resources;
 
 namespace Kentico.CMS.CMSDesk
 {

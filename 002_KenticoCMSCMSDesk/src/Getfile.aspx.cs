@@ -7,6 +7,7 @@ using System.Web.UI.WebControls;
 using HtmlControls = System.Web.UI.HtmlControls;
 
 using Kentico.CMS.TreeEngine;
+using TreeNode = Kentico.CMS.TreeEngine.TreeNode;
 using Kentico.DirectoryUtilities;
 
 namespace Kentico.CMS.CMSDesk

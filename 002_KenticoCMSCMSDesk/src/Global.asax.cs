@@ -5,12 +5,9 @@ using System.Web;
 using System.Web.SessionState;
 
 using Kentico.CMS.CMSControls;
-using Kentico.CMS.Content;
 using Kentico.CMS.TreeEngine;
 using Kentico.CMS.DataEngine;
 using Kentico.CMS.EventLog;
-using Kentico.CMS.FormControls;
-using Kentico.CMS.Macros.js1;
 using Kentico.CMS.MetadataEngine;
 using Kentico.CMS.WorkflowEngine;
 

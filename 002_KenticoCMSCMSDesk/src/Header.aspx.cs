@@ -9,12 +9,9 @@ using System.Web.UI.WebControls.WebParts;
 using System.Web.UI.HtmlControls;
 
 using Kentico.CMS.CMSControls;
-using Kentico.CMS.Content;
 using Kentico.CMS.DataEngine;
 using Kentico.CMS.EventLog;
 using Kentico.CMS.TreeEngine;
-using Kentico.CMS.FormControls;
-using Kentico.CMS.Macros.js1;
 using Kentico.CMS.MetadataEngine;
 using Kentico.CMS.WorkflowEngine;
 using Kentico.LicenseProvider;

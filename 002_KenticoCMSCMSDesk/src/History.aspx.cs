@@ -9,6 +9,7 @@ using System.Web.UI.HtmlControls;
 using Kentico.CMS.CMSControls;
 using Kentico.CMS.DataEngine;
 using Kentico.CMS.TreeEngine;
+using TreeNode = Kentico.CMS.TreeEngine.TreeNode;
  
 namespace Kentico.CMS.CMSDesk
 {

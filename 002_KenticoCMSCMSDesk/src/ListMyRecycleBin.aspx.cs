@@ -4,6 +4,7 @@ using System.Web.UI.WebControls;
 
 using Kentico.CMS.DataEngine;
 using Kentico.CMS.TreeEngine;
+using TreeNode = Kentico.CMS.TreeEngine.TreeNode;
 using Kentico.CMS.CMSControls;
 
 namespace Kentico.CMS.CMSDesk

@@ -8,11 +8,10 @@ using System.Web.UI.HtmlControls;
 using System.ComponentModel;
 using System.Xml.Serialization;
 
-using Kentico.CMS.CMSHelper;
 using Kentico.CMS.TreeEngine;
+using TreeNode = Kentico.CMS.TreeEngine.TreeNode;
 using Kentico.CMS.MetadataEngine;
 using Kentico.CMS.DataEngine;
-using Kentico.CMS.ModuleManager.FileManager;
 
 namespace Kentico.CMS.CMSDesk
 {
@@ -74,7 +73,7 @@ namespace Kentico.CMS.CMSDesk
 
 		private void Page_Load(object sender, System.EventArgs e)
 		{
-            if (!(Functions.IsAuthorizedPerNode("" + Request.QueryString["idpath"], TreePathTypeEnum.Explicit, "Read") |
+            if (!(Functions.IsAuthorizedPerNode("" + Request.QueryString["idpath"], TreePathTypeEnum.Explicit, NodePermissionsEnum.Read) |
                 Functions.IsAuthorizedPerResource("CMS.Content", "Read")))
             {
                 Functions.RedirectToAccessDenied("" + Request.QueryString["idpath"], "Read");
@@ -175,7 +174,7 @@ namespace Kentico.CMS.CMSDesk
             }
             else
             {
-                if (!(Functions.IsAuthorizedPerNode(Convert.ToString(ViewState["IDPath"]), TreePathTypeEnum.Explicit, "Modify") |
+                if (!(Functions.IsAuthorizedPerNode(Convert.ToString(ViewState["IDPath"]), TreePathTypeEnum.Explicit, NodePermissionsEnum.Modify) |
                     Functions.IsAuthorizedPerResource("CMS.Content", "Modify")))
                 {
                     Functions.RedirectToAccessDenied(Convert.ToString(ViewState["IDPath"]), "Modify");

@@ -7,7 +7,6 @@ using System.Web.UI.HtmlControls;
 using System.ComponentModel;
 using System.Xml.Serialization;
 
-using Kentico.CMS.CMSHelper;
 using Kentico.CMS.TreeEngine;
 using Kentico.CMS.MetadataEngine;
 using Kentico.CMS.DataEngine;
@@ -64,7 +63,7 @@ namespace Kentico.CMS.CMSDesk
 				DataSet ds = null;
 				object[,] parameters = new object[1,3];
 				TreeProvider tree = null;
-            	TreeNode node = null;
+            	Kentico.CMS.TreeEngine.TreeNode node = null;
                 int parentClassID = 0;
 
                 tree = Functions.GetTreeProvider();

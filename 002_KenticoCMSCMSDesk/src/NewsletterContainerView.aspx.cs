@@ -53,7 +53,7 @@ namespace Kentico.CMS.CMSDesk
 
         // Find and use appropriate culture version of the document
         TreeProvider tree = null;
-        TreeNode node = null;
+        Kentico.CMS.TreeEngine.TreeNode node = null;
         tree = Functions.GetTreeProvider();
         node = tree.SelectSingleNode(idPath, TreePathTypeEnum.IDPath);
         // The non-short-circuit & evaluates both sides; node must be non-null here or GetValue

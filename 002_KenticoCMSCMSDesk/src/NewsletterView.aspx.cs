@@ -53,7 +53,7 @@ namespace Kentico.CMS.CMSDesk
         TreeProvider tree = null;
         // The lookup of the culture version matches the container page: same alias path rewrite
         // and redirect when it is missing.
-        TreeNode node = null;
+        Kentico.CMS.TreeEngine.TreeNode node = null;
         tree = Functions.GetTreeProvider();
         node = tree.SelectSingleNode(idPath, TreePathTypeEnum.IDPath);
         if (Functions.UseMultilingualSupport() & (culture != ""))

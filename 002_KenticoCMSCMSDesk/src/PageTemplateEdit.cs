@@ -7,7 +7,6 @@ namespace Kentico.CMS.CMSDesk
 	using System.Web.UI.WebControls;
 	using System.Web.UI.HtmlControls;
 	using System.Xml;
-	using Kentico.CMS.GlobalHelper;
 	
 	public class PageTemplateEdit : System.Web.UI.Page
 	{

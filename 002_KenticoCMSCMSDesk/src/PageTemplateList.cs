@@ -5,7 +5,6 @@ namespace Kentico.CMS.CMSDesk
 	using System.Web;
 	using System.Web.UI.WebControls;
 	using System.Web.UI.HtmlControls;
-	using Kentico.CMS.GlobalHelper;
 	using System.Xml;
 	using System.Text;
 

@@ -9,7 +9,6 @@ namespace Kentico.CMS.CMSDesk
 	using System.Configuration;
 	using System.Text;
 	using System.Web.UI.WebControls.WebParts;
-	using CMSFormControls;
 	using Microsoft.VisualBasic;
 	using Kentico.CMS.DataEngine;
 	using Kentico.CMS.Staging;

@@ -9,7 +9,6 @@ namespace Kentico.CMS.CMSDesk {
     using Microsoft.VisualBasic;
     using Microsoft.VisualBasic.CompilerServices;
 
-    using Kentico.CMS.Base;
     using Kentico.CMS.TreeEngine;
 
     public class Tree : Page {

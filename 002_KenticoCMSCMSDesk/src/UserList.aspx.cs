@@ -160,5 +160,12 @@ namespace Kentico.CMS.CMSDesk
             InitializeComponent();
             base.OnInit(e);
         }
+
+        private void InitializeComponent()
+        {
+            this.Load += new EventHandler(this.Page_Load);
+            this.QueryDataGrid1.ItemDataBound += new DataGridItemEventHandler(this.dtg_ItemDataBound);
+            this.btnSearch.Click += new EventHandler(this.btnSearch_Click);
+        }
 	}
 }

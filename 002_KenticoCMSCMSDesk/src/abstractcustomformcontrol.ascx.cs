@@ -3,8 +3,6 @@ using System.Web;
 using System.Web.UI.WebControls;
 using System.Web.UI.HtmlControls;
 using Kentico.CMS.CMSControls;
-using Kentico.CMS.Forms;
-using Kentico.CMS.FormControls;
 
 
 namespace Kentico.CMS.CMSDesk {

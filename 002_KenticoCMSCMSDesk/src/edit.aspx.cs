@@ -120,7 +120,7 @@ namespace Kentico.CMS.CMSDesk
 			CMSForm1.TreeProvider = tree;
 
 			// Get current language
-			string language = Functions.GetPreferredUICulture();
+			string language = Functions.GetPreferredUICulture().Name;
 
 			if (!IsPostBack)
 			{
@@ -212,14 +212,14 @@ namespace Kentico.CMS.CMSDesk
 				{
 					if (action.ToLower() == "insert")
 					{
-						CMSForm1.FormMode = FormModeEnum.InsertNewNode;
+						CMSForm1.FormMode = FormModeEnum.Insert;
 						// An insert uses the class's "default" form. An update loads the existing
 						// node's data.
 						CMSForm1.FormName = classname + ".default";
 					}
 					else
 					{
-						CMSForm1.FormMode = FormModeEnum.UpdateData;
+						CMSForm1.FormMode = FormModeEnum.Update;
 					}
                     CMSForm1.SelectPath = idpath;
 					CMSForm1.SelectPathType = TreeEngine.TreePathTypeEnum.SingleNode;

@@ -6,6 +6,7 @@ using HtmlControls = System.Web.UI.HtmlControls;
 
 using Kentico.CMS.DataEngine;
 using Kentico.CMS.TreeEngine;
+using TreeNode = Kentico.CMS.TreeEngine.TreeNode;
 using Kentico.CMS.CMSControls;
 
 namespace Kentico.CMS.CMSDesk

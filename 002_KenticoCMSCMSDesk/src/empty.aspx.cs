@@ -12,6 +12,7 @@ using System.Text;
 using Kentico.CMS.TreeEngine;
 using Kentico.CMS.DataEngine;
 using Kentico.CMS.skmMenuControl;
+using MenuItem = Kentico.CMS.skmMenuControl.MenuItem;
 
 namespace Kentico.CMS.CMSDesk
 {
@@ -63,7 +64,7 @@ namespace Kentico.CMS.CMSDesk
 
             string idpath = Request.QueryString["IDPath"] + "";
 
-            TreeNode newNode = null;
+            Kentico.CMS.TreeEngine.TreeNode newNode = null;
             TreeProvider tree = Functions.GetTreeProvider();
 
             string urlCulture = Request.QueryString["culture"] + "";

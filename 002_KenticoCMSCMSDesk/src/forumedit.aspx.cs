@@ -192,7 +192,7 @@ namespace Kentico.CMS.CMSDesk
 
                 // Decide inserting new node (new page) to the tree, or inserting into the db
                 // or updating the whole node, or updating the db only
-                if (this.mSelectionType == Kentico.CMS.Forums.ForumFunctions.SelectionTypeEnum.TreePath)
+                if (this.mSelectionType == Kentico.CMS.Forums.ForumFunctions.SelectionTypeEnum.ByIDPath)
                 {
                     // Form values are copied before the insert/update test so that ForumID becomes
                     // StateID; a new forum has StateID 0.
@@ -270,13 +270,13 @@ namespace Kentico.CMS.CMSDesk
                 {
                     // No valid forum or group selector was found in the query, so the form is
                     // hidden and no record is loaded.
-                    case Forums.ForumFunctions.SelectionTypeEnum.Error:
+                    case Forums.ForumFunctions.SelectionTypeEnum.NotSpecified:
                         this.lblError.Text = ResMan.GetString("ForumEdit.ForumGroupNotSelected");
                         this.mShowForm = false;
                         // Return skips the load-to-form step at the end of the method, so the
                         // group ID label keeps the raw query value that the insert later parses.
                         return;
-                    case Forums.ForumFunctions.SelectionTypeEnum.GroupId:
+                    case Forums.ForumFunctions.SelectionTypeEnum.InsertNewByForumGroupID:
                         // int.Parse throws on a value that is not a whole number; GroupId is
                         // assumed to be set only for numeric query values.
                         if (ForumWebFunctions.ForumGroupExists(int.Parse(queryString)))
@@ -292,7 +292,7 @@ namespace Kentico.CMS.CMSDesk
                             this.mShowForm = false;
                         }
                         return;
-                    case Forums.ForumFunctions.SelectionTypeEnum.GroupCodeName:
+                    case Forums.ForumFunctions.SelectionTypeEnum.InsertNewByForumGroupCodeName:
                         // The group is selected by code name, but the label later parsed by
                         // int.Parse in LoadFormToObject holds this code name, so a save from this
                         // state needs a numeric value.
@@ -307,7 +307,7 @@ namespace Kentico.CMS.CMSDesk
                             this.mShowForm = false;
                         }
                         return;
-                    case Forums.ForumFunctions.SelectionTypeEnum.Id:
+                    case Forums.ForumFunctions.SelectionTypeEnum.ByID:
                         // If queryString is number then take the respective data (if exists) from the database 
                         if (Microsoft.VisualBasic.Information.IsNumeric(queryString))
                         {
@@ -322,7 +322,7 @@ namespace Kentico.CMS.CMSDesk
                             this.mForum = null;
                         }
                         break;
-                    case Forums.ForumFunctions.SelectionTypeEnum.CodeName:
+                    case Forums.ForumFunctions.SelectionTypeEnum.ByCodeName:
                         // CurrentForum always returns an object, so no null test is needed before
                         // IsEmpty here.
                         this.CurrentForum.SelectData(queryString);
@@ -335,7 +335,7 @@ namespace Kentico.CMS.CMSDesk
                             this.mForum = null;
                         }
                         break;
-                    case Forums.ForumFunctions.SelectionTypeEnum.TreePath:
+                    case Forums.ForumFunctions.SelectionTypeEnum.ByIDPath:
                         TreeProvider tree = null;
                         TreeNode node = null;
                         tree = Functions.GetTreeProvider();

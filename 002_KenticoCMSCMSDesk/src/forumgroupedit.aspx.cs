@@ -174,7 +174,7 @@ namespace Kentico.CMS.CMSDesk
 
                 // Decide inserting new node (new page) to the tree, or inserting into the db
                 // or updating the whole node, or updating the db only
-                if (this.mSelectionType == Kentico.CMS.Forums.ForumFunctions.SelectionTypeEnum.TreePath)
+                if (this.mSelectionType == Kentico.CMS.Forums.ForumFunctions.SelectionTypeEnum.ByIDPath)
                 {
                     TreeProvider newTree = null;
                     TreeNode newNode = null;
@@ -241,12 +241,12 @@ namespace Kentico.CMS.CMSDesk
                 {
                     // Without a selector the form stays open for a new group; unlike the forum
                     // page, nothing is hidden.
-                    case Forums.ForumFunctions.SelectionTypeEnum.Error:
+                    case Forums.ForumFunctions.SelectionTypeEnum.NotSpecified:
                         this.lblForumGroupIDValue.Text = ResMan.GetString("ForumGroupEdit.NoGroupIDValue");
                         // Return skips the load-to-form step, so StateID stays 0 and the save
                         // inserts.
                         return;
-                    case Forums.ForumFunctions.SelectionTypeEnum.Id:
+                    case Forums.ForumFunctions.SelectionTypeEnum.ByID:
                         // If queryString is number then take the respective data (if exists) from the database 
                         if (Microsoft.VisualBasic.Information.IsNumeric(queryString))
                         {
@@ -261,7 +261,7 @@ namespace Kentico.CMS.CMSDesk
                             this.mForumGroup = null;
                         }
                         break;
-                    case Forums.ForumFunctions.SelectionTypeEnum.CodeName:
+                    case Forums.ForumFunctions.SelectionTypeEnum.ByCodeName:
                         // CurrentForumGroup always returns an object, so IsEmpty is safe to call.
                         this.CurrentForumGroup.SelectData(queryString);
                         // If there is non existent query data, it raises error message 
@@ -272,7 +272,7 @@ namespace Kentico.CMS.CMSDesk
                             this.mForumGroup = null;
                         }
                         break;
-                    case Forums.ForumFunctions.SelectionTypeEnum.TreePath:
+                    case Forums.ForumFunctions.SelectionTypeEnum.ByIDPath:
                         TreeProvider tree = null;
                         TreeNode node = null;
                         tree = Functions.GetTreeProvider();

@@ -12,6 +12,7 @@ using Microsoft.VisualBasic;
 
 using Kentico.CMS.CMSControls;
 using Kentico.CMS.TreeEngine;
+using TreeNode = Kentico.CMS.TreeEngine.TreeNode;
 using Kentico.CMS.DataEngine;
 using System.IO;
 
@@ -664,6 +665,12 @@ namespace Kentico.CMS.CMSDesk
       //
       InitializeComponent();
       base.OnInit(e);
+    }
+
+    private void InitializeComponent()
+    {
+      this.btnStartImport.Click += new System.EventHandler(this.btnStartImport_Click);
+      this.Load += new System.EventHandler(this.Page_Load);
     }
 
 

@@ -13,11 +13,8 @@ using System.Security.Principal;
 using System.Xml;
 
 using Kentico.CMS.CMSControls;
-using Kentico.CMS.Content;
 using Kentico.CMS.TreeEngine;
 using Kentico.CMS.DataEngine;
-using Kentico.CMS.FormControls;
-using Kentico.CMS.Macros.js1;
 using Kentico.CMS.MetadataEngine;
 using Kentico.CMS.WorkflowEngine;
 

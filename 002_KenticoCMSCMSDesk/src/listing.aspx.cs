@@ -86,7 +86,7 @@ namespace Kentico.CMS.CMSDesk
       this.ImageButton1.Attributes.Add("onclick", "javascript:unfold('" + EncodeScriptString(this.mParentIDPath) + "');");
 
       tree = Functions.GetTreeProvider();
-      node = tree.SelectSingleNode(idpath);
+      node = tree.SelectSingleNode(idpath, TreePathTypeEnum.Single);
 
       // Get settings from class or default settings
       classpages = Microsoft.VisualBasic.Strings.Trim("" + MetadataProvider.GetSettingsValue(Convert.ToString(node.GetValue("ClassName")), "CMSListPage") + "");
@@ -106,7 +106,7 @@ namespace Kentico.CMS.CMSDesk
       }
 
       // Get treenode
-      TreeNode mNode = tree.SelectSingleNode(idpath);      
+      TreeNode mNode = tree.SelectSingleNode(idpath, TreePathTypeEnum.Single);      
       string aliaspath = Convert.ToString(mNode.GetValue("AliasPath"));
 
       if (Functions.UseMultilingualSupport() & ("" + culture + "" != "") & (idpath != "/"))
@@ -364,6 +364,16 @@ namespace Kentico.CMS.CMSDesk
             //
             InitializeComponent();
             base.OnInit(e);
+        }
+
+        private void InitializeComponent()
+        {
+            this.Load += new System.EventHandler(this.Page_Load);
+            this.btnSearch.Click += new System.EventHandler(this.btnSearch_Click);
+            this.ImageButton1.Click += new System.Web.UI.ImageClickEventHandler(this.ImageButton1_Click);
+            this.CMSDataGrid1.SelectedIndexChanged += new System.EventHandler(this.CMSDataGrid1_SelectedIndexChanged);
+            this.CMSDataGrid1.ItemCommand += new DataGridCommandEventHandler(this.CMSDataGrid1_ItemCommand);
+            this.CMSDataGrid1.ItemDataBound += new DataGridItemEventHandler(this.CMSDataGrid1_ItemDataBound);
         }
   }
 }

@@ -137,7 +137,7 @@ namespace Kentico.CMS.CMSDesk
       }
       else
       {
-        this.node = tree.SelectSingleNode(idpath);
+        this.node = tree.SelectSingleNode(idpath, TreePathTypeEnum.Single);
       }
 
       // check security access permissions
@@ -218,7 +218,7 @@ namespace Kentico.CMS.CMSDesk
     private void DisplayCheckedOutInfo(string idpath)
     {
       TreeProvider tree = Functions.GetTreeProvider();
-      TreeNode node = tree.SelectSingleNode(idpath);
+      TreeNode node = tree.SelectSingleNode(idpath, TreePathTypeEnum.Single);
       string userName = Convert.ToString(node.GetValue("CheckedOutByFullName")) + " (" + Convert.ToString(node.GetValue("CheckedOutByUserName")) + ")";
       DateTime when = Convert.ToDateTime(node.GetValue("CheckedOutWhen"));
       Kentico.CMS.DataEngine.DataClass versionObj = null;
@@ -279,7 +279,7 @@ namespace Kentico.CMS.CMSDesk
     private void DisplayCheckedInInfo(string idpath)
     {
       TreeProvider tree = Functions.GetTreeProvider();
-      TreeNode node = tree.SelectSingleNode(idpath);
+      TreeNode node = tree.SelectSingleNode(idpath, TreePathTypeEnum.Single);
       int versionHistoryID = Convert.ToInt32(node.GetValue("CheckedOutVersionHistoryID"));
       Kentico.CMS.DataEngine.DataClass versionObj = null;
 

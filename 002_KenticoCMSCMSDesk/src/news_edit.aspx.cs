@@ -7,6 +7,7 @@ namespace Kentico.CMS.CMSDesk {
 	using FreeTextBoxControls;
 	using Microsoft.VisualBasic;
 	using Kentico.CMS.TreeEngine;
+	using TreeNode = Kentico.CMS.TreeEngine.TreeNode;
 
 	/// <summary>
 	///		Summary description for News_Edit.
@@ -26,7 +27,7 @@ namespace Kentico.CMS.CMSDesk {
 		private void Page_Load(System.Object sender, System.EventArgs e) {
 			// Check permissions
 			if (!(
-				Functions.IsAuthorizedPerNode("" + Request.QueryString["idpath"], TreePathTypeEnum.ExactPath, "Read") || 
+				Functions.IsAuthorizedPerNode("" + Request.QueryString["idpath"], TreePathTypeEnum.ExactPath, NodePermissionsEnum.Read) || 
 				Functions.IsAuthorizedPerResource("CMS.Content", "Read")
 			)) {
 				Functions.RedirectToAccessDenied("" + Request.QueryString["idpath"], "Read");
@@ -85,7 +86,7 @@ namespace Kentico.CMS.CMSDesk {
 			} else {
 				// Check permissions
 				if (
-					!(Functions.IsAuthorizedPerNode(Convert.ToString(this.ViewState["IDPath"]), TreePathTypeEnum.ExactPath, "Modify") || 
+					!(Functions.IsAuthorizedPerNode(Convert.ToString(this.ViewState["IDPath"]), TreePathTypeEnum.ExactPath, NodePermissionsEnum.Modify) || 
 					Functions.IsAuthorizedPerResource("CMS.Content", "Modify"))
 				) {
 					Functions.RedirectToAccessDenied(Convert.ToString(this.ViewState["IDPath"]), "Modify");

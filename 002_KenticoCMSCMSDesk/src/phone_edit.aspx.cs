@@ -9,6 +9,7 @@ namespace Kentico.CMS.CMSDesk {
 	using System.IO;
 	using Microsoft.VisualBasic;
 	using Kentico.CMS.TreeEngine;
+	using TreeNode = Kentico.CMS.TreeEngine.TreeNode;
 	using System.Configuration;
 
 	/// <summary>
@@ -38,7 +39,7 @@ namespace Kentico.CMS.CMSDesk {
 
 			// Check permissions
 			if (!(
-				Functions.IsAuthorizedPerNode("" + Request.QueryString["idpath"], TreePathTypeEnum.ExactPath, "Read") || 
+				Functions.IsAuthorizedPerNode("" + Request.QueryString["idpath"], TreePathTypeEnum.ExactPath, NodePermissionsEnum.Read) || 
 				Functions.IsAuthorizedPerResource("CMS.Content", "Read")
 			)) {
 				Functions.RedirectToAccessDenied("" + Request.QueryString["idpath"], "Read");
@@ -115,7 +116,7 @@ namespace Kentico.CMS.CMSDesk {
 			} else {
 				// Check permissions
 				if (
-					!(Functions.IsAuthorizedPerNode(Convert.ToString(this.ViewState["IDPath"]), TreePathTypeEnum.ExactPath, "Modify") || 
+					!(Functions.IsAuthorizedPerNode(Convert.ToString(this.ViewState["IDPath"]), TreePathTypeEnum.ExactPath, NodePermissionsEnum.Modify) || 
 					Functions.IsAuthorizedPerResource("CMS.Content", "Modify"))
 				) {
 					Functions.RedirectToAccessDenied(Convert.ToString(this.ViewState["IDPath"]), "Modify");
@@ -209,7 +210,7 @@ namespace Kentico.CMS.CMSDesk {
 
 				tree.Connection.DataConnection.Close();
 
-				Functions.EnsureDiskPath(File);
+				Functions.EnsureDiskPath(File, Functions.GetFilesPath());
 				this.upload.PostedFile.SaveAs(File);
 
 				// Update photo

@@ -136,6 +136,11 @@ namespace Kentico.CMS.CMSControls
 			sb.Append("<table" + (ID != null ? " id=\"" + ClientID + "\"" : "") + (CssClass != "" ? " class=\"" + CssClass + "\"" : "") + ">");
 			for (int i = 0; i <= TableParams.GetUpperBound(0); i++)
 			{
+				// A row of the array left unset (no column) is no row of the table.
+				if (TableParams[i, 1] == null)
+				{
+					continue;
+				}
 				string rowClass = (i == 0) ? TableFirstRowCellCSSClass : TableCellCssClass;
 				string firstColumnClass = (i == 0) && (TableFirstRowCellCSSClass != "") ? TableFirstRowCellCSSClass : TableFirstColumnCellCssClass;
 				sb.Append("<tr><td" + (firstColumnClass != "" ? " class=\"" + firstColumnClass + "\"" : "") + ">" + TableParams[i, 0] + "</td>");

@@ -64,9 +64,13 @@ namespace SqlServerStandIn
 
         public virtual void Open()
         {
-            NativeConnection.ConnectionString = "Data Source=" + GetDatabaseFile(ConnectionString);
-            NativeConnection.Open();
-            new SqliteCommand("PRAGMA busy_timeout = 10000", mNativeConnection).ExecuteNonQuery();
+            // As the SQL Server provider: opening an open connection does nothing.
+            if (!IsOpen())
+            {
+                NativeConnection.ConnectionString = "Data Source=" + GetDatabaseFile(ConnectionString);
+                NativeConnection.Open();
+                new SqliteCommand("PRAGMA busy_timeout = 10000", mNativeConnection).ExecuteNonQuery();
+            }
         }
 
         public virtual void Close()
@@ -189,7 +193,11 @@ namespace SqlServerStandIn
                 {
                     string name = reader.GetName(i);
                     // SQL Server's int is SQLite's INTEGER (an IDENTITY column) and a 64-bit value.
-                    Type type = reader.GetDataTypeName(i).ToLower() == "integer" ? typeof(int) : reader.GetFieldType(i);
+                    // An expression has no declared type in SQLite and its field type would follow
+                    // the first row (none in an empty result): it is typed object, so that results
+                    // of one query merge whether or not they are empty.
+                    string declared = reader.GetDataTypeName(i).ToLower();
+                    Type type = declared == "integer" ? typeof(int) : (declared == "" ? typeof(object) : reader.GetFieldType(i));
                     while (table.Columns.Contains(name))
                     {
                         name += "1";

@@ -40,19 +40,24 @@ namespace Kentico.TestHost
         }
 
         /// <summary>
+        /// The licence key setting of the applications begun behind the check: no key (it fails the
+        /// validator's checksum), only the product code and the never-expiring date that the pages read.
+        /// </summary>
+        public const string NoKey = "CS00-0000000-00000000-000000";
+
+        /// <summary>
         /// Starts the application of the folder (e.g. "015_APIExamplesCS") as a user starts it.
         /// </summary>
         public static WebApplication Start(string folder)
         {
-            return Start(folder, null);
+            return Start(folder, false);
         }
 
         /// <summary>
-        /// Starts the application of the folder; with a product code (e.g. "CS"), begun behind the
-        /// licence check: the test's own act marks the check as passed (no key is made), and the
-        /// product code is the licence key setting that the engines read it from.
+        /// Starts the application of the folder; behind the licence check, the test's own act marks
+        /// the check as passed and the licence key setting is NoKey.
         /// </summary>
-        public static WebApplication Start(string folder, string productCode)
+        public static WebApplication Start(string folder, bool behindLicenceCheck)
         {
             string root = Path.Combine(RepositoryRoot, folder, "src");
             string host = Path.Combine(root, "bin", "Kentico.TestHost.dll");
@@ -75,14 +80,14 @@ namespace Kentico.TestHost
             XmlDocument config = new XmlDocument();
             config.Load(Path.Combine(root, "web.config"));
             SetAppSetting(config, "CMSConnectionString", "Data Source=" + database);
-            if (productCode != null)
+            if (behindLicenceCheck)
             {
-                SetAppSetting(config, "CMSLicenseKey", productCode);
+                SetAppSetting(config, "CMSLicenseKey", NoKey);
             }
             config.Save(Path.Combine(site, "web.config"));
 
             WebApplication app = (WebApplication)ApplicationHost.CreateApplicationHost(typeof(WebApplication), "/", site);
-            if (productCode != null)
+            if (behindLicenceCheck)
             {
                 app.PassLicenseCheck();
             }
@@ -132,11 +137,30 @@ namespace Kentico.TestHost
             return worker.Status + "\n" + worker.Headers + "\n" + output;
         }
 
+        /// <summary>
+        /// Returns the fields that the form of the page posts back: its hidden inputs (view state,
+        /// event validation ...), then the given fields.
+        /// </summary>
+        public static NameValueCollection PostBack(string page, params string[] fields)
+        {
+            NameValueCollection form = new NameValueCollection();
+            foreach (System.Text.RegularExpressions.Match m in System.Text.RegularExpressions.Regex.Matches(page, "<input type=\"hidden\" name=\"([^\"]*)\" id=\"[^\"]*\" value=\"([^\"]*)\""))
+            {
+                form[m.Groups[1].Value] = HttpUtility.HtmlDecode(m.Groups[2].Value);
+            }
+            for (int i = 0; i + 1 < fields.Length; i += 2)
+            {
+                form[fields[i]] = fields[i + 1];
+            }
+            return form;
+        }
+
         class Worker : SimpleWorkerRequest
         {
             readonly byte[] body;
             readonly WebApplication app;
             readonly TextWriter output;
+            readonly string page;
             public int Status = 200;
             public StringBuilder Headers = new StringBuilder();
             public System.Threading.ManualResetEvent Done = new System.Threading.ManualResetEvent(false);
@@ -146,6 +170,7 @@ namespace Kentico.TestHost
             {
                 this.app = app;
                 this.output = output;
+                page = "/" + pathAndQuery.Split('?')[0];
                 if (form != null)
                 {
                     StringBuilder data = new StringBuilder();
@@ -165,6 +190,9 @@ namespace Kentico.TestHost
                 get { return "http://" + GetServerName() + ":" + GetLocalPort(); }
             }
 
+            public override string GetUriPath() { return page; }
+            public override string GetFilePath() { return page; }
+            public override string GetPathInfo() { return ""; }
             public override string GetServerName() { return "localhost"; }
             public override int GetLocalPort() { return 8080; }
             public override string GetHttpVerbName() { return body == null ? "GET" : "POST"; }

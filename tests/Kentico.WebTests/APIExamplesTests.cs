@@ -11,7 +11,7 @@ namespace Kentico.WebTests
     {
         public class Site
         {
-            public readonly WebApplication App = WebApplication.Start("015_APIExamplesCS", "CS");
+            public readonly WebApplication App = WebApplication.Start("015_APIExamplesCS", true);
         }
 
         readonly WebApplication app;

@@ -9,7 +9,7 @@ Namespace APIExamples
         Implements IClassFixture(Of APIExamplesTests.Site)
 
         Public Class Site
-            Public ReadOnly App As WebApplication = WebApplication.Start("024_APIExamplesVB", "CS")
+            Public ReadOnly App As WebApplication = WebApplication.Start("024_APIExamplesVB", True)
         End Class
 
         Private ReadOnly app As WebApplication

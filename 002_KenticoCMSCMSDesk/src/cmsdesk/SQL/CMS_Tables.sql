@@ -195,7 +195,8 @@ CREATE TABLE [CMS_MenuItem] (
     [MenuItemPageKeyWords] nvarchar(450) NULL,
     [MenuItemPageDescription] nvarchar(450) NULL,
     [MenuItemPageContent] ntext NULL,
-    [MenuItemShowInSiteMap] bit NULL
+    [MenuItemShowInSiteMap] bit NULL,
+    [MenuItemHideInNavigation] bit NOT NULL DEFAULT 0
 );
 
 CREATE TABLE [CMS_Product] (

@@ -84,12 +84,13 @@ INSERT INTO [CMS_Resource] ([ResourceID], [ResourceName], [ResourceDisplayName],
 INSERT INTO [CMS_Resource] ([ResourceID], [ResourceName], [ResourceDisplayName], [ResourceURL], [ShowInToolsMenu]) VALUES (3, N'CMS.MetaDesigner', N'Meta designer', NULL, 0);
 INSERT INTO [CMS_Resource] ([ResourceID], [ResourceName], [ResourceDisplayName], [ResourceURL], [ShowInToolsMenu]) VALUES (4, N'CMS.Files', N'File manager', NULL, 0);
 INSERT INTO [CMS_Resource] ([ResourceID], [ResourceName], [ResourceDisplayName], [ResourceURL], [ShowInToolsMenu]) VALUES (5, N'CMS.Tools', N'Tools', NULL, 0);
-INSERT INTO [CMS_Resource] ([ResourceID], [ResourceName], [ResourceDisplayName], [ResourceURL], [ShowInToolsMenu]) VALUES (6, N'CMS.FileImport', N'File import', NULL, 0);
-INSERT INTO [CMS_Resource] ([ResourceID], [ResourceName], [ResourceDisplayName], [ResourceURL], [ShowInToolsMenu]) VALUES (7, N'CMS.Newsletter', N'Newsletters', NULL, 0);
-INSERT INTO [CMS_Resource] ([ResourceID], [ResourceName], [ResourceDisplayName], [ResourceURL], [ShowInToolsMenu]) VALUES (8, N'CMS.ContentStaging', N'Content staging', NULL, 0);
-INSERT INTO [CMS_Resource] ([ResourceID], [ResourceName], [ResourceDisplayName], [ResourceURL], [ShowInToolsMenu]) VALUES (9, N'CMS.ShoppingCart', N'Shopping cart', NULL, 0);
-INSERT INTO [CMS_Resource] ([ResourceID], [ResourceName], [ResourceDisplayName], [ResourceURL], [ShowInToolsMenu]) VALUES (10, N'E-Commerce', N'E-commerce', NULL, 0);
-INSERT INTO [CMS_Resource] ([ResourceID], [ResourceName], [ResourceDisplayName], [ResourceURL], [ShowInToolsMenu]) VALUES (11, N'BizForms.BizForms', N'Forms', NULL, 0);
+INSERT INTO [CMS_Resource] ([ResourceID], [ResourceName], [ResourceDisplayName], [ResourceURL], [ShowInToolsMenu]) VALUES (6, N'CMS.FileImport', N'File import', N'~/cmsdesk/tools/FileImport/importedfileslist.aspx', 1);
+INSERT INTO [CMS_Resource] ([ResourceID], [ResourceName], [ResourceDisplayName], [ResourceURL], [ShowInToolsMenu]) VALUES (7, N'CMS.Newsletter', N'Newsletters', N'~/cmsdesk/tools/Newsletters/SubscriberList.aspx', 1);
+INSERT INTO [CMS_Resource] ([ResourceID], [ResourceName], [ResourceDisplayName], [ResourceURL], [ShowInToolsMenu]) VALUES (8, N'CMS.ContentStaging', N'Content staging', N'~/cmsdesk/tools/Staging/StagingFrameset.aspx', 1);
+INSERT INTO [CMS_Resource] ([ResourceID], [ResourceName], [ResourceDisplayName], [ResourceURL], [ShowInToolsMenu]) VALUES (9, N'CMS.ShoppingCart', N'Shopping cart', N'~/cmsdesk/tools/Ecommerce/ShoppingCart.aspx', 1);
+INSERT INTO [CMS_Resource] ([ResourceID], [ResourceName], [ResourceDisplayName], [ResourceURL], [ShowInToolsMenu]) VALUES (10, N'E-Commerce', N'E-commerce', N'~/cmsdesk/tools/Ecommerce/Frameset.aspx', 1);
+INSERT INTO [CMS_Resource] ([ResourceID], [ResourceName], [ResourceDisplayName], [ResourceURL], [ShowInToolsMenu]) VALUES (11, N'BizForms.BizForms', N'Forms', N'~/cmsdesk/tools/BizForms/BizFormList.aspx', 1);
+INSERT INTO [CMS_Resource] ([ResourceID], [ResourceName], [ResourceDisplayName], [ResourceURL], [ShowInToolsMenu]) VALUES (12, N'CMS.Forums', N'Forums', N'~/cmsdesk/tools/Forums/ForumFrameset.aspx', 1);
 SET IDENTITY_INSERT [CMS_Resource] OFF;
 
 SET IDENTITY_INSERT [CMS_Permission] ON;
@@ -221,6 +222,10 @@ INSERT INTO [CMS_Permission] ([PermissionID], [PermissionName], [PermissionDispl
 INSERT INTO [CMS_Permission] ([PermissionID], [PermissionName], [PermissionDisplayName], [ClassID], [ResourceID]) VALUES (126, N'Delete', N'Delete', 12, NULL);
 INSERT INTO [CMS_Permission] ([PermissionID], [PermissionName], [PermissionDisplayName], [ClassID], [ResourceID]) VALUES (127, N'Destroy', N'Destroy', 12, NULL);
 INSERT INTO [CMS_Permission] ([PermissionID], [PermissionName], [PermissionDisplayName], [ClassID], [ResourceID]) VALUES (128, N'ModifyPermissions', N'ModifyPermissions', 12, NULL);
+INSERT INTO [CMS_Permission] ([PermissionID], [PermissionName], [PermissionDisplayName], [ClassID], [ResourceID]) VALUES (129, N'Read', N'Read', NULL, 12);
+INSERT INTO [CMS_Permission] ([PermissionID], [PermissionName], [PermissionDisplayName], [ClassID], [ResourceID]) VALUES (130, N'Create', N'Create', NULL, 12);
+INSERT INTO [CMS_Permission] ([PermissionID], [PermissionName], [PermissionDisplayName], [ClassID], [ResourceID]) VALUES (131, N'Modify', N'Modify', NULL, 12);
+INSERT INTO [CMS_Permission] ([PermissionID], [PermissionName], [PermissionDisplayName], [ClassID], [ResourceID]) VALUES (132, N'Delete', N'Delete', NULL, 12);
 SET IDENTITY_INSERT [CMS_Permission] OFF;
 
 INSERT INTO [CMS_RolePermission] ([RoleID], [PermissionID]) VALUES (1, 1);
@@ -351,6 +356,10 @@ INSERT INTO [CMS_RolePermission] ([RoleID], [PermissionID]) VALUES (1, 125);
 INSERT INTO [CMS_RolePermission] ([RoleID], [PermissionID]) VALUES (1, 126);
 INSERT INTO [CMS_RolePermission] ([RoleID], [PermissionID]) VALUES (1, 127);
 INSERT INTO [CMS_RolePermission] ([RoleID], [PermissionID]) VALUES (1, 128);
+INSERT INTO [CMS_RolePermission] ([RoleID], [PermissionID]) VALUES (1, 129);
+INSERT INTO [CMS_RolePermission] ([RoleID], [PermissionID]) VALUES (1, 130);
+INSERT INTO [CMS_RolePermission] ([RoleID], [PermissionID]) VALUES (1, 131);
+INSERT INTO [CMS_RolePermission] ([RoleID], [PermissionID]) VALUES (1, 132);
 
 INSERT INTO [CMS_RolePermission] ([RoleID], [PermissionID]) VALUES (2, 1);
 INSERT INTO [CMS_RolePermission] ([RoleID], [PermissionID]) VALUES (2, 2);

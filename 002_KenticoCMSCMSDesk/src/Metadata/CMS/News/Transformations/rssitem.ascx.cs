@@ -40,5 +40,10 @@ namespace Kentico.CMS.CMSDesk.Metadata.CMS.News.Transformations
             InitializeComponent();
             base.OnInit(e);
         }
+
+        private void InitializeComponent()
+        {
+            this.Load += new EventHandler(this.Page_Load);
+        }
     }
 }

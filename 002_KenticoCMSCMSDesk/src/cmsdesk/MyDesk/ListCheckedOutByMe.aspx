@@ -1,0 +1,21 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="Kentico.CMS.CMSDesk.ListCheckedOutByMe" %>
+<%@ Register TagPrefix="cms" Namespace="Kentico.CMS.CMSControls" Assembly="Kentico.CMS.CMSControls" %>
+<!DOCTYPE HTML PUBLIC "-//W3C//DTD HTML 4.01 Transitional//EN">
+<html>
+<head>
+  <title>ListCheckedOutByMe</title>
+</head>
+<body>
+  <form id="form1" method="post" runat="server">
+    <asp:Label ID="lblHeader" runat="server" />
+    <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" AutoGenerateColumns="false" QueryName="cms.root.selectcheckedoutbyme">
+      <Columns>
+        <asp:BoundColumn DataField="NodeName" />
+        <asp:BoundColumn DataField="ClassDisplayName" />
+        <asp:BoundColumn DataField="CheckedOutWhen" />
+        <asp:BoundColumn DataField="StepDisplayName" />
+      </Columns>
+    </cms:QueryDataGrid>
+  </form>
+</body>
+</html>

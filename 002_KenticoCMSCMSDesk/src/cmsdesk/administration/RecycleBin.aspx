@@ -1,0 +1,24 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="Kentico.CMS.CMSDesk.RecycleBin" %>
+<%@ Register TagPrefix="cms" Namespace="Kentico.CMS.CMSControls" Assembly="Kentico.CMS.CMSControls" %>
+<!DOCTYPE HTML PUBLIC "-//W3C//DTD HTML 4.01 Transitional//EN">
+<html>
+<head>
+  <title>RecycleBin</title>
+</head>
+<body>
+  <form id="form1" method="post" runat="server">
+    <asp:Label ID="lblHeader" runat="server" />
+    <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" AutoGenerateColumns="false" QueryName="cms.root.selectrecyclebin">
+      <Columns>
+        <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("VersionHistoryID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /></ItemTemplate></asp:TemplateColumn>
+        <asp:BoundColumn DataField="NodeNamePath" />
+        <asp:BoundColumn DataField="ModifiedByUserID" />
+        <asp:BoundColumn DataField="ModifiedWhen" />
+      </Columns>
+    </cms:QueryDataGrid>
+    <asp:Label ID="lblError" runat="server" />
+    <asp:Button ID="btnEmptyRecBin" runat="server" />
+    <asp:Literal ID="ltlConfirmScript" runat="server" />
+  </form>
+</body>
+</html>

@@ -1,0 +1,15 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="Kentico.CMS.CMSDesk.AdministrationTree" %>
+<%@ Register TagPrefix="cms" Namespace="Kentico.CMS.CMSControls" Assembly="Kentico.CMS.CMSControls" %>
+<!DOCTYPE HTML PUBLIC "-//W3C//DTD HTML 4.01 Transitional//EN">
+<html>
+<head>
+  <title>AdministrationTree</title>
+</head>
+<body>
+  <form id="form1" method="post" runat="server">
+    <asp:Literal ID="ltlRootNode" runat="server" />
+    <cms:Tree ID="Tree1" runat="server" RenderPage="AdministrationTreeData.aspx" RenderFrame="treedata" />
+    <asp:Literal ID="ltlLoadingText" runat="server" />
+  </form>
+</body>
+</html>

@@ -1,0 +1,15 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="Kentico.CMS.CMSDesk.ContentTree" %>
+<%@ Register TagPrefix="cms" Namespace="Kentico.CMS.CMSControls" Assembly="Kentico.CMS.CMSControls" %>
+<!DOCTYPE HTML PUBLIC "-//W3C//DTD HTML 4.01 Transitional//EN">
+<html>
+<head>
+  <title>ContentTree</title>
+</head>
+<body>
+  <form id="form1" method="post" runat="server">
+    <cms:Tree ID="Tree1" runat="server" RenderPage="TreeData.aspx" RenderFrame="treedata" />
+    <asp:Literal ID="ltlRootNode" runat="server" />
+    <asp:Literal ID="ltlInitialScript" runat="server" />
+  </form>
+</body>
+</html>

@@ -1,0 +1,19 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="Kentico.CMS.CMSDesk.EditNonCoupled" %>
+<!DOCTYPE HTML PUBLIC "-//W3C//DTD HTML 4.01 Transitional//EN">
+<html>
+<head>
+  <title>EditNonCoupled</title>
+</head>
+<body>
+  <form id="form1" method="post" runat="server">
+    <asp:Label ID="lblHeader" runat="server" />
+    <asp:Label ID="lblInfo" runat="server" />
+    <asp:Label ID="lblError" runat="server" />
+    <asp:Button ID="btnOK" runat="server" />
+    <asp:Button ID="btnCancel" runat="server" />
+    <asp:Literal ID="ltlScript" runat="server" />
+    <asp:Label ID="lblNodeName" runat="server" />
+    <asp:TextBox ID="txtNodeName" runat="server" />
+  </form>
+</body>
+</html>

@@ -1,0 +1,24 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="Kentico.CMS.CMSDesk.Relationships" %>
+<%@ Register TagPrefix="cms" Namespace="Kentico.CMS.CMSControls" Assembly="Kentico.CMS.CMSControls" %>
+<!DOCTYPE HTML PUBLIC "-//W3C//DTD HTML 4.01 Transitional//EN">
+<html>
+<head>
+  <title>Relationships</title>
+</head>
+<body>
+  <form id="form1" method="post" runat="server">
+    <asp:Button ID="btnAddRelationship" runat="server" />
+    <asp:Label ID="lblHeader" runat="server" />
+    <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" AutoGenerateColumns="false" OnDeleteCommand="DeleteItem" QueryName="cms.relationship.selectlist">
+      <Columns>
+        <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("RelationshipID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /></ItemTemplate></asp:TemplateColumn>
+        <asp:BoundColumn DataField="LeftNodeID" />
+        <asp:BoundColumn DataField="RelationshipDisplayName" />
+        <asp:BoundColumn DataField="RightNodeID" />
+      </Columns>
+    </cms:QueryDataGrid>
+    <asp:Literal ID="ltlConfirmScript" runat="server" />
+    <asp:Literal ID="ltlScript" runat="server" />
+  </form>
+</body>
+</html>

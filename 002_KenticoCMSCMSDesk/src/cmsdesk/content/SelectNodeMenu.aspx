@@ -1,0 +1,16 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="Kentico.CMS.CMSDesk.SelectNodeMenu" %>
+<!DOCTYPE HTML PUBLIC "-//W3C//DTD HTML 4.01 Transitional//EN">
+<html>
+<head>
+  <title>SelectNodeMenu</title>
+</head>
+<body>
+  <form id="form1" method="post" runat="server">
+    <asp:Label ID="lblHeader" runat="server" />
+    <asp:Literal ID="ltlScript" runat="server" />
+    <asp:Literal ID="ltlScript2" runat="server" />
+    <asp:Label ID="lblCulture" runat="server" />
+    <asp:DropDownList ID="lstCultures" runat="server" />
+  </form>
+</body>
+</html>

@@ -1,0 +1,17 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="Kentico.CMS.CMSDesk.Delete" %>
+<!DOCTYPE HTML PUBLIC "-//W3C//DTD HTML 4.01 Transitional//EN">
+<html>
+<head>
+  <title>Delete</title>
+</head>
+<body>
+  <form id="form1" method="post" runat="server">
+    <asp:Label ID="lblHeader" runat="server" />
+    <asp:Label ID="lblInfo" runat="server" />
+    <asp:Button ID="btnYes" runat="server" />
+    <asp:CheckBox ID="chkDestroy" runat="server" />
+    <asp:Button ID="btnNo" runat="server" />
+    <asp:Literal ID="ltlScript" runat="server" />
+  </form>
+</body>
+</html>

@@ -1,0 +1,19 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="Kentico.CMS.CMSDesk.Edit" %>
+<%@ Register TagPrefix="form" Namespace="Kentico.CMS.Form" Assembly="Kentico.CMS.Form" %>
+<!DOCTYPE HTML PUBLIC "-//W3C//DTD HTML 4.01 Transitional//EN">
+<html>
+<head>
+  <title>Edit</title>
+</head>
+<body>
+  <form id="form1" method="post" runat="server">
+    <asp:Literal ID="ltlSetModeScript" runat="server" />
+    <asp:TextBox ID="txtNativeIDPath" runat="server" />
+    <asp:TextBox ID="txtMode" runat="server" />
+    <asp:Label ID="lblHeader" runat="server" />
+    <asp:Label ID="lblInfo" runat="server" />
+    <form:CMSForm ID="CMSForm1" runat="server" />
+    <asp:Literal ID="ltlScript" runat="server" />
+  </form>
+</body>
+</html>

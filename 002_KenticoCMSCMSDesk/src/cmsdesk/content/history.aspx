@@ -1,0 +1,30 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="Kentico.CMS.CMSDesk.History" %>
+<%@ Register TagPrefix="cms" Namespace="Kentico.CMS.CMSControls" Assembly="Kentico.CMS.CMSControls" %>
+<!DOCTYPE HTML PUBLIC "-//W3C//DTD HTML 4.01 Transitional//EN">
+<html>
+<head>
+  <title>History</title>
+</head>
+<body>
+  <form id="form1" method="post" runat="server">
+    <asp:Label ID="lblError" runat="server" />
+    <asp:Literal ID="ltlConfirmScript" runat="server" />
+    <asp:Button ID="btnDestroyHistory" runat="server" />
+    <asp:Label ID="lblHeader" runat="server" />
+    <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" AutoGenerateColumns="false" QueryName="cms.versionhistory.selectlist">
+      <Columns>
+        <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("VersionHistoryID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /></ItemTemplate></asp:TemplateColumn>
+        <asp:BoundColumn DataField="ModifiedWhen" />
+        <asp:BoundColumn DataField="ModifiedByUserID" />
+        <asp:BoundColumn DataField="VersionNumber" />
+        <asp:BoundColumn DataField="VersionComment" />
+        <asp:BoundColumn DataField="PublishFrom" />
+        <asp:BoundColumn DataField="PublishTo" />
+        <asp:BoundColumn DataField="WasPublishedFrom" />
+        <asp:BoundColumn DataField="WasPublishedTo" />
+      </Columns>
+    </cms:QueryDataGrid>
+    <asp:Label ID="lblInfo" runat="server" />
+  </form>
+</body>
+</html>

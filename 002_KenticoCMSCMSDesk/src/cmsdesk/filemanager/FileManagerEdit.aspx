@@ -1,0 +1,31 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="Kentico.CMS.CMSDesk.FileManagerEdit" %>
+<!DOCTYPE HTML PUBLIC "-//W3C//DTD HTML 4.01 Transitional//EN">
+<html>
+<head>
+  <title>FileManagerEdit</title>
+</head>
+<body>
+  <form id="form1" method="post" runat="server">
+    <asp:Label ID="lblHeader" runat="server" />
+    <asp:Label ID="lblInfo" runat="server" />
+    <asp:Label ID="lblError" runat="server" />
+    <asp:Panel ID="pnlFile" runat="server">
+      <asp:Button ID="btnFileOK" runat="server" />
+      <asp:RadioButton ID="radFileRename" runat="server" />
+      <asp:RadioButton ID="radFileUpdate" runat="server" />
+      <asp:Label ID="lblFileUpdate" runat="server" />
+      <asp:TextBox ID="txtFileName" runat="server" />
+      <asp:Button ID="btnFileCancel" runat="server" />
+      <asp:Label ID="lblFileName" runat="server" />
+    </asp:Panel>
+    <asp:Panel ID="pnlFolder" runat="server">
+      <asp:Button ID="btnFolderOK" runat="server" />
+      <asp:Button ID="btnFolderCancel" runat="server" />
+      <asp:Label ID="lblFolderName" runat="server" />
+      <asp:TextBox ID="txtFolderName" runat="server" />
+    </asp:Panel>
+    <input type="file" id="upload" runat="server" />
+    <asp:Literal ID="ltlScript" runat="server" />
+  </form>
+</body>
+</html>

@@ -1,0 +1,24 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="Kentico.CMS.CMSDesk.FileManagerNew" %>
+<!DOCTYPE HTML PUBLIC "-//W3C//DTD HTML 4.01 Transitional//EN">
+<html>
+<head>
+  <title>FileManagerNew</title>
+</head>
+<body>
+  <form id="form1" method="post" runat="server">
+    <input type="file" id="upload" runat="server" />
+    <asp:Label ID="lblHeader" runat="server" />
+    <asp:Button ID="btnOK" runat="server" />
+    <asp:Button ID="btnCancel" runat="server" />
+    <asp:Label ID="lblInfo" runat="server" />
+    <asp:Label ID="lblFileName" runat="server" />
+    <asp:Literal ID="ltlScript" runat="server" />
+    <asp:Label ID="lblFolderName" runat="server" />
+    <asp:TextBox ID="txtFolderName" runat="server" />
+    <asp:RadioButton ID="radFile" runat="server" />
+    <asp:RadioButton ID="radFolder" runat="server" />
+    <asp:Label ID="lblError" runat="server" />
+    <asp:Panel ID="pnlForm" runat="server"></asp:Panel>
+  </form>
+</body>
+</html>

@@ -1,0 +1,12 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="Kentico.CMS.CMSDesk.FileManagerPreviewFolder" %>
+<!DOCTYPE HTML PUBLIC "-//W3C//DTD HTML 4.01 Transitional//EN">
+<html>
+<head>
+  <title>FileManagerPreviewFolder</title>
+</head>
+<body>
+  <form id="form1" method="post" runat="server">
+    <asp:Literal ID="ltlPreview" runat="server" />
+  </form>
+</body>
+</html>

@@ -1,0 +1,23 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="Kentico.CMS.CMSDesk.ApplicationList" %>
+<%@ Register TagPrefix="cms" Namespace="Kentico.CMS.CMSControls" Assembly="Kentico.CMS.CMSControls" %>
+<!DOCTYPE HTML PUBLIC "-//W3C//DTD HTML 4.01 Transitional//EN">
+<html>
+<head>
+  <title>ApplicationList</title>
+</head>
+<body>
+  <form id="form1" method="post" runat="server">
+    <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" AutoGenerateColumns="false" OnDeleteCommand="DeleteItem">
+      <Columns>
+        <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("ApplicationID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /></ItemTemplate></asp:TemplateColumn>
+        <asp:BoundColumn DataField="ApplicationDisplayName" />
+        <asp:BoundColumn DataField="ApplicationName" />
+      </Columns>
+    </cms:QueryDataGrid>
+    <asp:Literal ID="ltlConfirmScript" runat="server" />
+    <asp:Label ID="lblHeader" runat="server" />
+    <asp:Literal ID="ltlScript" runat="server" />
+    <asp:Label ID="lblError" runat="server" />
+  </form>
+</body>
+</html>

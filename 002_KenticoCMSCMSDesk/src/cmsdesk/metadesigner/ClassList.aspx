@@ -1,0 +1,23 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="Kentico.CMS.CMSDesk.ClassList" %>
+<%@ Register TagPrefix="cms" Namespace="Kentico.CMS.CMSControls" Assembly="Kentico.CMS.CMSControls" %>
+<!DOCTYPE HTML PUBLIC "-//W3C//DTD HTML 4.01 Transitional//EN">
+<html>
+<head>
+  <title>ClassList</title>
+</head>
+<body>
+  <form id="form1" method="post" runat="server">
+    <asp:Label ID="lblError" runat="server" />
+    <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" AutoGenerateColumns="false" OnDeleteCommand="DeleteItem">
+      <Columns>
+        <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("ClassID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /></ItemTemplate></asp:TemplateColumn>
+        <asp:BoundColumn DataField="ClassDisplayName" />
+        <asp:BoundColumn DataField="ClassName" />
+      </Columns>
+    </cms:QueryDataGrid>
+    <asp:Literal ID="ltlConfirmScript" runat="server" />
+    <asp:Label ID="lblHeader" runat="server" />
+    <asp:Literal ID="ltlScript" runat="server" />
+  </form>
+</body>
+</html>

@@ -1,0 +1,21 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="Kentico.CMS.CMSDesk.PageTemplateList" %>
+<%@ Register TagPrefix="cms" Namespace="Kentico.CMS.CMSControls" Assembly="Kentico.CMS.CMSControls" %>
+<!DOCTYPE HTML PUBLIC "-//W3C//DTD HTML 4.01 Transitional//EN">
+<html>
+<head>
+  <title>PageTemplateList</title>
+</head>
+<body>
+  <form id="form1" method="post" runat="server">
+    <cms:BasicDataGrid ID="BasicDataGrid1" runat="server" AutoGenerateColumns="false" OnDeleteCommand="DeleteItem">
+      <Columns>
+        <asp:TemplateColumn />
+        <asp:BoundColumn DataField="Name" />
+        <asp:BoundColumn DataField="FileName" />
+      </Columns>
+    </cms:BasicDataGrid>
+    <asp:Literal ID="ltlConfirmScript" runat="server" />
+    <asp:Label ID="lblHeader" runat="server" />
+  </form>
+</body>
+</html>

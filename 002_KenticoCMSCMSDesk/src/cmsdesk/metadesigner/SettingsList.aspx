@@ -1,0 +1,22 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="Kentico.CMS.CMSDesk.SettingsList" %>
+<%@ Register TagPrefix="cms" Namespace="Kentico.CMS.CMSControls" Assembly="Kentico.CMS.CMSControls" %>
+<!DOCTYPE HTML PUBLIC "-//W3C//DTD HTML 4.01 Transitional//EN">
+<html>
+<head>
+  <title>SettingsList</title>
+</head>
+<body>
+  <form id="form1" method="post" runat="server">
+    <asp:Label ID="lblHeader" runat="server" />
+    <cms:BasicDataGrid ID="Grid1" runat="server" AutoGenerateColumns="false" OnDeleteCommand="DeleteItem">
+      <Columns>
+        <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("key") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /></ItemTemplate></asp:TemplateColumn>
+        <asp:BoundColumn DataField="key" />
+        <asp:BoundColumn DataField="value" />
+      </Columns>
+    </cms:BasicDataGrid>
+    <asp:Literal ID="ltlConfirmScript" runat="server" />
+    <asp:Literal ID="ltlScript" runat="server" />
+  </form>
+</body>
+</html>

@@ -1,0 +1,22 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="Kentico.CMS.CMSDesk.ViewBizFormData" %>
+<%@ Register TagPrefix="cms" Namespace="Kentico.CMS.CMSControls" Assembly="Kentico.CMS.CMSControls" %>
+<!DOCTYPE HTML PUBLIC "-//W3C//DTD HTML 4.01 Transitional//EN">
+<html>
+<head>
+  <title>ViewBizFormData</title>
+</head>
+<body>
+  <form id="form1" method="post" runat="server">
+    <cms:BasicDataGrid ID="BasicDataGrid1" runat="server" AutoGenerateColumns="false">
+      <Columns>
+        <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /></ItemTemplate></asp:TemplateColumn>
+        <asp:TemplateColumn />
+      </Columns>
+    </cms:BasicDataGrid>
+    <asp:Literal ID="ltlConfirmScript" runat="server" />
+    <asp:Label ID="lblHeader" runat="server" />
+    <asp:HyperLink ID="lnkSelectFields" runat="server" />
+    <asp:HyperLink ID="lnkExportXLS" runat="server" />
+  </form>
+</body>
+</html>

@@ -1,0 +1,16 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="Kentico.CMS.CMSDesk.Settings" %>
+<!DOCTYPE HTML PUBLIC "-//W3C//DTD HTML 4.01 Transitional//EN">
+<html>
+<head>
+  <title>Settings</title>
+</head>
+<body>
+  <form id="form1" method="post" runat="server">
+    <asp:Button ID="btnOK" runat="server" />
+    <asp:Label ID="lblError" runat="server" />
+    <asp:Label ID="lblHeader" runat="server" />
+    <asp:Label ID="lblInfo" runat="server" />
+    <asp:Panel ID="pnlTree" runat="server"></asp:Panel>
+  </form>
+</body>
+</html>

@@ -1,0 +1,1 @@
+OrderList.aspx

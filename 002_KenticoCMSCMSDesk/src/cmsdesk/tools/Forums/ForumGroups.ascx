@@ -1,0 +1,19 @@
+<%@ Control Language="C#" AutoEventWireup="false" Inherits="Kentico.CMS.CMSDesk.ForumGroups" %>
+<%@ Register TagPrefix="cms" Namespace="Kentico.CMS.CMSControls" Assembly="Kentico.CMS.CMSControls" %>
+<asp:Label ID="lblInfo" runat="server" />
+<asp:Label ID="lblError" runat="server" />
+<cms:QueryRepeater ID="CMSForumsForumGroupList" runat="server">
+      <ItemTemplate>
+        <div>
+          <b><%# Eval("GroupDisplayName") %></b>
+          <asp:ImageButton ID="btnForumGroupDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("GroupID") %>' OnClick="DeleteForumGroup" ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" />
+          <asp:LinkButton ID="btnAddForum" runat="server" CommandArgument='<%# Eval("GroupID") %>' OnCommand="AddForum" />
+          <cms:QueryRepeater ID="CMSForumsForumList" runat="server" QueryName="CMSForums.Forum.SelectList" WhereCondition='<%# "ForumGroupID = " + Eval("GroupID") %>' OnItemDataBound="CMSForumsForumList_ItemDataBound" OnPreRender="HideEmptyQueryRepeater">
+            <ItemTemplate>
+              <div><%# Eval("ForumDisplayName") %> <asp:ImageButton ID="btnForumDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("ForumID") %>' OnClick="DeleteForum" ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /></div>
+            </ItemTemplate>
+          </cms:QueryRepeater>
+        </div>
+      </ItemTemplate>
+    </cms:QueryRepeater>
+<asp:Literal ID="ltlConfirmScript" runat="server" />
