@@ -14,7 +14,7 @@ namespace ControlsExamplesVB
 	/// <summary>
 	/// Summary description for BasicDataGrid.
 	/// </summary>
-	public class BasicDataGrid : System.Web.UI.Page
+	public partial class BasicDataGrid : System.Web.UI.Page
 	{
 		protected Kentico.CMS.CMSControls.BasicDataGrid BasicDataGrid1;
 

@@ -14,8 +14,9 @@ namespace ControlsExamplesVB
 	/// <summary>
 	/// Summary description for BasicDataList.
 	/// </summary>
-	public class BasicDataList : System.Web.UI.Page
+	public partial class BasicDataList : System.Web.UI.Page
 	{
+		protected string files;
 		protected Kentico.CMS.CMSControls.BasicDataList BasicDataList1;
 	
 		private void Page_Load(object sender, EventArgs e)
@@ -24,11 +25,12 @@ namespace ControlsExamplesVB
             // Fill opens the closed connection and closes it again afterwards, so no explicit Open
             // or Close is needed.
             MyConnection.ConnectionString = ConfigurationSettings.AppSettings["CMSConnectionString"];
-			// Sorting happens in SQL, so the list shows products in ProductName order.
-			SqlDataAdapter MyDataAdapter = new SqlDataAdapter("SELECT * FROM Content_Product ORDER BY ProductName", MyConnection);
+			// Sorting happens in SQL, so the list shows phones in PhoneName order.
+			SqlDataAdapter MyDataAdapter = new SqlDataAdapter("SELECT * FROM MobileStore_Phone ORDER BY PhoneName", MyConnection);
 			DataSet MyDataSet =new DataSet();
 			MyDataAdapter.Fill(MyDataSet);
 			BasicDataList1.DataSource =MyDataSet;
+			files = ConfigurationSettings.AppSettings["CMSFilesFolder"];
 		}
 
 		#region Web Form Designer generated code

@@ -14,7 +14,7 @@ namespace ControlsExamplesVB
 	/// <summary>
 	/// Summary description for BasicRepeater.
 	/// </summary>
-	public class BasicRepeater : System.Web.UI.Page
+	public partial class BasicRepeater : System.Web.UI.Page
 	{
 		protected Kentico.CMS.CMSControls.BasicRepeater BasicRepeater1;
 

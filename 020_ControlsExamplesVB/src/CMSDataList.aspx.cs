@@ -12,7 +12,7 @@ namespace ControlsExamplesVB
 	/// <summary>
 	/// Summary description for CMSDataList.
 	/// </summary>
-	public class CMSDataList : System.Web.UI.Page
+	public partial class CMSDataList : System.Web.UI.Page
 	{
 		/// <summary>
 		/// The field is protected so the page markup, which inherits this class, can read it.

@@ -11,7 +11,7 @@ namespace ControlsExamplesVB
 	/// <summary>
 	/// Summary description for Menu.
 	/// </summary>
-	public class CMSMenu : System.Web.UI.Page
+	public partial class CMSMenu : System.Web.UI.Page
 	{
 		protected Kentico.CMS.CMSControls.CMSMenu CMSMenu1;
 		protected DropDownList DropDownList1;
@@ -21,6 +21,7 @@ namespace ControlsExamplesVB
 		{
 			// The value is an alias path, not a URL. It is set on every request, including
 			// postbacks.
+			CMSMenu1.MenuControl.Layout = Kentico.CMS.skmMenuControl.MenuLayout.Vertical;
 			CMSMenu1.HighlightedNodePath = "/products";
 		}
 

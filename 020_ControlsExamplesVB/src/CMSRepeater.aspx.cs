@@ -12,7 +12,7 @@ namespace ControlsExamplesVB
 	/// <summary>
 	/// Summary description for CMSRepeater.
 	/// </summary>
-	public class CMSRepeater : System.Web.UI.Page
+	public partial class CMSRepeater : System.Web.UI.Page
 	{
 		protected Int32 itemsCount;
 		protected Kentico.CMS.CMSControls.CMSRepeater CMSRepeater1;

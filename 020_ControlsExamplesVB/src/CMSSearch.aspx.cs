@@ -11,7 +11,7 @@ namespace ControlsExamplesVB
 	/// <summary>
 	/// Summary description for Search.
 	/// </summary>
-	public class CMSSearch : System.Web.UI.Page
+	public partial class CMSSearch : System.Web.UI.Page
 	{
 		/// <summary>
 		/// ASP.NET assigns these fields by control ID, so each name must match its ID in the

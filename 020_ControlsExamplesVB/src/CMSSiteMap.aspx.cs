@@ -11,6 +11,8 @@ namespace ControlsExamplesVB
             this.Init += new EventHandler(Page_Init);
         }
 
+        private global::Kentico.CMS.CMSControls.CMSSiteMap _CMSSiteMap1;
+
         private void InitializeComponent()
         {
         }

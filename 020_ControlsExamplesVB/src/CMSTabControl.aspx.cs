@@ -11,7 +11,7 @@ namespace ControlsExamplesVB
 	/// <summary>
 	/// Summary description for CMSTabControl.
 	/// </summary>
-	public class CMSTabControl : System.Web.UI.Page
+	public partial class CMSTabControl : System.Web.UI.Page
 	{
 		/// <summary>
 		/// C# names are case-sensitive, so CMSTabControl1 and CMSTabcontrol2 must match their

@@ -9,7 +9,7 @@ namespace ControlsExamplesVB
 	/// <summary>
 	/// Summary description for Global.
 	/// </summary>
-	public class Global : System.Web.HttpApplication
+	public partial class Global : System.Web.HttpApplication
 	{
 	
 		public Global()

@@ -11,7 +11,7 @@ namespace ControlsExamplesVB
 	/// <summary>
 	/// Summary description for QueryDataGrid.
 	/// </summary>
-	public class QueryDataGrid : System.Web.UI.Page
+	public partial class QueryDataGrid : System.Web.UI.Page
 	{
 		protected Kentico.CMS.CMSControls.QueryDataGrid QueryDataGrid1;
 		protected Kentico.CMS.CMSControls.QueryDataGrid QueryDataGrid2;

@@ -12,7 +12,7 @@ namespace ControlsExamplesVB
 	/// <summary>
 	/// Summary description for QueryDataList.
 	/// </summary>
-	public class QueryDataList : System.Web.UI.Page
+	public partial class QueryDataList : System.Web.UI.Page
 	{
 		protected string files;
 		protected Kentico.CMS.CMSControls.QueryDataList QueryDataList1;

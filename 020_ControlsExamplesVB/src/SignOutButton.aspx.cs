@@ -11,7 +11,7 @@ namespace ControlsExamplesVB
 	/// <summary>
 	/// Summary description for SignOutButton.
 	/// </summary>
-	public class SignOutButton : System.Web.UI.Page
+	public partial class SignOutButton : System.Web.UI.Page
 	{
 		protected Kentico.CMS.CMSControls.SignOutButton SignOutButton1;
 		protected Label lblUserName;

@@ -10,11 +10,11 @@ namespace ControlsExamplesVB
 {
     public class TestMenuItemOrder : System.Web.UI.Page
     {
-        protected CMSMenu CMSMenu1;
-        protected CMSTreeMenu CMSTreeMenu1;
-        protected CMSListMenu Horizontal;
-        protected CMSTabControl CMSTabControl1;
-        protected CMSListMenu ListMenu;
+        protected Kentico.CMS.CMSControls.CMSMenu CMSMenu1;
+        protected Kentico.CMS.CMSControls.CMSTreeMenu CMSTreeMenu1;
+        protected Kentico.CMS.CMSControls.CMSListMenu Horizontal;
+        protected Kentico.CMS.CMSControls.CMSTabControl CMSTabControl1;
+        protected Kentico.CMS.CMSControls.CMSListMenu ListMenu;
         private object designerPlaceholderDeclaration;
 
         [System.Diagnostics.DebuggerStepThrough]

@@ -5,9 +5,9 @@ using Kentico.CMS.TreeEngine;
 
 namespace ControlsExamplesVB
 {
-    public class viewDocument : System.Web.UI.Page
+    public partial class viewDocument : System.Web.UI.Page
     {
-        protected CMSViewer CMSViewer1;
+        protected Kentico.CMS.CMSControls.CMSViewer CMSViewer1;
         private object designerPlaceholderDeclaration;
 
         [System.Diagnostics.DebuggerStepThrough]
@@ -32,8 +32,8 @@ namespace ControlsExamplesVB
             // Taken unchanged from the query string; null when the address has no idpath
             // parameter.
             CMSViewer1.SelectNodesPath = Request.QueryString["idpath"];
-            CMSViewer1.SelectNodesPathType = TreePathTypeEnum.Page;
-            CMSViewer1.ViewMode = CMSViewerViewModeEnum.Default;
+            CMSViewer1.SelectNodesPathType = TreePathTypeEnum.Single;
+            CMSViewer1.ViewMode = CMSViewerViewModeEnum.LiveSite;
         }
 
         #endregion

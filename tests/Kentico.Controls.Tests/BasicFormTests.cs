@@ -49,13 +49,18 @@ namespace Kentico.Controls.Tests
             return ds.Tables[0].Rows.Add(value);
         }
 
-        static BasicForm LoadForm(DataRow row, string fieldXml)
+        static BasicForm LoadForm(DataRow row, string fieldXml, IDataConnection connection = null)
         {
             // The form resolves its URLs against the application root, as inside a web application.
             AppDomain.CurrentDomain.SetData(".appVPath", "/");
             BasicForm form = new BasicForm(row);
             form.ID = "form";
             form.AppRelativeTemplateSourceDirectory = "~/";
+            if (connection != null)
+            {
+                form.GeneralConnection = new GeneralConnection();
+                form.GeneralConnection.DataConnection = connection;
+            }
             form.FormXML = "<form>" + fieldXml + "</form>";
             form.FreeTextBoxSupportFolder = "../aspnet_client/";
             form.LoadData(row);
@@ -114,12 +119,7 @@ namespace Kentico.Controls.Tests
             connection.Rows.Rows.Add(1, "New");
             connection.Rows.Rows.Add(2, "Done");
             DataRow row = NewRow("OrderStatusID", "2");
-            BasicForm form = new BasicForm(row);
-            form.ID = "form";
-            form.GeneralConnection = new GeneralConnection();
-            form.GeneralConnection.DataConnection = connection;
-            form.FormXML = "<form><field column=\"OrderStatusID\" fieldcaption=\"Status\" fieldtype=\"dropdownlist\" visible=\"true\" allowempty=\"false\"><settings><query>SELECT StatusID, StatusName FROM Status</query></settings></field></form>";
-            form.LoadData(row);
+            BasicForm form = LoadForm(row, "<field column=\"OrderStatusID\" fieldcaption=\"Status\" fieldtype=\"dropdownlist\" visible=\"true\" allowempty=\"false\"><settings><query>SELECT StatusID, StatusName FROM Status</query></settings></field>", connection);
 
             DropDownList list = (DropDownList)form.FindControl("OrderStatusID");
             Assert.Equal(MetadataQueryTypeEnum.SQLQuery, connection.QueryType);

@@ -1,0 +1,1 @@
+<%@ Application Inherits="ControlsExamplesVB.Global" Language="C#" %>
