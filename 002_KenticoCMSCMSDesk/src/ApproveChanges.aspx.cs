@@ -124,6 +124,7 @@ namespace Kentico.CMS.CMSDesk
             cn.ConnectionString = Functions.GetConnectionString();
             QueryDataGrid1.GeneralConnection = cn;
             QueryDataGrid1.QueryName = "CMS.SyncTask.SelectNotSuccessful";
+            QueryDataGrid1.ReloadData();
         }
 
 

@@ -71,7 +71,7 @@ namespace Kentico.CMS.CMSDesk
         private string getCSSFilePath()
         {
             string path = null;
-            if (ConfigurationSettings.AppSettings["CMSCSSVirtualPath"] == null)
+            if (ConfigurationSettings.AppSettings["CMSCSSVirtualPath"] + "" == "")
             {
                 path = MapPath("~/main.css");
             }

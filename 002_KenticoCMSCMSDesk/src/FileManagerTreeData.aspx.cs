@@ -413,9 +413,9 @@ namespace Kentico.CMS.CMSDesk
         {
             string basePath = "" + Functions.GetFilesPath();
             string diskPath = basePath + Strings.Replace(relativePath, "/", "\\", 1, -1, 0);
-            string fullBase = Path.GetFullPath(basePath.Length == 0 ? "\\" : basePath).TrimEnd('\\');
-            string fullPath = Path.GetFullPath(diskPath).TrimEnd('\\');
-            if (!string.Equals(fullPath, fullBase, StringComparison.OrdinalIgnoreCase) && !fullPath.StartsWith(fullBase + "\\", StringComparison.OrdinalIgnoreCase))
+            string fullBase = Path.GetFullPath(basePath.Length == 0 ? "\\" : basePath).TrimEnd(Path.DirectorySeparatorChar);
+            string fullPath = Path.GetFullPath(diskPath).TrimEnd(Path.DirectorySeparatorChar);
+            if (!string.Equals(fullPath, fullBase, StringComparison.OrdinalIgnoreCase) && !fullPath.StartsWith(fullBase + Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase))
             {
                 throw new UnauthorizedAccessException("The path is outside of the files folder.");
             }

@@ -61,7 +61,7 @@ namespace Kentico.CMS.CMSDesk
                 encodedPath = Server.UrlEncode(ConfigurationSettings.AppSettings["CMSFilesFolder"] + "" + Request.QueryString["idpath"]);
                 path = ConfigurationSettings.AppSettings["CMSFilesFolder"] + "" + Request.QueryString["idpath"];
             }
-            path = Server.UrlPathEncode(path);
+            path = HttpUtility.UrlPathEncode(path);
         }
 
     }

@@ -55,6 +55,16 @@ namespace Kentico.CMS.CMSDesk
       
             string aliaspath = String.Concat("", Request.QueryString["filepath"]);
 
+            // The file pages link a file by its node ID or alias path
+            if (String.Concat("", Request.QueryString["nodeid"]) != "")
+            {
+                idPath = Convert.ToString(treeProvider.SelectSingleNode(int.Parse(Request.QueryString["nodeid"])).GetValue("IDPath"));
+            }
+            else if (String.Concat("", Request.QueryString["aliaspath"]) != "")
+            {
+                idPath = Convert.ToString(treeProvider.SelectSingleNode(Request.QueryString["aliaspath"], TreePathTypeEnum.AliasPath).GetValue("IDPath"));
+            }
+
             if (String.Concat("", Request.QueryString["VersionHistoryID"]) != "")
             {
                 VersionHistoryID = int.Parse(String.Concat("", Request.QueryString["VersionHistoryID"]));

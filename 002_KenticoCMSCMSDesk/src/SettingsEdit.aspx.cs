@@ -233,7 +233,7 @@ namespace Kentico.CMS.CMSDesk
             string settingsPath = basePath + "\\" + folder + "\\" + subfolder + "\\settings.config";
             // An empty base resolves to the drive root. The added trailing separator stops
             // "C:\meta" from also matching "C:\metaX".
-            string fullBase = Path.GetFullPath(basePath.Length == 0 ? "\\" : basePath).TrimEnd('\\', '/') + "\\";
+            string fullBase = Path.GetFullPath(basePath.Length == 0 ? "\\" : basePath).TrimEnd('\\', '/') + Path.DirectorySeparatorChar;
             // Parts such as ".." that resolve outside the metadata folder are rejected with HTTP
             // 400.
             if (!Path.GetFullPath(settingsPath).StartsWith(fullBase, StringComparison.OrdinalIgnoreCase))

@@ -136,7 +136,7 @@ namespace Kentico.CMS.CMSDesk
 			if (isCoupledClass)
 			{
 				string asCXText = TransformationGenerator.GetASCXTransformation(ClassName + ".default");
-				StreamWriter sw = new StreamWriter(Functions.GetMetadataPath() + @"\" + ClassName.Split('.')[0] + @"\" + ClassName.Split('.')[1] + @"\transformations\default.ascx");
+				StreamWriter sw = new StreamWriter(Functions.GetMetadataPath() + @"\" + ClassName.Split('.')[0] + @"\" + ClassName.Split('.')[1] + @"\Transformations\default.ascx");
 				sw.Write(asCXText);
 				sw.Close();
 			}

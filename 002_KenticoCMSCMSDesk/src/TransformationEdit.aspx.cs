@@ -58,7 +58,7 @@ namespace Kentico.CMS.CMSDesk {
             // Retrieve the page parameters
             if (("" + Request.QueryString["transformation"] + "") != "") {
                 transformationName = "" + Request.QueryString["transformation"].Split('.')[2];
-                transformationPath = Functions.GetMetadataPath() + "\\" + Request.QueryString["transformation"].Split('.')[0] + "\\" + Request.QueryString["transformation"].Split('.')[1] + "\\transformations\\" + Request.QueryString["transformation"].Split('.')[2];
+                transformationPath = Functions.GetMetadataPath() + "\\" + Request.QueryString["transformation"].Split('.')[0] + "\\" + Request.QueryString["transformation"].Split('.')[1] + "\\Transformations\\" + Request.QueryString["transformation"].Split('.')[2];
 
                 if (File.Exists(transformationPath + ".ascx")) {
                     transformationPath = transformationPath + ".ascx";

@@ -61,7 +61,7 @@ namespace Kentico.CMS.CMSDesk {
             string className = null;
 
             className = System.Convert.ToString(e.CommandArgument);
-            string path = Functions.GetMetadataPath() + "\\" + className.Split('.')[0] + "\\" + className.Split('.')[1] + "\\transformations\\" + className.Split('.')[2];
+            string path = Functions.GetMetadataPath() + "\\" + className.Split('.')[0] + "\\" + className.Split('.')[1] + "\\Transformations\\" + className.Split('.')[2];
 
             if (File.Exists(path + ".config")) {
                 File.Delete(path + ".config");

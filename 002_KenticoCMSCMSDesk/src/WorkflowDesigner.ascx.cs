@@ -255,7 +255,7 @@ namespace Kentico.CMS.CMSDesk
                 DataClass insertBeforeStep = new DataClass("cms.workflowstep", insertBeforeStepId, connection);
 
                 // new step
-                dc = new DataClass("cms.workflowstep", Functions.GetTreeProvider().Connection);
+                dc = new DataClass("cms.workflowstep", connection);
                 dc.SetValue("StepDisplayName", txtStepDisplayName.Text);
                 dc.SetValue("StepName", txtStepName.Text);
                 dc.SetValue("WorkflowID", WorkflowID);

@@ -201,7 +201,7 @@ namespace Kentico.CMS.CMSDesk
         {
             return Functions.GetMetadataPath() + "\\" +
                    FormName.Split('.')[0] + "\\" +
-                   FormName.Split('.')[1] + "\\Forms\\" +
+                   FormName.Split('.')[1] + "\\forms\\" +
                    FormName.Split('.')[2] + ".config";
         }
 

@@ -33,8 +33,8 @@ namespace Kentico.CMS.Mailer
 			{
 				// GetFiles returns full paths; stripping the folder prefix leaves bare names so
 				// the overload below can rejoin them with the folder. A path not starting with
-				// exactly folderPath plus a backslash stays unchanged.
-				attachmentsNames[i] = Strings.Replace(attachmentsNames[i], folderPath + "\\", "", 1, -1, Microsoft.VisualBasic.CompareMethod.Binary);
+				// exactly folderPath plus the directory separator stays unchanged.
+				attachmentsNames[i] = Strings.Replace(attachmentsNames[i], folderPath + System.IO.Path.DirectorySeparatorChar, "", 1, -1, Microsoft.VisualBasic.CompareMethod.Binary);
 			}
 
 			// Sends the e-mail message

@@ -3,6 +3,7 @@ using System.Collections;
 using System.Collections.Specialized;
 using System.Diagnostics;
 using System.IO;
+using System.Linq;
 using System.Reflection;
 using System.Text;
 using System.Web;
@@ -14,8 +15,8 @@ namespace Kentico.TestHost
     /// <summary>
     /// A web application of the repository run in-process by ASP.NET's own host, for the tests:
     /// requests go through the real pages. The application runs in a folder of its own whose
-    /// entries link to those of the application's root, with the application's web.config set to
-    /// a new copy of the sample database. An instance lives in the application's domain.
+    /// entries (and those of its bin folder) link to those of the application's root, with the
+    /// application's web.config set to a new copy of the sample database, and this assembly in bin. An instance lives in the application's domain.
     /// </summary>
     public class WebApplication : MarshalByRefObject
     {
@@ -28,6 +29,7 @@ namespace Kentico.TestHost
         }
 
         readonly Hashtable cookies = new Hashtable();
+        string referer;
 
         static string FindRoot()
         {
@@ -59,27 +61,31 @@ namespace Kentico.TestHost
         /// </summary>
         public static WebApplication Start(string folder, bool behindLicenceCheck)
         {
-            string root = Path.Combine(RepositoryRoot, folder, "src");
-            string host = Path.Combine(root, "bin", "Kentico.TestHost.dll");
-            if (!File.Exists(host) || File.GetLastWriteTime(host) != File.GetLastWriteTime(typeof(WebApplication).Assembly.Location))
-            {
-                File.Copy(typeof(WebApplication).Assembly.Location, host, true);
-            }
+            return Start(folder, behindLicenceCheck, true);
+        }
 
+        /// <summary>
+        /// Starts the application; not installed, its connection string is empty.
+        /// </summary>
+        public static WebApplication Start(string folder, bool behindLicenceCheck, bool installed)
+        {
+            string root = Path.Combine(RepositoryRoot, folder, "src");
             string site = Path.Combine(Path.GetTempPath(), "kentico-site-" + Guid.NewGuid().ToString("N"));
-            Directory.CreateDirectory(site);
-            foreach (string entry in Directory.GetFileSystemEntries(root))
+            Directory.CreateDirectory(Path.Combine(site, "bin"));
+            foreach (string entry in Directory.GetFileSystemEntries(root).Concat(Directory.GetFileSystemEntries(Path.Combine(root, "bin"))))
             {
-                if (Path.GetFileName(entry) != "web.config")
+                string name = entry.Substring(root.Length + 1);
+                if (name != "web.config" && name != "bin" && name != "bin/Kentico.TestHost.dll")
                 {
-                    Process.Start("ln", "-s \"" + entry + "\" \"" + site + "\"").WaitForExit();
+                    Process.Start("ln", "-s \"" + entry + "\" \"" + Path.Combine(site, name) + "\"").WaitForExit();
                 }
             }
+            File.Copy(typeof(WebApplication).Assembly.Location, Path.Combine(site, "bin", "Kentico.TestHost.dll"), true);
             string database = Path.Combine(site, "test.db");
             SqlServerStandIn.DataConnection.CreateDatabase(database, Path.Combine(RepositoryRoot, "002_KenticoCMSCMSDesk", "src", "cmsdesk", "SQL"));
             XmlDocument config = new XmlDocument();
             config.Load(Path.Combine(root, "web.config"));
-            SetAppSetting(config, "CMSConnectionString", "Data Source=" + database);
+            SetAppSetting(config, "CMSConnectionString", installed ? "Data Source=" + database : "");
             if (behindLicenceCheck)
             {
                 SetAppSetting(config, "CMSLicenseKey", NoKey);
@@ -125,7 +131,8 @@ namespace Kentico.TestHost
 
         /// <summary>
         /// Requests the page (path and query below the application, e.g. "runSample.aspx?x=1"),
-        /// posting the form fields when given; cookies are kept between requests. Returns the
+        /// posting the form fields when given; cookies are kept between requests and the page
+        /// requested before is the referrer, as in a browser that follows links. Returns the
         /// status code, a line per header and the body.
         /// </summary>
         public string Request(string pathAndQuery, NameValueCollection form)
@@ -134,6 +141,7 @@ namespace Kentico.TestHost
             Worker worker = new Worker(pathAndQuery, form, this, output);
             HttpRuntime.ProcessRequest(worker);
             worker.Done.WaitOne(TimeSpan.FromSeconds(60));
+            referer = worker.Address + "/" + pathAndQuery;
             return worker.Status + "\n" + worker.Headers + "\n" + output;
         }
 
@@ -193,6 +201,7 @@ namespace Kentico.TestHost
             public override string GetUriPath() { return page; }
             public override string GetFilePath() { return page; }
             public override string GetPathInfo() { return ""; }
+            public override string GetRawUrl() { return page + (GetQueryString() == "" ? "" : "?" + GetQueryString()); }
             public override string GetServerName() { return "localhost"; }
             public override int GetLocalPort() { return 8080; }
             public override string GetHttpVerbName() { return body == null ? "GET" : "POST"; }
@@ -204,6 +213,7 @@ namespace Kentico.TestHost
                 if (index == HeaderContentType && body != null) return "application/x-www-form-urlencoded";
                 if (index == HeaderContentLength && body != null) return body.Length.ToString();
                 if (index == HeaderHost) return GetServerName() + ":" + GetLocalPort();
+                if (index == HeaderReferer) return app.referer;
                 if (index == HeaderCookie && app.cookies.Count > 0)
                 {
                     StringBuilder cookie = new StringBuilder();

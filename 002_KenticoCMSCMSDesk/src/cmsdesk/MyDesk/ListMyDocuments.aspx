@@ -11,7 +11,7 @@
     <cms:QueryDataGrid ID="CMSDataGrid1" runat="server" />
     <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" AutoGenerateColumns="false" QueryName="cms.root.selectmydocuments">
       <Columns>
-        <asp:BoundColumn DataField="NodeName" />
+        <asp:TemplateColumn><ItemTemplate><asp:HyperLink runat="server" Target="desktop" NavigateUrl='<%# GetTargetPath() + Eval("IDPath") %>' Text='<%# Eval("NodeName") %>' /></ItemTemplate></asp:TemplateColumn>
         <asp:BoundColumn DataField="ClassDisplayName" />
         <asp:BoundColumn DataField="ModifiedWhen" />
         <asp:BoundColumn DataField="StepDisplayName" />

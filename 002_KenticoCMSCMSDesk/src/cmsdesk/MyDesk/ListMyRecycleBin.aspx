@@ -13,7 +13,7 @@
     <asp:Label ID="lblHeader" runat="server" />
     <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" AutoGenerateColumns="false" OnDeleteCommand="DeleteItem" QueryName="cms.root.selectmyrecyclebin">
       <Columns>
-        <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("VersionHistoryID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /></ItemTemplate></asp:TemplateColumn>
+        <asp:TemplateColumn><ItemTemplate><a href='../content/Restore.aspx?versionHistoryID=<%# Eval("VersionHistoryID") %>' title='<%# restoreHint %>'><img src="../Design/Controls/Grid/restore.gif" alt='<%# restoreHint %>' /></a><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("VersionHistoryID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /></ItemTemplate></asp:TemplateColumn>
         <asp:BoundColumn DataField="NodeNamePath" />
         <asp:BoundColumn DataField="ModifiedWhen" />
       </Columns>

@@ -10,7 +10,7 @@
     <asp:Label ID="lblHeader" runat="server" />
     <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" AutoGenerateColumns="false">
       <Columns>
-        <asp:BoundColumn DataField="NodeName" />
+        <asp:TemplateColumn><ItemTemplate><asp:HyperLink runat="server" Visible='<%# openNewWindowString %>' Target="_blank" NavigateUrl='<%# GetTargetPath() + Eval("IDPath") %>' Text='<%# Eval("NodeName") %>' /><asp:HyperLink runat="server" Visible='<%# dontopenNewWindowString %>' Target="desktop" NavigateUrl='<%# GetTargetPath() + Eval("IDPath") %>' Text='<%# Eval("NodeName") %>' /></ItemTemplate></asp:TemplateColumn>
         <asp:BoundColumn DataField="ClassDisplayName" />
         <asp:BoundColumn DataField="ModifiedWhen" />
         <asp:BoundColumn DataField="StepDisplayName" />

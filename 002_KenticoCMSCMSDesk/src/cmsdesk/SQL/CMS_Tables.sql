@@ -275,6 +275,13 @@ CREATE TABLE [CMS_BizForm] (
     [FormReportFields] ntext NULL
 );
 
+CREATE TABLE [Form_ContactUs] (
+    [ItemID] int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    [FirstName] nvarchar(100) NULL,
+    [Email] nvarchar(100) NULL,
+    [Message] ntext NULL
+);
+
 CREATE TABLE [CMS_Subscriber] (
     [SubscriberID] int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     [SubscriberEmail] nvarchar(100) NULL,
@@ -309,7 +316,8 @@ CREATE TABLE [COM_OrderStatus] (
     [StatusOrderID] int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     [StatusOrderCodeName] nvarchar(100) NULL,
     [StatusOrderDisplayName] nvarchar(200) NULL,
-    [StatusOrderIsClosed] bit NULL
+    [StatusOrderIsClosed] bit NULL,
+    [StatusOrderIsNew] bit NULL
 );
 
 CREATE TABLE [COM_Customer] (
@@ -323,8 +331,10 @@ CREATE TABLE [COM_Customer] (
 
 CREATE TABLE [COM_Address] (
     [AddressID] int IDENTITY(1,1) NOT NULL PRIMARY KEY,
-    [AddressCustomerID] int NULL,
+    [CustomerID] int NULL,
     [AddressName] nvarchar(200) NULL,
+    [AddressLine1] nvarchar(200) NULL,
+    [AddressLine2] nvarchar(200) NULL,
     [AddressCity] nvarchar(100) NULL,
     [AddressZip] nvarchar(20) NULL,
     [AddressCountryID] int NULL,
@@ -334,7 +344,7 @@ CREATE TABLE [COM_Address] (
 
 CREATE TABLE [COM_Order] (
     [OrderID] int IDENTITY(1,1) NOT NULL PRIMARY KEY,
-    [OrderCustomerID] int NULL,
+    [CustomerID] int NULL,
     [OrderCustomerAddressID] int NULL,
     [OrderShippingAddressID] int NULL,
     [OrderStatusID] int NULL,
@@ -362,7 +372,9 @@ CREATE TABLE [COM_Product] (
     [ProductName] nvarchar(450) NULL,
     [ProductDescription] ntext NULL,
     [ProductPrice] float NULL,
-    [ProductVatRate] float NULL
+    [ProductVatRate] float NULL,
+    [ProductCode] nvarchar(200) NULL,
+    [ProductIsActive] bit NULL
 );
 
 CREATE TABLE [CMS_Newsletter] (

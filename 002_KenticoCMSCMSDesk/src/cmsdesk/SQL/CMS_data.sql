@@ -378,6 +378,10 @@ SET IDENTITY_INSERT [CMS_RelationshipName] ON;
 INSERT INTO [CMS_RelationshipName] ([RelationshipNameID], [RelationshipName], [RelationshipDisplayName]) VALUES (1, N'isrelatedto', N'Is related to');
 SET IDENTITY_INSERT [CMS_RelationshipName] OFF;
 
+SET IDENTITY_INSERT [CMS_Relationship] ON;
+INSERT INTO [CMS_Relationship] ([RelationshipID], [LeftNodeID], [RightNodeID], [RelationshipNameID]) VALUES (1, 3, 9, 1);
+SET IDENTITY_INSERT [CMS_Relationship] OFF;
+
 SET IDENTITY_INSERT [CMS_MenuItem] ON;
 INSERT INTO [CMS_MenuItem] ([MenuItemID], [MenuItemCaption], [MenuItemOrder], [MenuItemURL], [MenuItemJavaScript], [MenuItemPageTemplate], [MenuItemPageTitle], [MenuItemPageKeyWords], [MenuItemPageDescription], [MenuItemPageContent], [MenuItemShowInSiteMap]) VALUES (1, N'Home', 1, NULL, NULL, NULL, N'Mobile Store - Home', N'mobile phones, accessories, Nokia', N'Welcome to the Mobile Store.', N'<h1>Welcome to the Mobile Store</h1><p>We sell the latest mobile phones and accessories. Browse our products or read the news.</p>', 1);
 INSERT INTO [CMS_MenuItem] ([MenuItemID], [MenuItemCaption], [MenuItemOrder], [MenuItemURL], [MenuItemJavaScript], [MenuItemPageTemplate], [MenuItemPageTitle], [MenuItemPageKeyWords], [MenuItemPageDescription], [MenuItemPageContent], [MenuItemShowInSiteMap]) VALUES (2, N'News', 2, NULL, NULL, NULL, N'Mobile Store - News', N'news', N'News from the Mobile Store.', N'<p>The latest news from the Mobile Store.</p>', 1);
@@ -417,6 +421,9 @@ INSERT INTO [CMS_Tree] ([NodeID], [NodeName], [NodeAlias], [ClassID], [ForeignKe
 INSERT INTO [CMS_Tree] ([NodeID], [NodeName], [NodeAlias], [ClassID], [ForeignKeyValue], [IDPath], [AliasPath], [NamePath], [NodeLevel], [ParentNodeID], [ACLID], [OwnerUserID], [CreatedByUserID], [CreatedWhen], [ModifiedByUserID], [ModifiedWhen]) VALUES (10, N'Nokia 6680', N'Nokia 6680', 8, 2, N'/7/8/10', N'/products/nokia/Nokia 6680', N'/Products/Nokia/Nokia 6680', 3, 8, 1, 1, 1, '2006-01-01T00:00:00', 1, '2006-01-01T00:00:00');
 INSERT INTO [CMS_Tree] ([NodeID], [NodeName], [NodeAlias], [ClassID], [ForeignKeyValue], [IDPath], [AliasPath], [NamePath], [NodeLevel], [ParentNodeID], [ACLID], [OwnerUserID], [CreatedByUserID], [CreatedWhen], [ModifiedByUserID], [ModifiedWhen]) VALUES (11, N'Car charger', N'Car charger', 7, 1, N'/7/11', N'/products/Car charger', N'/Products/Car charger', 2, 7, 1, 1, 1, '2006-01-01T00:00:00', 1, '2006-01-01T00:00:00');
 INSERT INTO [CMS_Tree] ([NodeID], [NodeName], [NodeAlias], [ClassID], [ForeignKeyValue], [IDPath], [AliasPath], [NamePath], [NodeLevel], [ParentNodeID], [ACLID], [OwnerUserID], [CreatedByUserID], [CreatedWhen], [ModifiedByUserID], [ModifiedWhen]) VALUES (12, N'Bluetooth headset HS-3', N'Bluetooth headset HS-3', 7, 2, N'/7/12', N'/products/Bluetooth headset HS-3', N'/Products/Bluetooth headset HS-3', 2, 7, 1, 1, 1, '2006-01-01T00:00:00', 1, '2006-01-01T00:00:00');
+INSERT INTO [CMS_Tree] ([NodeID], [NodeName], [NodeAlias], [ClassID], [ForeignKeyValue], [IDPath], [AliasPath], [NamePath], [NodeLevel], [ParentNodeID], [ACLID], [OwnerUserID], [CreatedByUserID], [CreatedWhen], [ModifiedByUserID], [ModifiedWhen]) VALUES (13, N'Newsletters', N'newsletters', 10, NULL, N'/13', N'/newsletters', N'/Newsletters', 1, 1, 1, 1, 1, '2006-01-01T00:00:00', 1, '2006-01-01T00:00:00');
+INSERT INTO [CMS_Tree] ([NodeID], [NodeName], [NodeAlias], [ClassID], [ForeignKeyValue], [IDPath], [AliasPath], [NamePath], [NodeLevel], [ParentNodeID], [ACLID], [OwnerUserID], [CreatedByUserID], [CreatedWhen], [ModifiedByUserID], [ModifiedWhen]) VALUES (14, N'Mobile Store news', N'Mobile Store news', 11, 1, N'/13/14', N'/newsletters/Mobile Store news', N'/Newsletters/Mobile Store news', 2, 13, 1, 1, 1, '2006-01-01T00:00:00', 1, '2006-01-01T00:00:00');
+INSERT INTO [CMS_Tree] ([NodeID], [NodeName], [NodeAlias], [ClassID], [ForeignKeyValue], [IDPath], [AliasPath], [NamePath], [NodeLevel], [ParentNodeID], [ACLID], [OwnerUserID], [CreatedByUserID], [CreatedWhen], [ModifiedByUserID], [ModifiedWhen]) VALUES (15, N'New phones in March', N'New phones in March', 12, 1, N'/13/14/15', N'/newsletters/Mobile Store news/New phones in March', N'/Newsletters/Mobile Store news/New phones in March', 3, 14, 1, 1, 1, '2006-01-01T00:00:00', 1, '2006-01-01T00:00:00');
 SET IDENTITY_INSERT [CMS_Tree] OFF;
 
 SET IDENTITY_INSERT [COM_Country] ON;
@@ -432,15 +439,69 @@ INSERT INTO [COM_State] ([StateID], [StateName], [CountryID]) VALUES (3, N'Texas
 SET IDENTITY_INSERT [COM_State] OFF;
 
 SET IDENTITY_INSERT [COM_OrderStatus] ON;
-INSERT INTO [COM_OrderStatus] ([StatusOrderID], [StatusOrderCodeName], [StatusOrderDisplayName], [StatusOrderIsClosed]) VALUES (1, N'new', N'New', 0);
-INSERT INTO [COM_OrderStatus] ([StatusOrderID], [StatusOrderCodeName], [StatusOrderDisplayName], [StatusOrderIsClosed]) VALUES (2, N'shipped', N'Shipped', 0);
-INSERT INTO [COM_OrderStatus] ([StatusOrderID], [StatusOrderCodeName], [StatusOrderDisplayName], [StatusOrderIsClosed]) VALUES (3, N'completed', N'Completed', 1);
+INSERT INTO [COM_OrderStatus] ([StatusOrderID], [StatusOrderCodeName], [StatusOrderDisplayName], [StatusOrderIsClosed], [StatusOrderIsNew]) VALUES (1, N'new', N'New', 0, 1);
+INSERT INTO [COM_OrderStatus] ([StatusOrderID], [StatusOrderCodeName], [StatusOrderDisplayName], [StatusOrderIsClosed], [StatusOrderIsNew]) VALUES (2, N'shipped', N'Shipped', 0, 0);
+INSERT INTO [COM_OrderStatus] ([StatusOrderID], [StatusOrderCodeName], [StatusOrderDisplayName], [StatusOrderIsClosed], [StatusOrderIsNew]) VALUES (3, N'completed', N'Completed', 1, 0);
 SET IDENTITY_INSERT [COM_OrderStatus] OFF;
 
 SET IDENTITY_INSERT [COM_Product] ON;
-INSERT INTO [COM_Product] ([ProductID], [ProductName], [ProductDescription], [ProductPrice], [ProductVatRate]) VALUES (1, N'Nokia 6230i', N'Nokia 6230i mobile phone', 249.0, 0.0);
-INSERT INTO [COM_Product] ([ProductID], [ProductName], [ProductDescription], [ProductPrice], [ProductVatRate]) VALUES (2, N'Nokia 6680', N'Nokia 6680 smartphone', 449.0, 0.0);
+INSERT INTO [COM_Product] ([ProductID], [ProductName], [ProductDescription], [ProductPrice], [ProductVatRate], [ProductCode], [ProductIsActive]) VALUES (1, N'Nokia 6230i', N'Nokia 6230i mobile phone', 249.0, 0.0, N'6230I', 1);
+INSERT INTO [COM_Product] ([ProductID], [ProductName], [ProductDescription], [ProductPrice], [ProductVatRate], [ProductCode], [ProductIsActive]) VALUES (2, N'Nokia 6680', N'Nokia 6680 smartphone', 449.0, 0.0, N'6680', 1);
 SET IDENTITY_INSERT [COM_Product] OFF;
 
 UPDATE [CMS_Tree] SET [ComProductID] = 1 WHERE [NodeID] = 9;
 UPDATE [CMS_Tree] SET [ComProductID] = 2 WHERE [NodeID] = 10;
+
+SET IDENTITY_INSERT [CMS_Newsletter] ON;
+INSERT INTO [CMS_Newsletter] ([NewsletterID], [NewsletterName], [NewsletterConfirmationText], [NewsletterUnsubscriptionText]) VALUES (1, N'Mobile Store news', N'<p>Thank you for subscribing to the Mobile Store news.</p>', N'To unsubscribe, follow the link below.');
+SET IDENTITY_INSERT [CMS_Newsletter] OFF;
+
+SET IDENTITY_INSERT [CMS_NewsletterIssue] ON;
+INSERT INTO [CMS_NewsletterIssue] ([NewsletterIssueID], [NewsletterSubject], [NewsletterBody], [NewsletterReleaseDate], [NewsletterTimeReleased], [NewsletterSentEmails], [NewsletterUnsubscriptions]) VALUES (1, N'New phones in March', N'<p>The Nokia 6680 is now in stock.</p>', '2006-03-01T09:00:00', '2006-03-01T09:00:00', 1, 0);
+SET IDENTITY_INSERT [CMS_NewsletterIssue] OFF;
+
+SET IDENTITY_INSERT [CMS_Subscriber] ON;
+INSERT INTO [CMS_Subscriber] ([SubscriberID], [SubscriberEmail], [SubscriberFirstName], [SubscriberLastName], [SubscriberFullName]) VALUES (1, N'john.smith@example.com', N'John', N'Smith', N'John Smith');
+SET IDENTITY_INSERT [CMS_Subscriber] OFF;
+
+INSERT INTO [CMS_NewsletterSubscriber] ([NewsletterID], [SubscriberID]) VALUES (1, 1);
+
+SET IDENTITY_INSERT [CMS_NewsletterEmail] ON;
+INSERT INTO [CMS_NewsletterEmail] ([NewsletterEmailID], [SubscriberID], [IssueNodeID], [NewsletterIssueID], [NewsletterReleaseDate], [NewsletterTimeReleased], [NewsletterLastResult]) VALUES (1, 1, 15, 1, '2006-03-01T09:00:00', '2006-03-01T09:00:00', N'The transport failed to connect to the server.');
+SET IDENTITY_INSERT [CMS_NewsletterEmail] OFF;
+
+SET IDENTITY_INSERT [COM_Customer] ON;
+INSERT INTO [COM_Customer] ([CustomerID], [CustomerUserID], [CustomerFirstName], [CustomerLastName], [CustomerEmail], [CustomerCompany]) VALUES (1, NULL, N'John', N'Smith', N'john.smith@example.com', N'Smith Trading');
+SET IDENTITY_INSERT [COM_Customer] OFF;
+
+SET IDENTITY_INSERT [COM_Address] ON;
+INSERT INTO [COM_Address] ([AddressID], [CustomerID], [AddressName], [AddressLine1], [AddressLine2], [AddressCity], [AddressZip], [AddressCountryID], [AddressStateID], [DeliveryPhone]) VALUES (1, 1, N'John Smith', N'1 Main Street', N'', N'Los Angeles', N'90001', 1, 1, N'555-0100');
+SET IDENTITY_INSERT [COM_Address] OFF;
+
+SET IDENTITY_INSERT [COM_Order] ON;
+INSERT INTO [COM_Order] ([OrderID], [CustomerID], [OrderCustomerAddressID], [OrderShippingAddressID], [OrderStatusID], [OrderDate], [TotalPrice], [TotalVat], [TotalShipping], [TotalAmount], [RoundDifference], [CompletedByUserID], [CompletionDate]) VALUES (1, 1, 1, 1, 1, '2006-03-02T10:00:00', 249.0, 0.0, 10.0, 259.0, 0.0, NULL, NULL);
+SET IDENTITY_INSERT [COM_Order] OFF;
+
+SET IDENTITY_INSERT [COM_OrderItem] ON;
+INSERT INTO [COM_OrderItem] ([OrderItemID], [OrderID], [ProductID], [Units], [UnitPrice], [VatRate]) VALUES (1, 1, 1, 1, 249.0, 0.0);
+SET IDENTITY_INSERT [COM_OrderItem] OFF;
+
+SET IDENTITY_INSERT [CMSForums_ForumGroup] ON;
+INSERT INTO [CMSForums_ForumGroup] ([GroupID], [GroupCodeName], [GroupDisplayName], [GroupDescription]) VALUES (1, N'MobileStore', N'Mobile Store', N'Forums of the Mobile Store');
+SET IDENTITY_INSERT [CMSForums_ForumGroup] OFF;
+
+SET IDENTITY_INSERT [CMSForums_Forum] ON;
+INSERT INTO [CMSForums_Forum] ([ForumID], [ForumGroupID], [ForumCodeName], [ForumDisplayName], [ForumDescription], [ForumOpen], [ForumModerated], [ForumSendEmailsTo], [ForumDisplayEmails], [ForumRequireEmail], [ForumThreads], [ForumPosts], [ForumLastPostTime], [ForumLastPostUserName]) VALUES (1, 1, N'Phones', N'Phones', N'Questions about our phones', 1, 1, N'', 0, 0, 1, 2, '2006-03-03T12:00:00', N'Jane');
+SET IDENTITY_INSERT [CMSForums_Forum] OFF;
+
+SET IDENTITY_INSERT [CMSForums_ForumPost] ON;
+INSERT INTO [CMSForums_ForumPost] ([PostID], [PostForumID], [ParentPostID], [PostIDPath], [PostSubject], [PostText], [PostUserName], [PostUserEmail], [PostTime], [PostApprovedByUserID]) VALUES (1, 1, NULL, N'/1/1', N'Battery life of the 6680', N'How long does the battery last?', N'John', N'john.smith@example.com', '2006-03-03T10:00:00', 1);
+INSERT INTO [CMSForums_ForumPost] ([PostID], [PostForumID], [ParentPostID], [PostIDPath], [PostSubject], [PostText], [PostUserName], [PostUserEmail], [PostTime], [PostApprovedByUserID]) VALUES (2, 1, 1, N'/1/1/1', N'Re: Battery life of the 6680', N'About four hours of talk time.', N'Jane', N'jane@example.com', '2006-03-03T12:00:00', NULL);
+SET IDENTITY_INSERT [CMSForums_ForumPost] OFF;
+
+SET IDENTITY_INSERT [CMS_BizForm] ON;
+INSERT INTO [CMS_BizForm] ([FormID], [FormName], [FormDisplayName], [FormTableName], [FormItems], [FormDisplayText], [FormClearAfterSave], [FormRedirectToUrl], [FormSendToEmail], [FormSendFromEmail], [FormReportFields]) VALUES (1, N'ContactUs', N'Contact us', N'Form_ContactUs', 1, N'Thank you for your message.', 0, NULL, NULL, NULL, NULL);
+SET IDENTITY_INSERT [CMS_BizForm] OFF;
+SET IDENTITY_INSERT [Form_ContactUs] ON;
+INSERT INTO [Form_ContactUs] ([ItemID], [FirstName], [Email], [Message]) VALUES (1, N'Jane', N'jane@localhost', N'Please send me the price list.');
+SET IDENTITY_INSERT [Form_ContactUs] OFF;

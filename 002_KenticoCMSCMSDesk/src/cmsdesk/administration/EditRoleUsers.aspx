@@ -4,6 +4,11 @@
 <html>
 <head>
   <title>EditRoleUsers</title>
+  <script type="text/javascript">
+    function ConfirmDelete() { return confirm(document.getElementById('confirmationText').value); }
+    function AddUser(roleId) { window.open('AddUser.aspx?roleid=' + roleId, 'AddUser', 'width=400,height=400'); }
+    function GoBack() { location.href = 'RoleList.aspx'; }
+  </script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">

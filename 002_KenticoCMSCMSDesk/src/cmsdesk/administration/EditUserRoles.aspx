@@ -4,6 +4,11 @@
 <html>
 <head>
   <title>EditUserRoles</title>
+  <script type="text/javascript">
+    function ConfirmDelete() { return confirm(document.getElementById('confirmationText').value); }
+    function AddRole(userId) { window.open('AddRole.aspx?userid=' + userId, 'AddRole', 'width=400,height=400'); }
+    function GoBack() { location.href = 'UserList.aspx'; }
+  </script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">

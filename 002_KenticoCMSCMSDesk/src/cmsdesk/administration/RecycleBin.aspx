@@ -10,9 +10,9 @@
     <asp:Label ID="lblHeader" runat="server" />
     <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" AutoGenerateColumns="false" QueryName="cms.root.selectrecyclebin">
       <Columns>
-        <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("VersionHistoryID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /></ItemTemplate></asp:TemplateColumn>
+        <asp:TemplateColumn><ItemTemplate><a href='../content/Restore.aspx?versionHistoryID=<%# Eval("VersionHistoryID") %>' title='<%# restoreHint %>'><img src="../Design/Controls/Grid/restore.gif" alt='<%# restoreHint %>' /></a><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("VersionHistoryID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /></ItemTemplate></asp:TemplateColumn>
         <asp:BoundColumn DataField="NodeNamePath" />
-        <asp:BoundColumn DataField="ModifiedByUserID" />
+        <asp:BoundColumn DataField="ModifiedByUserFullName" />
         <asp:BoundColumn DataField="ModifiedWhen" />
       </Columns>
     </cms:QueryDataGrid>

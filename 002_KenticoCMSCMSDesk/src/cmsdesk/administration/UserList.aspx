@@ -4,6 +4,9 @@
 <html>
 <head>
   <title>UserList</title>
+  <script type="text/javascript">
+    function ConfirmDelete() { return confirm(document.getElementById('confirmationText').value); }
+  </script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">
@@ -12,7 +15,7 @@
     <asp:Label ID="lblHeader" runat="server" />
     <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" AutoGenerateColumns="false" OnDeleteCommand="DeleteItem">
       <Columns>
-        <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("UserID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /></ItemTemplate></asp:TemplateColumn>
+        <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("UserID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /> <a href="EditUser.aspx?id=<%# Eval("UserID") %>" title="<%# editHint %>">Edit</a> <a href="EditUserRoles.aspx?userid=<%# Eval("UserID") %>" title="<%# rolesHint %>">Roles</a></ItemTemplate></asp:TemplateColumn>
         <asp:BoundColumn DataField="UserName" />
         <asp:BoundColumn DataField="FullName" />
         <asp:BoundColumn DataField="Email" />

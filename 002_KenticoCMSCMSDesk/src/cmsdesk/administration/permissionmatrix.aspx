@@ -3,6 +3,9 @@
 <html>
 <head>
   <title>PermissionMatrix</title>
+  <script type="text/javascript">
+    function setPerm(roleId, permissionId, action) { location.href = document.getElementById('pageURL').value + '&action=' + action + '&RoleID=' + roleId + '&PermissionID=' + permissionId; }
+  </script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">

@@ -3,6 +3,9 @@
 <html>
 <head>
   <title>DocumentPermissions</title>
+  <script type="text/javascript">
+    function AddOperator(idPath) { window.open('DocumentPermissionsAddOperator.aspx?idpath=' + idPath, 'AddOperator', 'width=400,height=400'); }
+  </script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">

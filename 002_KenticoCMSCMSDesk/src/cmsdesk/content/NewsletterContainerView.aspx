@@ -10,8 +10,8 @@
     <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" AutoGenerateColumns="false">
       <Columns>
         <asp:BoundColumn DataField="NewsletterName" />
-        <asp:TemplateColumn />
-        <asp:TemplateColumn />
+        <asp:BoundColumn DataField="IssuesCount" />
+        <asp:BoundColumn DataField="SubscribersCount" />
       </Columns>
     </cms:QueryDataGrid>
   </form>

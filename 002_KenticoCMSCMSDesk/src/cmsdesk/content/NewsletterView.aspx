@@ -12,7 +12,7 @@
         <asp:BoundColumn DataField="NewsletterSubject" />
         <asp:BoundColumn DataField="NewsletterSentEmails" />
         <asp:BoundColumn DataField="NewsletterUnsubscriptions" />
-        <asp:BoundColumn DataField="NewsletterLastResult" />
+        <asp:TemplateColumn><ItemTemplate><%# GetStatus(Eval("NewsletterIssueID"), Eval("FailedCount"), Eval("NewsletterTimeReleased")) %></ItemTemplate></asp:TemplateColumn>
       </Columns>
     </cms:QueryDataGrid>
   </form>

@@ -11,10 +11,10 @@
     <asp:Label ID="lblHeader" runat="server" />
     <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" AutoGenerateColumns="false" OnDeleteCommand="DeleteItem" QueryName="cms.relationship.selectlist">
       <Columns>
-        <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("RelationshipID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /></ItemTemplate></asp:TemplateColumn>
-        <asp:BoundColumn DataField="LeftNodeID" />
+        <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("LeftNodeID") + "," + Eval("RightNodeID") + "," + Eval("RelationshipNameID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /></ItemTemplate></asp:TemplateColumn>
+        <asp:BoundColumn DataField="LeftNodeName" />
         <asp:BoundColumn DataField="RelationshipDisplayName" />
-        <asp:BoundColumn DataField="RightNodeID" />
+        <asp:BoundColumn DataField="RightNodeName" />
       </Columns>
     </cms:QueryDataGrid>
     <asp:Literal ID="ltlConfirmScript" runat="server" />

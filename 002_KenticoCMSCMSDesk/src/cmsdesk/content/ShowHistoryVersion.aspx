@@ -16,9 +16,9 @@
       <asp:Label ID="lblFileSize" runat="server" />
       <asp:Label ID="lblFileNameValue" runat="server" />
       <asp:Label ID="lblFileName" runat="server" />
+      <asp:Label ID="lblViewFile" runat="server" />
+      <asp:Literal ID="ltlViewFileValue" runat="server" />
     </asp:Panel>
-    <asp:Literal ID="ltlViewFileValue" runat="server" />
-    <asp:Label ID="lblViewFile" runat="server" />
   </form>
 </body>
 </html>

@@ -4,9 +4,20 @@
 <html>
 <head>
   <title>BrowseAndEditEmptyPage</title>
+  <script type="text/javascript">
+    var modePages = { view: 'viewFrameset.aspx', edit: 'edit.aspx', properties: 'properties.aspx', lock: 'lock.aspx', history: 'history.aspx', publish: 'publish.aspx', permissions: 'DocumentPermissions.aspx', relationships: 'Relationships.aspx' };
+    function SelectedIDPath() { return encodeURIComponent(document.getElementById('idpath').value); }
+    function ChooseMode(mode) { parent.frames['details'].location.href = modePages[mode] + '?newwindow=true&idpath=' + SelectedIDPath() + '&culture=' + encodeURIComponent(document.getElementById('lstCultures').value)<%= closeAndUpdate %>; }
+    function SetMode(mode) { }
+    function SelectNode(idpath) { document.getElementById('idpath').value = idpath; }
+    function ChangeCulture() { ChooseMode('edit'); }
+    function UpdateContentAndClose(url) { if (top.opener) { top.opener.location.href = url; } top.close(); }
+    function DeleteSelectedNode(destroy) { parent.frames['details'].location.href = 'TreeData.aspx?action=delete&closewindow=true&idpath=' + SelectedIDPath() + '&destroy=' + destroy + '&culture=' + encodeURIComponent(document.getElementById('lstCultures').value); }
+  </script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">
+    <input type="hidden" id="idpath" value="<%= HttpUtility.HtmlAttributeEncode(Request.QueryString["idpath"] + "") %>" />
     <asp:Panel ID="pnlRefreshScript" runat="server"></asp:Panel>
     <asp:Panel ID="pnlEmptyScript" runat="server"></asp:Panel>
     <skm:Menu ID="Menu2" runat="server" />

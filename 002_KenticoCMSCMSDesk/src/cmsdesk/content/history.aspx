@@ -13,9 +13,9 @@
     <asp:Label ID="lblHeader" runat="server" />
     <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" AutoGenerateColumns="false" QueryName="cms.versionhistory.selectlist">
       <Columns>
-        <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("VersionHistoryID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /></ItemTemplate></asp:TemplateColumn>
+        <asp:TemplateColumn><ItemTemplate><a href='ShowHistoryVersion.aspx?VersionHistoryID=<%# Eval("VersionHistoryID") %>' target="_blank" title='<%# viewHint %>'><img src="../Design/Controls/Grid/view.gif" alt='<%# viewHint %>' /></a><asp:HyperLink runat="server" Visible='<%# allowRollbackString %>' NavigateUrl='<%# "Rollback.aspx?VersionHistoryID=" + Eval("VersionHistoryID") + "&NodeID=" + Eval("NodeID") + "&idpath=" + idpath + "&culture=" + Request.QueryString["culture"] %>' ToolTip='<%# rollbackHint %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/rollback.gif" /><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("VersionHistoryID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /></ItemTemplate></asp:TemplateColumn>
         <asp:BoundColumn DataField="ModifiedWhen" />
-        <asp:BoundColumn DataField="ModifiedByUserID" />
+        <asp:BoundColumn DataField="ModifiedByUserFullName" />
         <asp:BoundColumn DataField="VersionNumber" />
         <asp:BoundColumn DataField="VersionComment" />
         <asp:BoundColumn DataField="PublishFrom" />

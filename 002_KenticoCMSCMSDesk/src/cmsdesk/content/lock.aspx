@@ -6,18 +6,19 @@
 </head>
 <body>
   <form id="form1" method="post" runat="server">
-    <asp:Button ID="btnCancel" runat="server" />
+    <asp:Button ID="btnCancel" runat="server" Visible="false" />
     <asp:Literal ID="ltlSetModeScript" runat="server" />
     <asp:Label ID="lblHeader" runat="server" />
     <asp:Label ID="lblInfo" runat="server" />
-    <asp:Button ID="btnCheckOut" runat="server" />
-    <asp:Button ID="btnCheckIn" runat="server" />
-    <asp:Button ID="btnUndoCheckOut" runat="server" />
-    <asp:Panel ID="pnlVersionInfo" runat="server"></asp:Panel>
-    <asp:Label ID="lblVersionNumber" runat="server" />
-    <asp:Label ID="lblVersionComment" runat="server" />
-    <asp:TextBox ID="txtVersionNumber" runat="server" />
-    <asp:TextBox ID="txtVersionComment" runat="server" />
+    <asp:Panel ID="pnlVersionInfo" runat="server">
+      <asp:Label ID="lblVersionNumber" runat="server" />
+      <asp:TextBox ID="txtVersionNumber" runat="server" />
+      <asp:Label ID="lblVersionComment" runat="server" />
+      <asp:TextBox ID="txtVersionComment" runat="server" />
+      <asp:Button ID="btnCheckOut" runat="server" />
+      <asp:Button ID="btnCheckIn" runat="server" />
+      <asp:Button ID="btnUndoCheckOut" runat="server" />
+    </asp:Panel>
   </form>
 </body>
 </html>

@@ -7,20 +7,20 @@
 </head>
 <body>
   <form id="form1" method="post" runat="server">
-    <asp:Label ID="lblHeader" runat="server" />
+    <asp:Label ID="lblHeader" runat="server" Text="Mobile phone" />
     <asp:Label ID="lblInfo" runat="server" />
     <asp:Label ID="lblError" runat="server" />
-    <asp:Label ID="lblPhoneName" runat="server" />
-    <asp:Label ID="lblPhoneMainPoints" runat="server" />
-    <asp:Label ID="lblPhoneDescription" runat="server" />
-    <asp:Label ID="lblPhonePhotoPath" runat="server" />
-    <asp:Label ID="lblPhoneWeight" runat="server" />
-    <asp:Label ID="lblPhoneStandByHours" runat="server" />
-    <asp:Label ID="lblPhoneTalkTimeHours" runat="server" />
-    <asp:Label ID="lblPhoneHasCamera" runat="server" />
-    <asp:Label ID="lblPhoneHasGPRS" runat="server" />
-    <asp:Label ID="lblPhoneHasBlootooth" runat="server" />
-    <asp:Button ID="btnOK" runat="server" />
+    <asp:Label ID="lblPhoneName" runat="server" Text="Phone name:" />
+    <asp:Label ID="lblPhoneMainPoints" runat="server" Text="Main points:" />
+    <asp:Label ID="lblPhoneDescription" runat="server" Text="Description:" />
+    <asp:Label ID="lblPhonePhotoPath" runat="server" Text="Photo:" />
+    <asp:Label ID="lblPhoneWeight" runat="server" Text="Weight (g):" />
+    <asp:Label ID="lblPhoneStandByHours" runat="server" Text="Stand-by time (hours):" />
+    <asp:Label ID="lblPhoneTalkTimeHours" runat="server" Text="Talk time (hours):" />
+    <asp:Label ID="lblPhoneHasCamera" runat="server" Text="Camera:" />
+    <asp:Label ID="lblPhoneHasGPRS" runat="server" Text="GPRS:" />
+    <asp:Label ID="lblPhoneHasBlootooth" runat="server" Text="Bluetooth:" />
+    <asp:Button ID="btnOK" runat="server" Text="OK" />
     <asp:Literal ID="ltlScript" runat="server" />
     <asp:CheckBox ID="chkPhoneHasCamera" runat="server" />
     <asp:CheckBox ID="chkPhoneHasGPRS" runat="server" />
@@ -33,7 +33,7 @@
     <asp:TextBox ID="txtPhoneTalkTimeHours" runat="server" />
     <input type="file" id="upload" runat="server" />
     <asp:Image ID="imgPhonePhoto" runat="server" />
-    <asp:Label ID="lblPhonePrice" runat="server" />
+    <asp:Label ID="lblPhonePrice" runat="server" Text="Price:" />
     <asp:TextBox ID="txtPhonePrice" runat="server" />
   </form>
 </body>

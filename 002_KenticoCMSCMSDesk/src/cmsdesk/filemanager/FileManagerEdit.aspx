@@ -5,15 +5,16 @@
   <title>FileManagerEdit</title>
 </head>
 <body>
-  <form id="form1" method="post" runat="server">
+  <form id="form1" method="post" enctype="multipart/form-data" runat="server">
     <asp:Label ID="lblHeader" runat="server" />
     <asp:Label ID="lblInfo" runat="server" />
     <asp:Label ID="lblError" runat="server" />
     <asp:Panel ID="pnlFile" runat="server">
       <asp:Button ID="btnFileOK" runat="server" />
-      <asp:RadioButton ID="radFileRename" runat="server" />
-      <asp:RadioButton ID="radFileUpdate" runat="server" />
+      <asp:RadioButton ID="radFileRename" runat="server" GroupName="FileAction" AutoPostBack="True" />
+      <asp:RadioButton ID="radFileUpdate" runat="server" GroupName="FileAction" AutoPostBack="True" />
       <asp:Label ID="lblFileUpdate" runat="server" />
+      <input type="file" id="upload" runat="server" />
       <asp:TextBox ID="txtFileName" runat="server" />
       <asp:Button ID="btnFileCancel" runat="server" />
       <asp:Label ID="lblFileName" runat="server" />
@@ -24,7 +25,6 @@
       <asp:Label ID="lblFolderName" runat="server" />
       <asp:TextBox ID="txtFolderName" runat="server" />
     </asp:Panel>
-    <input type="file" id="upload" runat="server" />
     <asp:Literal ID="ltlScript" runat="server" />
   </form>
 </body>

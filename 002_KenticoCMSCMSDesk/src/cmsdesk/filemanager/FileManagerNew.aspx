@@ -5,20 +5,21 @@
   <title>FileManagerNew</title>
 </head>
 <body>
-  <form id="form1" method="post" runat="server">
-    <input type="file" id="upload" runat="server" />
+  <form id="form1" method="post" enctype="multipart/form-data" runat="server">
     <asp:Label ID="lblHeader" runat="server" />
-    <asp:Button ID="btnOK" runat="server" />
-    <asp:Button ID="btnCancel" runat="server" />
     <asp:Label ID="lblInfo" runat="server" />
-    <asp:Label ID="lblFileName" runat="server" />
-    <asp:Literal ID="ltlScript" runat="server" />
-    <asp:Label ID="lblFolderName" runat="server" />
-    <asp:TextBox ID="txtFolderName" runat="server" />
-    <asp:RadioButton ID="radFile" runat="server" />
-    <asp:RadioButton ID="radFolder" runat="server" />
     <asp:Label ID="lblError" runat="server" />
-    <asp:Panel ID="pnlForm" runat="server"></asp:Panel>
+    <asp:Panel ID="pnlForm" runat="server">
+      <asp:RadioButton ID="radFile" runat="server" GroupName="NewItem" Checked="True" AutoPostBack="True" />
+      <asp:Label ID="lblFileName" runat="server" />
+      <input type="file" id="upload" runat="server" />
+      <asp:RadioButton ID="radFolder" runat="server" GroupName="NewItem" AutoPostBack="True" />
+      <asp:Label ID="lblFolderName" runat="server" />
+      <asp:TextBox ID="txtFolderName" runat="server" />
+      <asp:Button ID="btnOK" runat="server" />
+      <asp:Button ID="btnCancel" runat="server" />
+    </asp:Panel>
+    <asp:Literal ID="ltlScript" runat="server" />
   </form>
 </body>
 </html>

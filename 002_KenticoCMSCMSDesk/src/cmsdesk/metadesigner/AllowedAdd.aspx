@@ -8,7 +8,7 @@
   <form id="form1" method="post" runat="server">
     <asp:Label ID="lblHeader" runat="server" />
     <asp:TextBox ID="txtSearch" runat="server" />
-    <asp:ListBox ID="lstClasses" runat="server" />
+    <asp:ListBox ID="lstClasses" runat="server" SelectionMode="Multiple" />
     <asp:Button ID="btnSearch" runat="server" />
     <asp:Button ID="btnOK" runat="server" />
     <asp:Button ID="btnCancel" runat="server" />

@@ -10,7 +10,7 @@
     <asp:Label ID="lblError" runat="server" />
     <asp:Label ID="lblInfo" runat="server" />
     <asp:Button ID="btnOK" runat="server" />
-    <asp:TextBox ID="txtStyles" runat="server" />
+    <asp:TextBox ID="txtStyles" runat="server" TextMode="MultiLine" />
     <asp:Literal ID="ltlScript" runat="server" />
   </form>
 </body>

@@ -10,7 +10,7 @@
     <asp:Label ID="lblError" runat="server" />
     <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" AutoGenerateColumns="false" OnDeleteCommand="DeleteItem">
       <Columns>
-        <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("ClassID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /></ItemTemplate></asp:TemplateColumn>
+        <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("ClassID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /> <a href="ClassEdit.aspx?id=<%# Eval("ClassID") %>&applicationid=<%# Request.QueryString["applicationid"] %>" title="<%# editHint %>">Edit</a></ItemTemplate></asp:TemplateColumn>
         <asp:BoundColumn DataField="ClassDisplayName" />
         <asp:BoundColumn DataField="ClassName" />
       </Columns>

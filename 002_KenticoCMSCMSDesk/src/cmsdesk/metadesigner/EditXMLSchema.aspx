@@ -14,7 +14,7 @@
     <asp:Label ID="lblGenerate" runat="server" />
     <asp:Button ID="btnGenerate" runat="server" />
     <asp:TextBox ID="txtTableName" runat="server" />
-    <asp:TextBox ID="txtSchema" runat="server" />
+    <asp:TextBox ID="txtSchema" runat="server" TextMode="MultiLine" />
     <asp:Literal ID="ltlScript" runat="server" />
   </form>
 </body>

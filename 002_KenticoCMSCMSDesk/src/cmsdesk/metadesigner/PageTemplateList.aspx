@@ -9,7 +9,7 @@
   <form id="form1" method="post" runat="server">
     <cms:BasicDataGrid ID="BasicDataGrid1" runat="server" AutoGenerateColumns="false" OnDeleteCommand="DeleteItem">
       <Columns>
-        <asp:TemplateColumn />
+        <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("FileName") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /> <a href="PageTemplateEdit.aspx?filename=<%# HttpUtility.UrlEncode(Eval("FileName").ToString()) %>" title="<%# editHint %>">Edit</a></ItemTemplate></asp:TemplateColumn>
         <asp:BoundColumn DataField="Name" />
         <asp:BoundColumn DataField="FileName" />
       </Columns>

@@ -9,7 +9,7 @@
   <form id="form1" method="post" runat="server">
     <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" AutoGenerateColumns="false" OnDeleteCommand="DeleteItem">
       <Columns>
-        <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("PermissionID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /></ItemTemplate></asp:TemplateColumn>
+        <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("PermissionID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /> <a href="PermissionNameEdit.aspx?id=<%# Eval("PermissionID") %>&classid=<%# Request.QueryString["classid"] %>&resourceid=<%# Request.QueryString["resourceid"] %>" title="<%# editHint %>">Edit</a></ItemTemplate></asp:TemplateColumn>
         <asp:BoundColumn DataField="PermissionDisplayName" />
         <asp:BoundColumn DataField="PermissionName" />
       </Columns>

@@ -14,7 +14,7 @@
     <asp:Literal ID="ltlScript" runat="server" />
     <asp:Label ID="lblQueryName" runat="server" />
     <asp:Label ID="lblQueryText" runat="server" />
-    <asp:TextBox ID="txtQueryText" runat="server" />
+    <asp:TextBox ID="txtQueryText" runat="server" TextMode="MultiLine" />
     <asp:Label ID="lblQueryType" runat="server" />
     <asp:ListBox ID="lstQueryType" runat="server" />
     <asp:Label ID="lblRequiresTransaction" runat="server" />

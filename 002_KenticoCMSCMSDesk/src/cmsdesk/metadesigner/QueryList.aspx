@@ -10,7 +10,7 @@
     <asp:Label ID="lblHeader" runat="server" />
     <cms:BasicDataGrid ID="Grid1" runat="server" AutoGenerateColumns="false" OnDeleteCommand="DeleteItem">
       <Columns>
-        <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("QueryID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /></ItemTemplate></asp:TemplateColumn>
+        <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("QueryID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /> <a href="QueryEdit.aspx?queryid=<%# Eval("FullQueryName") %>" title="<%# editHint %>">Edit</a></ItemTemplate></asp:TemplateColumn>
         <asp:BoundColumn DataField="QueryID" />
       </Columns>
     </cms:BasicDataGrid>

@@ -8,8 +8,8 @@
   <form id="form1" method="post" runat="server">
     <asp:Button ID="btnUseDefault" runat="server" />
     <asp:Label ID="lblTransformationType" runat="server" />
-    <asp:RadioButton ID="radioXSLTTransformation" runat="server" />
-    <asp:RadioButton ID="radioASCXTransformation" runat="server" />
+    <asp:RadioButton ID="radioXSLTTransformation" runat="server" GroupName="TransformationType" />
+    <asp:RadioButton ID="radioASCXTransformation" runat="server" GroupName="TransformationType" />
     <asp:Label ID="lblHeader" runat="server" />
     <asp:Label ID="lblError" runat="server" />
     <asp:Label ID="lblInfo" runat="server" />
@@ -19,7 +19,7 @@
     <asp:Label ID="lblTransformationName" runat="server" />
     <asp:TextBox ID="txtTransformationName" runat="server" />
     <asp:Label ID="lblTransformationText" runat="server" />
-    <asp:TextBox ID="txtTransformation" runat="server" />
+    <asp:TextBox ID="txtTransformation" runat="server" TextMode="MultiLine" />
   </form>
 </body>
 </html>

@@ -12,7 +12,7 @@
     <asp:Literal ID="ltlScript" runat="server" />
     <cms:BasicDataGrid ID="Grid1" runat="server" AutoGenerateColumns="false" OnDeleteCommand="DeleteItem">
       <Columns>
-        <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("TransformationFullName") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /></ItemTemplate></asp:TemplateColumn>
+        <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("TransformationFullName") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /> <a href="TransformationEdit.aspx?transformation=<%# Eval("TransformationFullName") %>" title="<%# editHint %>">Edit</a></ItemTemplate></asp:TemplateColumn>
         <asp:BoundColumn DataField="TransformationName" />
         <asp:BoundColumn DataField="TransformationType" />
       </Columns>

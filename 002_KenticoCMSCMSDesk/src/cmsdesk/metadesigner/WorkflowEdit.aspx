@@ -7,20 +7,21 @@
 </head>
 <body>
   <form id="form1" method="post" runat="server">
-    <uc:WorkflowDesigner ID="WorkflowDesigner1" runat="server" />
     <asp:Label ID="lblHeader" runat="server" />
     <asp:Label ID="lblError" runat="server" />
     <asp:Label ID="lblInfo" runat="server" />
-    <asp:Button ID="btnOK" runat="server" />
-    <asp:Button ID="btnCancel" runat="server" />
-    <asp:Literal ID="ltlScript" runat="server" />
     <asp:Label ID="lblWorkflowID" runat="server" />
     <asp:Label ID="lblWorkflowIDValue" runat="server" />
     <asp:Label ID="lblWorkflowDisplayName" runat="server" />
     <asp:TextBox ID="txtWorkflowDisplayName" runat="server" />
     <asp:Label ID="lblWorkflowName" runat="server" />
     <asp:TextBox ID="txtWorkflowName" runat="server" />
-    <asp:Panel ID="pnlSteps" runat="server"></asp:Panel>
+    <asp:Button ID="btnOK" runat="server" />
+    <asp:Button ID="btnCancel" runat="server" />
+    <asp:Literal ID="ltlScript" runat="server" />
+    <asp:Panel ID="pnlSteps" runat="server">
+      <uc:WorkflowDesigner ID="WorkflowDesigner1" runat="server" />
+    </asp:Panel>
   </form>
 </body>
 </html>

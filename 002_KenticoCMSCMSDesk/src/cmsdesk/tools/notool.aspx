@@ -6,7 +6,7 @@
 </head>
 <body>
   <form id="form1" method="post" runat="server">
-
+    <%= choose %>
   </form>
 </body>
 </html>

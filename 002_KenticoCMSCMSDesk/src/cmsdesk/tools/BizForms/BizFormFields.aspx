@@ -3,6 +3,9 @@
 <html>
 <head>
   <title>BizFormFields</title>
+  <script type="text/javascript">
+    function CloseAndRefresh() { opener.location.replace(opener.location.href); window.close(); }
+  </script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">

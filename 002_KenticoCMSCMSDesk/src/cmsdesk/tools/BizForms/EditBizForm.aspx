@@ -4,6 +4,11 @@
 <html>
 <head>
   <title>EditBizForm</title>
+  <script type="text/javascript">
+    function ConfirmDelete() { return confirm(document.getElementById('confirmationText').value); }
+    function EditField(formId, field) { location.href = 'EditBizFormField.aspx?id=' + formId + '&field=' + field; }
+    function GoBack() { location.href = 'BizFormList.aspx'; }
+  </script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">

@@ -3,6 +3,9 @@
 <html>
 <head>
   <title>EditBizFormField</title>
+  <script type="text/javascript">
+    function GoBack(formId) { location.href = 'EditBizForm.aspx?id=' + formId; }
+  </script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">

@@ -6,7 +6,7 @@
 </head>
 <body>
   <form id="form1" method="post" runat="server">
-    <asp:DataGrid ID="gridData" runat="server" />
+    <asp:DataGrid ID="gridData" runat="server" AutoGenerateColumns="false" />
   </form>
 </body>
 </html>

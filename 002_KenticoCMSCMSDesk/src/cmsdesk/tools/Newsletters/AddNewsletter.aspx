@@ -3,6 +3,9 @@
 <html>
 <head>
   <title>AddNewsletter</title>
+  <script type="text/javascript">
+    function CloseAndRefresh() { window.opener.location.reload(); window.close(); }
+  </script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">

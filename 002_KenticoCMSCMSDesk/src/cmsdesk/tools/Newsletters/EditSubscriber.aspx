@@ -3,6 +3,9 @@
 <html>
 <head>
   <title>EditSubscriber</title>
+  <script type="text/javascript">
+    function GoBack() { location.href = 'SubscriberList.aspx'; }
+  </script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">

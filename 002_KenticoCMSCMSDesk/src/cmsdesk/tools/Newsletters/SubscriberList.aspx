@@ -4,18 +4,21 @@
 <html>
 <head>
   <title>SubscriberList</title>
+  <script type="text/javascript">
+    function ConfirmDelete() { return confirm(document.getElementById('confirmationText').value); }
+  </script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">
     <asp:Button ID="btnNew" runat="server" />
     <asp:Label ID="lblHeader" runat="server" />
-    <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" AutoGenerateColumns="false" OnDeleteCommand="DeleteItem">
+    <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" EnableViewState="false" AutoGenerateColumns="false" OnDeleteCommand="DeleteItem">
       <Columns>
-        <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("SubscriberID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /></ItemTemplate></asp:TemplateColumn>
-        <asp:BoundColumn DataField="FullName" />
-        <asp:BoundColumn DataField="Email" />
-        <asp:BoundColumn DataField="FirstName" />
-        <asp:BoundColumn DataField="LastName" />
+        <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("SubscriberID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /> <asp:HyperLink ID="lnkEdit" runat="server" NavigateUrl='<%# "EditSubscriber.aspx?id=" + Eval("SubscriberID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/edit.gif" Text="Edit" ToolTip='<%# editHint %>' /> <asp:HyperLink ID="lnkNewsletters" runat="server" NavigateUrl='<%# "EditNewsletters.aspx?subscriberid=" + Eval("SubscriberID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/newsletters.gif" Text="Newsletters" ToolTip='<%# newslettersHint %>' /></ItemTemplate></asp:TemplateColumn>
+        <asp:BoundColumn DataField="SubscriberFullName" />
+        <asp:BoundColumn DataField="SubscriberEmail" />
+        <asp:BoundColumn DataField="SubscriberFirstName" />
+        <asp:BoundColumn DataField="SubscriberLastName" />
       </Columns>
     </cms:QueryDataGrid>
     <asp:Literal ID="ltlConfirmScript" runat="server" />

@@ -8,19 +8,21 @@
 <body>
   <form id="form1" method="post" runat="server">
     <asp:Label ID="lblHeader" runat="server" />
-    <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" AutoGenerateColumns="false">
+    <%= choose %>
+    <asp:Panel ID="PanelGrid" runat="server">
+    <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" AutoGenerateColumns="false" DataBindByDefault="false">
       <Columns>
         <asp:TemplateColumn><ItemTemplate><asp:CheckBox ID="chkSelect" runat="server" /><asp:Literal ID="ltlTaskID" runat="server" Visible="false" Text='<%# Eval("TaskID") %>' /></ItemTemplate></asp:TemplateColumn>
         <asp:BoundColumn DataField="TaskTitle" />
         <asp:BoundColumn DataField="TaskType" />
-        <asp:BoundColumn DataField="TaskTimeStamp" />
+        <asp:TemplateColumn><ItemTemplate><%# GetStatus(Eval("TaskID"), Eval("FailedCount"), Eval("NewCount"), Eval("ApprovedCount")) %></ItemTemplate></asp:TemplateColumn>
       </Columns>
     </cms:QueryDataGrid>
     <asp:Button ID="btnSyncSelected" runat="server" />
     <asp:Button ID="btnSyncAll" runat="server" />
     <asp:Button ID="btnDeleteSelected" runat="server" />
+    </asp:Panel>
     <asp:Literal ID="ltlScript" runat="server" />
-    <asp:Panel ID="PanelGrid" runat="server"></asp:Panel>
   </form>
 </body>
 </html>

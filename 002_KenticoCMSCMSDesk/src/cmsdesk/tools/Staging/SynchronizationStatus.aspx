@@ -12,7 +12,7 @@
       <Columns>
         <asp:BoundColumn DataField="ServerName" />
         <asp:BoundColumn DataField="SyncTimeStamp" />
-        <asp:BoundColumn DataField="SyncErrorMessage" />
+        <asp:TemplateColumn><ItemTemplate><%# GetResult(Eval("SyncErrorMessage")) %></ItemTemplate></asp:TemplateColumn>
       </Columns>
     </cms:QueryDataGrid>
   </form>

@@ -5,6 +5,9 @@
 <html>
 <head>
   <title>EditCountry</title>
+  <script type="text/javascript">
+    function ConfirmDelete() { return confirm(document.getElementById('confirmationText').value); }
+  </script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">
@@ -12,15 +15,16 @@
     <asp:Label ID="lblInfo" runat="server" />
     <form:DataForm ID="DataForm1" runat="server" />
     <asp:Literal ID="ltlScript" runat="server" />
+    <asp:PlaceHolder ID="plcStates" runat="server">
     <asp:Button ID="btnNew" runat="server" />
     <asp:Literal ID="ltlConfirmScript" runat="server" />
-    <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" AutoGenerateColumns="false" OnDeleteCommand="DeleteItem" QueryName="com.state.selectlist">
+    <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" EnableViewState="false" AutoGenerateColumns="false" OnDeleteCommand="DeleteItem" QueryName="com.state.selectlist">
       <Columns>
-        <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("StateID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /></ItemTemplate></asp:TemplateColumn>
+        <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("StateID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /> <asp:HyperLink ID="lnkEdit" runat="server" NavigateUrl='<%# "EditState.aspx?id=" + Eval("StateID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/edit.gif" Text="Edit" ToolTip='<%# editHint %>' /></ItemTemplate></asp:TemplateColumn>
         <asp:BoundColumn DataField="StateName" />
       </Columns>
     </cms:QueryDataGrid>
-    <asp:PlaceHolder ID="plcStates" runat="server"></asp:PlaceHolder>
+    </asp:PlaceHolder>
   </form>
 </body>
 </html>

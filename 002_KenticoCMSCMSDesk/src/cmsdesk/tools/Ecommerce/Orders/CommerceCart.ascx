@@ -5,7 +5,7 @@
         <asp:TemplateColumn><ItemTemplate> <asp:TextBox ID="txtUnits" runat="server" Columns="4" Text='<%# Eval("Units") %>' /></ItemTemplate></asp:TemplateColumn>
         <asp:BoundColumn DataField="UnitPrice" />
         <asp:BoundColumn DataField="Subtotal" />
-        <asp:BoundColumn DataField="VAT" />
+        <asp:BoundColumn DataField="VatRate" />
         <asp:TemplateColumn><ItemTemplate> <asp:CheckBox ID="chkRemove" runat="server" /></ItemTemplate></asp:TemplateColumn>
       </Columns>
     </asp:DataGrid>

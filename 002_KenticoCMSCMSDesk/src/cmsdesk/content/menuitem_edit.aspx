@@ -1,0 +1,1 @@
+MenuItem_Edit.aspx

@@ -1,0 +1,1 @@
+NewsletterView.aspx
