@@ -44,7 +44,8 @@ namespace Kentico.CMS.TreeEngine
 
 		/// <summary>
 		/// The kind of the path is read from the path itself: a path of node IDs is an ID path,
-		/// any other an alias path (see TreeProvider.GetPathType).
+		/// any other an alias path (see TreeProvider.GetPathType); a node's parent path of this
+		/// type is its alias path's parent.
 		/// </summary>
 		Explicit = 3,
 		Single = Explicit,

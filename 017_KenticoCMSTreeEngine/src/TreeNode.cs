@@ -219,6 +219,7 @@ namespace Kentico.CMS.TreeEngine
 					currentPath = Convert.ToString(this.GetValue("IDPath")) + "";
 					break;
 				case TreePathTypeEnum.AliasPath:
+				case TreePathTypeEnum.Explicit:
 					if (this.GetValue("AliasPath") == DBNull.Value)
 					{
 						currentPath = "";

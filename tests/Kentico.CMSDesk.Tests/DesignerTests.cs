@@ -81,6 +81,13 @@ namespace Kentico.CMSDesk.Tests
             return desk.App.Request(url, WebApplication.PostBack(desk.Open(url), fields));
         }
 
+        string DeleteRow(string list, string row)
+        {
+            string page = desk.Open(list);
+            string button = Regex.Match(page, "name=\"(QueryDataGrid1\\$ctl\\d+\\$btnDelete)\"[^\n]*" + row).Groups[1].Value;
+            return desk.App.Request(list, WebApplication.PostBack(page, button + ".x", "1", button + ".y", "1"));
+        }
+
         [Fact]
         public void FileManagerCreatesCopiesRenamesMovesAndDeletes()
         {
@@ -140,10 +147,20 @@ namespace Kentico.CMSDesk.Tests
         }
 
         [Fact]
-        public void NewApplicationIsListedInTheTree()
+        public void NewApplicationIsListedInTheTreeAndDeleted()
         {
             Assert.Contains("The application was created.", Post("cmsdesk/metadesigner/ApplicationEdit.aspx?action=insert", "txtApplicationDisplayName", "Catalogue", "txtApplicationName", "catalogue", "btnOK", "OK"));
             Assert.Contains("Catalogue", desk.Open("cmsdesk/metadesigner/DesignerTreeData.aspx?nodeid=/apps&action=expandnode"));
+
+            DeleteRow("cmsdesk/metadesigner/ApplicationList.aspx", "<td>Catalogue</td>");
+            Assert.DoesNotContain("Catalogue", desk.Open("cmsdesk/metadesigner/ApplicationList.aspx"));
+        }
+
+        [Fact]
+        public void ApplicationWithClassesIsNotDeleted()
+        {
+            Assert.Contains("id=\"lblError\">The application cannot be deleted because it still contains classes.<", DeleteRow("cmsdesk/metadesigner/ApplicationList.aspx", "<td>Mobile Store</td>"));
+            Assert.Contains("<td>Mobile Store</td>", desk.Open("cmsdesk/metadesigner/ApplicationList.aspx"));
         }
 
         [Fact]
@@ -161,6 +178,14 @@ namespace Kentico.CMSDesk.Tests
         {
             Assert.Contains("The changes were saved.", Post("cmsdesk/metadesigner/RelationshipNameEdit.aspx?id=1", "txtRelationshipDisplayName", "Belongs to", "txtRelationshipName", "belongsto", "btnOK", "OK"));
             Assert.Contains("<td>Belongs to</td>", desk.Open("cmsdesk/metadesigner/RelationshipNamesList.aspx"));
+        }
+
+        [Fact]
+        public void NewRelationshipNameIsDeleted()
+        {
+            Post("cmsdesk/metadesigner/RelationshipNameEdit.aspx?action=insert", "txtRelationshipDisplayName", "Replaces", "txtRelationshipName", "replaces", "btnOK", "OK");
+            DeleteRow("cmsdesk/metadesigner/RelationshipNamesList.aspx", "<td>Replaces</td>");
+            Assert.DoesNotContain("Replaces", desk.Open("cmsdesk/metadesigner/RelationshipNamesList.aspx"));
         }
 
         [Fact]
@@ -287,11 +312,8 @@ namespace Kentico.CMSDesk.Tests
         public void StagingServerIsDeleted()
         {
             Post("cmsdesk/tools/Staging/EditServer.aspx?id=0", "txtServerName", "Gone", "txtServerURL", "http://127.0.0.1:9/SyncReceiver.asmx", "btnOK", "OK");
-            const string list = "cmsdesk/tools/Staging/ManageServers.aspx";
-            string page = desk.Open(list);
-            string row = Regex.Match(page, "name=\"(QueryDataGrid1\\$ctl\\d+\\$btnDelete)\"[^\n]*<td>Gone</td>").Groups[1].Value;
-            desk.App.Request(list, WebApplication.PostBack(page, row + ".x", "1", row + ".y", "1"));
-            Assert.DoesNotContain("<td>Gone</td>", desk.Open(list));
+            DeleteRow("cmsdesk/tools/Staging/ManageServers.aspx", "<td>Gone</td>");
+            Assert.DoesNotContain("<td>Gone</td>", desk.Open("cmsdesk/tools/Staging/ManageServers.aspx"));
         }
 
         [Fact]

@@ -1,3 +1,6 @@
+using System;
+using System.Diagnostics;
+using System.IO;
 using System.Text.RegularExpressions;
 using Kentico.TestHost;
 using Xunit;
@@ -52,6 +55,24 @@ namespace Kentico.CMSDesk.Tests
         public void PageOpensWithItsContent(string url, string fragment)
         {
             Assert.Contains(fragment, desk.Open(url));
+        }
+
+        [Fact]
+        public void ResentIssueReachesTheMailServer()
+        {
+            const string status = "cmsdesk/content/IssueStatus.aspx?issueid=1";
+            string mails = Path.Combine(Path.GetTempPath(), "newsletter-mails-" + Guid.NewGuid().ToString("N"));
+            Process sink = Desk.StartSmtpSink(mails);
+            try
+            {
+                Post(status, "QueryDataGrid1$ctl01$btnResend", "Resend");
+                Assert.DoesNotContain("john.smith@example.com", desk.Open(status));
+                Assert.Contains("To: john.smith@example.com", File.ReadAllText(Directory.GetFiles(Path.Combine(mails, "new"))[0]));
+            }
+            finally
+            {
+                sink.Kill();
+            }
         }
 
         string Post(string url, params string[] fields)

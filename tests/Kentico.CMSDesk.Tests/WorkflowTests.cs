@@ -81,7 +81,7 @@ namespace Kentico.CMSDesk.Tests
             Post(lockUrl, "btnCheckIn", "Check in");
             string publish = "cmsdesk/content/publish.aspx?idpath=/4/5";
             string mails = Path.Combine(Path.GetTempPath(), "workflow-mails-" + Guid.NewGuid().ToString("N"));
-            Process sink = StartSmtpSink(mails);
+            Process sink = Desk.StartSmtpSink(mails);
             try
             {
                 Assert.Contains("value=\"Approve\"", Post(publish, "btnSubmitToApprove", "Submit for approval", "txtComment", "please", "chkSendMail", "on"));
@@ -150,29 +150,6 @@ namespace Kentico.CMSDesk.Tests
         string Post(string url, params string[] fields)
         {
             return desk.App.Request(url, WebApplication.PostBack(desk.Open(url), fields));
-        }
-
-        /// <summary>
-        /// Starts Debian's aiosmtpd on the SMTP server of web.config (127.0.0.1:25), keeping the
-        /// mails in the Maildir folder.
-        /// </summary>
-        static Process StartSmtpSink(string folder)
-        {
-            Process sink = Process.Start(new ProcessStartInfo("/usr/bin/python3", "-m aiosmtpd -n -l 127.0.0.1:25 -c aiosmtpd.handlers.Mailbox " + folder) { UseShellExecute = false });
-            for (int i = 0; i < 100; i++)
-            {
-                try
-                {
-                    new TcpClient("127.0.0.1", 25).Close();
-                    return sink;
-                }
-                catch (SocketException)
-                {
-                    System.Threading.Thread.Sleep(100);
-                }
-            }
-            sink.Kill();
-            throw new InvalidOperationException("The SMTP sink did not start.");
         }
     }
 }
