@@ -97,15 +97,27 @@ namespace Kentico.CMS.CMSControls
 		#region "Methods"
 
 		/// <summary>
-		/// Runs the query when the page has set no data source.
+		/// Runs the query when the page has set no data source. On a postback the rows come back
+		/// from the view state, so that the commands of their buttons are raised, and the query
+		/// runs again after them.
 		/// </summary>
 		protected override void OnLoad(EventArgs e)
 		{
-			if ((DataSource == null) && (QueryName != ""))
+			if ((DataSource == null) && (QueryName != "") && !Page.IsPostBack)
 			{
 				LoadData();
 			}
 			base.OnLoad(e);
+		}
+
+
+		protected override void OnPreRender(EventArgs e)
+		{
+			if (Page.IsPostBack && (DataSource == null) && (QueryName != ""))
+			{
+				ReloadData();
+			}
+			base.OnPreRender(e);
 		}
 
 

@@ -8,7 +8,7 @@
 <body>
   <form id="form1" method="post" runat="server">
     <asp:Label ID="lblHeader" runat="server" />
-    <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" EnableViewState="false" AutoGenerateColumns="false">
+    <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" AutoGenerateColumns="false">
       <Columns>
         <asp:TemplateColumn><ItemTemplate><%# Eval("SubscriberEmail") %> <asp:Button ID="btnResend" runat="server" CommandName="Resend" CommandArgument='<%# Eval("NewsletterEmailID") %>' /></ItemTemplate></asp:TemplateColumn>
         <asp:BoundColumn DataField="NewsletterReleaseDate" />

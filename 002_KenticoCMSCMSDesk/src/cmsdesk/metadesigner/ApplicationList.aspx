@@ -7,7 +7,7 @@
 </head>
 <body>
   <form id="form1" method="post" runat="server">
-    <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" EnableViewState="false" AutoGenerateColumns="false" OnDeleteCommand="DeleteItem" QueryName="CMS.Application.SelectList">
+    <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" AutoGenerateColumns="false" OnDeleteCommand="DeleteItem" QueryName="CMS.Application.SelectList">
       <Columns>
         <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("ApplicationID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /> <a href="ApplicationEdit.aspx?id=<%# Eval("ApplicationID") %>" title="<%# editHint %>">Edit</a></ItemTemplate></asp:TemplateColumn>
         <asp:BoundColumn DataField="ApplicationDisplayName" />

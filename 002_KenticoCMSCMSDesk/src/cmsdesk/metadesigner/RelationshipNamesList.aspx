@@ -8,7 +8,7 @@
 <body>
   <form id="form1" method="post" runat="server">
     <asp:Label ID="lblHeader" runat="server" />
-    <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" EnableViewState="false" AutoGenerateColumns="false" OnDeleteCommand="DeleteItem" QueryName="cms.relationshipname.selectall">
+    <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" AutoGenerateColumns="false" OnDeleteCommand="DeleteItem" QueryName="cms.relationshipname.selectall">
       <Columns>
         <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("RelationshipNameID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /> <a href="RelationshipNameEdit.aspx?id=<%# Eval("RelationshipNameID") %>" title="<%# editHint %>">Edit</a></ItemTemplate></asp:TemplateColumn>
         <asp:BoundColumn DataField="RelationshipDisplayName" />

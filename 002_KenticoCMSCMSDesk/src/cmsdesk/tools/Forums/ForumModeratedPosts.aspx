@@ -8,7 +8,7 @@
 <body>
   <form id="form1" method="post" runat="server">
     <asp:Label ID="lblHeader" runat="server" />
-    <cms:QueryDataGrid ID="DataGrid1" runat="server" EnableViewState="false" AutoGenerateColumns="false" QueryName="cmsforums.forumpost.selectlist" WhereCondition="PostApprovedByUserID IS NULL">
+    <cms:QueryDataGrid ID="DataGrid1" runat="server" AutoGenerateColumns="false" QueryName="cmsforums.forumpost.selectlist" WhereCondition="PostApprovedByUserID IS NULL">
       <Columns>
         <asp:BoundColumn DataField="PostID" Visible="false" />
         <asp:TemplateColumn><ItemTemplate><asp:CheckBox ID="chkApprove" runat="server" /></ItemTemplate></asp:TemplateColumn>

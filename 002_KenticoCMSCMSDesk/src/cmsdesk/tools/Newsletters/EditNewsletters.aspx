@@ -16,7 +16,7 @@
     <asp:Literal ID="ltlButtonAddNewsletter" runat="server" />
     <asp:Literal ID="ltlConfirmScript" runat="server" />
     <asp:Label ID="lblHeader" runat="server" />
-    <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" EnableViewState="false" AutoGenerateColumns="false" OnDeleteCommand="DeleteItem">
+    <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" AutoGenerateColumns="false" OnDeleteCommand="DeleteItem">
       <Columns>
         <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("NewsletterID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /></ItemTemplate></asp:TemplateColumn>
         <asp:BoundColumn DataField="NewsletterName" />

@@ -9,7 +9,7 @@
   <form id="form1" method="post" runat="server">
     <asp:Label ID="lblHeader" runat="server" />
     <asp:Button ID="btnCompleteSync" runat="server" />
-    <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" EnableViewState="false" AutoGenerateColumns="false" OnDeleteCommand="DeleteItem" OnEditCommand="CompleteSynchronization">
+    <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" AutoGenerateColumns="false" OnDeleteCommand="DeleteItem" OnEditCommand="CompleteSynchronization">
       <Columns>
         <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("ServerID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /> <a href="EditServer.aspx?id=<%# Eval("ServerID") %>" title="<%# editHint %>">Edit</a></ItemTemplate></asp:TemplateColumn>
         <asp:BoundColumn DataField="ServerName" />

@@ -11,7 +11,7 @@
 <body>
   <form id="form1" method="post" runat="server">
     <asp:Label ID="lblHeader" runat="server" />
-    <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" EnableViewState="false" AutoGenerateColumns="false" OnDeleteCommand="DeleteItem" QueryName="com.customer.selectlist">
+    <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" AutoGenerateColumns="false" OnDeleteCommand="DeleteItem" QueryName="com.customer.selectlist">
       <Columns>
         <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("CustomerID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /> <asp:HyperLink ID="lnkEdit" runat="server" NavigateUrl='<%# "EditCustomer.aspx?id=" + Eval("CustomerID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/edit.gif" Text="Edit" ToolTip='<%# editHint %>' /> <asp:HyperLink ID="lnkOrders" runat="server" NavigateUrl='<%# "../Orders/OrderList.aspx?customerid=" + Eval("CustomerID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/orders.gif" Text="Orders" ToolTip='<%# viewOrdersHint %>' /></ItemTemplate></asp:TemplateColumn>
         <asp:BoundColumn DataField="CustomerLastName" />

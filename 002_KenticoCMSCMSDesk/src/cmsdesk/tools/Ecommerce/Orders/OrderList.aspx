@@ -11,7 +11,7 @@
 <body>
   <form id="form1" method="post" runat="server">
     <asp:Label ID="lblHeader" runat="server" />
-    <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" EnableViewState="false" AutoGenerateColumns="false" OnDeleteCommand="DeleteItem" QueryName="com.order.selectlist">
+    <cms:QueryDataGrid ID="QueryDataGrid1" runat="server" AutoGenerateColumns="false" OnDeleteCommand="DeleteItem" QueryName="com.order.selectlist">
       <Columns>
         <asp:TemplateColumn><ItemTemplate><asp:ImageButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("OrderID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/delete.gif" AlternateText="Delete" /> <asp:HyperLink ID="lnkEdit" runat="server" NavigateUrl='<%# "EditOrder.aspx?id=" + Eval("OrderID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/edit.gif" Text="Edit" ToolTip='<%# editHint %>' /> <asp:ImageButton ID="btnComplete" Visible='<%# NotCompleted(Eval("OrderStatusID")) %>' runat="server" CommandName="Complete" CommandArgument='<%# Eval("OrderID") %>' ImageUrl="~/cmsdesk/Design/Controls/Grid/complete.gif" AlternateText="Complete" /></ItemTemplate></asp:TemplateColumn>
         <asp:BoundColumn DataField="OrderID" />
