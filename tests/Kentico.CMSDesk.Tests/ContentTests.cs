@@ -92,6 +92,17 @@ namespace Kentico.CMSDesk.Tests
         }
 
         [Fact]
+        public void CMSFormOfEditInsertsAnUploadedFile()
+        {
+            const string url = "cmsdesk/content/edit.aspx?idpath=/2&action=insert&classname=cms.file";
+            desk.App.Request(url, WebApplication.PostBack(desk.Open(url), "CMSForm1$ctl00$FileDescription", "Manual", "CMSForm1$ctl00$btnOK", "OK"), "CMSForm1$ctl00$FileBinary$fileUpload", "manual.txt", System.Text.Encoding.UTF8.GetBytes("Read me first."));
+
+            string idPath = Regex.Match(desk.Open("cmsdesk/content/TreeData.aspx?nodeid=/2&value=/2&action=expandnode"), @"nodeTxt_(/2/\d+)\\"" class=\\""TreeNodeText\\"" title=\\""manual.txt").Groups[1].Value;
+            string view = desk.Open("cmsdesk/content/ViewFile.aspx?idpath=" + idPath);
+            Assert.Contains("Read me first.", desk.Open(Regex.Match(view, "href=\"/(GetFile.aspx\\?nodeid=\\d+)\"").Groups[1].Value));
+        }
+
+        [Fact]
         public void EditNonCoupledInsertsAFolder()
         {
             Assert.Contains("RefreshAfterInsert", Post("cmsdesk/content/EditNonCoupled.aspx?idpath=/4&action=insert&classname=cms.folder", "txtNodeName", "Archive", "btnOK", "OK"));
@@ -125,6 +136,41 @@ namespace Kentico.CMSDesk.Tests
             string view = desk.Open("cmsdesk/content/ViewFile.aspx?idpath=" + idPath);
             Assert.Contains("/home/pricelist.txt", view);
             Assert.Contains("Nokia 6680 449", desk.Open(Regex.Match(view, "href=\"/(GetFile.aspx\\?nodeid=\\d+)\"").Groups[1].Value));
+        }
+
+        [Fact]
+        public void AttachmentIsUploadedListedAndDeleted()
+        {
+            const string lockUrl = "cmsdesk/content/lock.aspx?idpath=/2/3", url = "cmsdesk/content/attachments.aspx?idpath=/2/3";
+            Post(lockUrl, "btnCheckOut", "Check out");
+            desk.App.Request(url, WebApplication.PostBack(desk.Open(url), "btnSave", "Save"), "upload", "leaflet.txt", System.Text.Encoding.UTF8.GetBytes("leaflet"));
+            string page = desk.Open(url);
+            Assert.Contains("<td>leaflet-0001.txt</td>", page);
+
+            string delete = Regex.Match(page, "__doPostBack\\(&#39;(CMSDataGrid1\\$ctl\\d+\\$deleteButton)&#39;").Groups[1].Value;
+            desk.App.Request(url, WebApplication.PostBack(page, "__EVENTTARGET", delete));
+            Assert.DoesNotContain("leaflet-0001.txt", desk.Open(url));
+            Post(lockUrl, "btnUndoCheckOut", "Undo check-out");
+        }
+
+        [Fact]
+        public void PhonePhotoIsUploadedIntoTheFilesFolder()
+        {
+            string folder = System.IO.Path.Combine(WebApplication.RepositoryRoot, "002_KenticoCMSCMSDesk/src/files/products");
+            try
+            {
+                const string url = "cmsdesk/content/phone_edit.aspx?idpath=/7/8/9&action=edit";
+                desk.App.Request(url, WebApplication.PostBack(desk.Open(url), "btnOK", "OK"), "upload", "photo.jpg", new byte[] { 0xFF, 0xD8, 0xFF });
+                string photo = Regex.Match(desk.Open(url), "id=\"imgPhonePhoto\" src=\"/files/+products(/[^/]+/photo.jpg)\"").Groups[1].Value;
+                Assert.Equal(new byte[] { 0xFF, 0xD8, 0xFF }, System.IO.File.ReadAllBytes(folder + photo));
+            }
+            finally
+            {
+                if (System.IO.Directory.Exists(folder))
+                {
+                    System.IO.Directory.Delete(folder, true);
+                }
+            }
         }
 
         [Fact]

@@ -124,6 +124,27 @@ namespace Kentico.CMSDesk.Tests
         }
 
         [Fact]
+        public void FileManagerUploadsAFileAndUpdatesIt()
+        {
+            string file = System.IO.Path.Combine(WebApplication.RepositoryRoot, "002_KenticoCMSCMSDesk/src/files/uploaded.txt");
+            try
+            {
+                const string newItem = "cmsdesk/filemanager/FileManagerNew.aspx?idpath=/";
+                Assert.Contains("The file was uploaded.", desk.App.Request(newItem, WebApplication.PostBack(desk.Open(newItem), "NewItem", "radFile", "btnOK", "OK"), "upload", "uploaded.txt", System.Text.Encoding.UTF8.GetBytes("first")));
+                Assert.Contains("<td>uploaded.txt</td>", desk.Open("cmsdesk/filemanager/FileManagerListing.aspx?idpath=/"));
+
+                const string edit = "cmsdesk/filemanager/FileManagerEdit.aspx?idpath=/uploaded.txt";
+                string page = desk.App.Request(edit, WebApplication.PostBack(desk.Open(edit), "__EVENTTARGET", "radFileUpdate", "FileAction", "radFileUpdate"));
+                Assert.Contains("The file was updated.", desk.App.Request(edit, WebApplication.PostBack(page, "FileAction", "radFileUpdate", "btnFileOK", "OK"), "upload", "new.txt", System.Text.Encoding.UTF8.GetBytes("second")));
+                Assert.Equal("second", System.IO.File.ReadAllText(file));
+            }
+            finally
+            {
+                System.IO.File.Delete(file);
+            }
+        }
+
+        [Fact]
         public void StagingServerIsAddedAndItsCompleteSynchronizationFailsToConnect()
         {
             Assert.Contains("Location: /cmsdesk/tools/Staging/ManageServers.aspx", Post("cmsdesk/tools/Staging/EditServer.aspx?id=0", "txtServerName", "Target", "txtServerURL", "http://127.0.0.1:9/SyncReceiver.asmx", "btnOK", "OK"));

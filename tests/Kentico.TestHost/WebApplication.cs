@@ -126,7 +126,7 @@ namespace Kentico.TestHost
             const BindingFlags flags = BindingFlags.NonPublic | BindingFlags.Static;
             manager.GetField("mLicenseWasCheckedOK", flags).SetValue(null, true);
             Hashtable results = (Hashtable)manager.GetField("mCheckedURLsResults", flags).GetValue(null);
-            results[new Worker("", null, this, null).Address] = Enum.Parse(Type.GetType("Kentico.LicenseProvider.LicenseValidityResultEnum, Kentico.LicenseProvider"), "OK");
+            results[new Worker("", null, null, this, null).Address] = Enum.Parse(Type.GetType("Kentico.LicenseProvider.LicenseValidityResultEnum, Kentico.LicenseProvider"), "OK");
         }
 
         /// <summary>
@@ -137,8 +137,39 @@ namespace Kentico.TestHost
         /// </summary>
         public string Request(string pathAndQuery, NameValueCollection form)
         {
+            byte[] body = null;
+            if (form != null)
+            {
+                StringBuilder data = new StringBuilder();
+                foreach (string key in form)
+                {
+                    data.Append(data.Length > 0 ? "&" : "").Append(HttpUtility.UrlEncode(key)).Append("=").Append(HttpUtility.UrlEncode(form[key]));
+                }
+                body = Encoding.UTF8.GetBytes(data.ToString());
+            }
+            return Request(pathAndQuery, body, "application/x-www-form-urlencoded");
+        }
+
+        /// <summary>
+        /// Requests the page posting the form fields and one file as multipart/form-data.
+        /// </summary>
+        public string Request(string pathAndQuery, NameValueCollection form, string fileField, string fileName, byte[] content)
+        {
+            string boundary = "----" + Guid.NewGuid().ToString("N");
+            StringBuilder head = new StringBuilder();
+            foreach (string key in form)
+            {
+                head.Append("--" + boundary + "\r\nContent-Disposition: form-data; name=\"" + key + "\"\r\n\r\n" + form[key] + "\r\n");
+            }
+            head.Append("--" + boundary + "\r\nContent-Disposition: form-data; name=\"" + fileField + "\"; filename=\"" + fileName + "\"\r\nContent-Type: application/octet-stream\r\n\r\n");
+            byte[] body = Encoding.UTF8.GetBytes(head.ToString()).Concat(content).Concat(Encoding.UTF8.GetBytes("\r\n--" + boundary + "--\r\n")).ToArray();
+            return Request(pathAndQuery, body, "multipart/form-data; boundary=" + boundary);
+        }
+
+        string Request(string pathAndQuery, byte[] body, string contentType)
+        {
             StringWriter output = new StringWriter();
-            Worker worker = new Worker(pathAndQuery, form, this, output);
+            Worker worker = new Worker(pathAndQuery, body, contentType, this, output);
             HttpRuntime.ProcessRequest(worker);
             worker.Done.WaitOne(TimeSpan.FromSeconds(60));
             referer = worker.Address + "/" + pathAndQuery;
@@ -166,6 +197,7 @@ namespace Kentico.TestHost
         class Worker : SimpleWorkerRequest
         {
             readonly byte[] body;
+            readonly string contentType;
             readonly WebApplication app;
             readonly TextWriter output;
             readonly string page;
@@ -173,21 +205,14 @@ namespace Kentico.TestHost
             public StringBuilder Headers = new StringBuilder();
             public System.Threading.ManualResetEvent Done = new System.Threading.ManualResetEvent(false);
 
-            public Worker(string pathAndQuery, NameValueCollection form, WebApplication app, TextWriter output)
+            public Worker(string pathAndQuery, byte[] body, string contentType, WebApplication app, TextWriter output)
                 : base(pathAndQuery.Split('?')[0], pathAndQuery.Contains("?") ? pathAndQuery.Substring(pathAndQuery.IndexOf('?') + 1) : "", output)
             {
                 this.app = app;
                 this.output = output;
+                this.body = body;
+                this.contentType = contentType;
                 page = "/" + pathAndQuery.Split('?')[0];
-                if (form != null)
-                {
-                    StringBuilder data = new StringBuilder();
-                    foreach (string key in form)
-                    {
-                        data.Append(data.Length > 0 ? "&" : "").Append(HttpUtility.UrlEncode(key)).Append("=").Append(HttpUtility.UrlEncode(form[key]));
-                    }
-                    body = Encoding.UTF8.GetBytes(data.ToString());
-                }
             }
 
             /// <summary>
@@ -210,7 +235,7 @@ namespace Kentico.TestHost
 
             public override string GetKnownRequestHeader(int index)
             {
-                if (index == HeaderContentType && body != null) return "application/x-www-form-urlencoded";
+                if (index == HeaderContentType && body != null) return contentType;
                 if (index == HeaderContentLength && body != null) return body.Length.ToString();
                 if (index == HeaderHost) return GetServerName() + ":" + GetLocalPort();
                 if (index == HeaderReferer) return app.referer;

@@ -15,7 +15,7 @@
     <asp:Label ID="lblInfo" runat="server" />
     <asp:Label ID="lblError" runat="server" />
     <asp:Label ID="lblUpload" runat="server" />
-    <cms:CMSDataGrid ID="CMSDataGrid1" runat="server" AutoGenerateColumns="false">
+    <cms:CMSDataGrid ID="CMSDataGrid1" runat="server" SelectNodesPathType="IDPath" SelectNodesClassName="cms.file" AutoGenerateColumns="false">
       <Columns>
         <asp:TemplateColumn><ItemTemplate><%# Eval("FileName") %></ItemTemplate></asp:TemplateColumn>
         <asp:TemplateColumn>
