@@ -58,9 +58,12 @@ namespace Kentico.CMSDesk.Tests
         }
 
         [Fact]
-        public void ResentIssueReachesTheMailServer()
+        public void ResentIssueFailsWithoutTheMailServerAndReachesIt()
         {
             const string status = "cmsdesk/content/IssueStatus.aspx?issueid=1";
+            Post(status, "QueryDataGrid1$ctl01$btnResend", "Resend");
+            Assert.Contains("Failed to send the newsletter to john.smith@example.com", desk.Open(status));
+
             string mails = Path.Combine(Path.GetTempPath(), "newsletter-mails-" + Guid.NewGuid().ToString("N"));
             Process sink = Desk.StartSmtpSink(mails);
             try

@@ -391,7 +391,8 @@ CREATE TABLE [CMS_NewsletterIssue] (
     [NewsletterReleaseDate] datetime NULL,
     [NewsletterTimeReleased] datetime NULL,
     [NewsletterSentEmails] int NULL,
-    [NewsletterUnsubscriptions] int NULL
+    [NewsletterUnsubscriptions] int NULL,
+    [NewsletterLastResult] ntext NULL
 );
 
 CREATE TABLE [CMSForums_ForumGroup] (
