@@ -412,6 +412,8 @@ namespace Kentico.CMS.CMSDesk
 
             // Validate DisplayName & CodeName of the Forum
             result = ForumWebFunctions.ValidateNewNames("Forum", ref displayName, ref codeName);
+            this.txtForumDisplayName.Text = displayName;
+            this.txtForumCodeName.Text = codeName;
 
             return result;
         }

@@ -342,6 +342,8 @@ namespace Kentico.CMS.CMSDesk
 
             // Validate DisplayName & CodeName of forum group
             result = ForumWebFunctions.ValidateNewNames("ForumGroup", ref displayName, ref codeName);
+            this.txtForumGroupDisplayName.Text = displayName;
+            this.txtForumGroupCodeName.Text = codeName;
             return result;
         }
 

@@ -201,6 +201,20 @@ namespace Kentico.CMSDesk.Tests
         }
 
         [Fact]
+        public void ForumGroupAndForumWithoutNamesTakeTheNormalisedOnes()
+        {
+            Post("cmsdesk/tools/Forums/ForumGroupEdit.aspx", "txtForumGroupDisplayName", "", "txtForumGroupCodeName", "", "btnOK", "OK");
+            Post("cmsdesk/tools/Forums/ForumGroupEdit.aspx", "txtForumGroupDisplayName", "", "txtForumGroupCodeName", "Tablets", "btnOK", "OK");
+            Post("cmsdesk/tools/Forums/ForumEdit.aspx?forumgroupid=1", "txtForumDisplayName", "", "txtForumCodeName", "", "btnOK", "OK");
+
+            string groups = desk.Open("cmsdesk/tools/Forums/ForumGroupList.aspx");
+            Assert.Contains("<b>New forum group</b>", groups);
+            Assert.Contains("<b>Tablets</b>", groups);
+            Assert.Contains(">New forum</a>", groups);
+            Assert.DoesNotContain("<b></b>", groups);
+        }
+
+        [Fact]
         public void PostToAModeratedForumShowsAfterApproval()
         {
             const string posts = "cmsdesk/tools/Forums/ForumGroupList.aspx?forumid=1";
