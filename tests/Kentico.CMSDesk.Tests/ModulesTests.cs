@@ -27,8 +27,8 @@ namespace Kentico.CMSDesk.Tests
         [InlineData("cmsdesk/tools/Newsletters/AddNewsletter.aspx?subscriberid=1", "id=\"lstItems\"")]
         [InlineData("cmsdesk/content/ViewHeader.aspx?idpath=/13", "/cmsdesk/content/newslettercontainerview.aspx?idpath=/13")]
         [InlineData("cmsdesk/content/newslettercontainerview.aspx?idpath=/13&culture=&style=&ftbname=", "<td>Mobile Store news</td><td>1</td><td>1</td>")]
-        [InlineData("cmsdesk/content/newsletterview.aspx?idpath=/13/14&culture=&style=&ftbname=", "href=\"IssueStatus.aspx?issueid=1\"")]
-        [InlineData("cmsdesk/content/IssueStatus.aspx?issueid=1", "The transport failed to connect to the server.")]
+        [InlineData("cmsdesk/content/newsletterview.aspx?idpath=/13/14&culture=&style=&ftbname=", "<td>New phones in March</td>")]
+        [InlineData("cmsdesk/content/IssueStatus.aspx?issueid=1", "Sending status of the issue New phones in March")]
         [InlineData("cmsdesk/tools/Ecommerce/Frameset.aspx", "Menu.aspx")]
         [InlineData("cmsdesk/tools/Ecommerce/Menu.aspx", "Configuration/ConfigurationFrameset.aspx")]
         [InlineData("cmsdesk/tools/Ecommerce/ShoppingCart.aspx", "action=\"/shop/StoreAdmin/login.aspx\"")]
@@ -60,7 +60,9 @@ namespace Kentico.CMSDesk.Tests
         [Fact]
         public void ResentIssueFailsWithoutTheMailServerAndReachesIt()
         {
-            const string status = "cmsdesk/content/IssueStatus.aspx?issueid=1";
+            const string status = "cmsdesk/content/IssueStatus.aspx?issueid=1", issues = "cmsdesk/content/newsletterview.aspx?idpath=/13/14&culture=&style=&ftbname=";
+            Assert.Contains("href=\"IssueStatus.aspx?issueid=1\"", desk.Open(issues));
+            Assert.Contains("The transport failed to connect to the server.", desk.Open(status));
             Post(status, "QueryDataGrid1$ctl01$btnResend", "Resend");
             Assert.Contains("Failed to send the newsletter to john.smith@example.com", desk.Open(status));
 
@@ -70,6 +72,7 @@ namespace Kentico.CMSDesk.Tests
             {
                 Post(status, "QueryDataGrid1$ctl01$btnResend", "Resend");
                 Assert.DoesNotContain("john.smith@example.com", desk.Open(status));
+                Assert.DoesNotContain("href=\"IssueStatus.aspx?issueid=1\"", desk.Open(issues));
                 Assert.Contains("To: john.smith@example.com", File.ReadAllText(Directory.GetFiles(Path.Combine(mails, "new"))[0]));
             }
             finally
