@@ -15,10 +15,18 @@ namespace Kentico.CMSDesk.Tests
     /// </summary>
     public class Desk
     {
-        public readonly WebApplication App = WebApplication.Start("002_KenticoCMSCMSDesk", true);
+        public readonly WebApplication App;
 
-        public Desk()
+        public Desk() : this(new string[0])
         {
+        }
+
+        /// <summary>
+        /// The desk with the given settings of its web.config (key and value pairs).
+        /// </summary>
+        protected Desk(params string[] settings)
+        {
+            App = WebApplication.Start("002_KenticoCMSCMSDesk", true, true, settings);
             Assert.StartsWith("302", SignIn(App, "administrator", ""));
         }
 

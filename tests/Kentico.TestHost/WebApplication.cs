@@ -65,9 +65,10 @@ namespace Kentico.TestHost
         }
 
         /// <summary>
-        /// Starts the application; not installed, its connection string is empty.
+        /// Starts the application; not installed, its connection string is empty. The settings are
+        /// pairs of an appSettings key and the value that the test's own web.config gives it.
         /// </summary>
-        public static WebApplication Start(string folder, bool behindLicenceCheck, bool installed)
+        public static WebApplication Start(string folder, bool behindLicenceCheck, bool installed, params string[] settings)
         {
             string root = Path.Combine(RepositoryRoot, folder, "src");
             string site = Path.Combine(Path.GetTempPath(), "kentico-site-" + Guid.NewGuid().ToString("N"));
@@ -89,6 +90,10 @@ namespace Kentico.TestHost
             if (behindLicenceCheck)
             {
                 SetAppSetting(config, "CMSLicenseKey", NoKey);
+            }
+            for (int i = 0; i + 1 < settings.Length; i += 2)
+            {
+                SetAppSetting(config, settings[i], settings[i + 1]);
             }
             config.Save(Path.Combine(site, "web.config"));
 
