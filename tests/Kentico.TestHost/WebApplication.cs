@@ -69,6 +69,20 @@ namespace Kentico.TestHost
         /// </summary>
         public static WebApplication Start(string folder, bool behindLicenceCheck, bool installed)
         {
+            return Start(folder, behindLicenceCheck, installed, new string[0]);
+        }
+
+        /// <summary>
+        /// Starts the application behind the licence check with settings of its web.config changed
+        /// (key, value, key, value ...).
+        /// </summary>
+        public static WebApplication Start(string folder, params string[] settings)
+        {
+            return Start(folder, true, true, settings);
+        }
+
+        static WebApplication Start(string folder, bool behindLicenceCheck, bool installed, string[] settings)
+        {
             string root = Path.Combine(RepositoryRoot, folder, "src");
             string site = Path.Combine(Path.GetTempPath(), "kentico-site-" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(Path.Combine(site, "bin"));
@@ -90,9 +104,14 @@ namespace Kentico.TestHost
             {
                 SetAppSetting(config, "CMSLicenseKey", NoKey);
             }
+            for (int i = 0; i + 1 < settings.Length; i += 2)
+            {
+                SetAppSetting(config, settings[i], settings[i + 1]);
+            }
             config.Save(Path.Combine(site, "web.config"));
 
             WebApplication app = (WebApplication)ApplicationHost.CreateApplicationHost(typeof(WebApplication), "/", site);
+            app.UseDatabase(database);
             if (behindLicenceCheck)
             {
                 app.PassLicenseCheck();
@@ -110,6 +129,33 @@ namespace Kentico.TestHost
                 config.SelectSingleNode("/configuration/appSettings").AppendChild(add);
             }
             add.SetAttribute("value", value);
+        }
+
+        string database;
+
+        void UseDatabase(string file)
+        {
+            database = file;
+        }
+
+        /// <summary>
+        /// Returns the first column of the rows that the query (SQLite) finds in the application's database.
+        /// </summary>
+        public string[] Query(string sql)
+        {
+            using (Mono.Data.Sqlite.SqliteConnection connection = new Mono.Data.Sqlite.SqliteConnection("Data Source=" + database))
+            {
+                connection.Open();
+                System.Collections.Generic.List<string> rows = new System.Collections.Generic.List<string>();
+                using (System.Data.IDataReader reader = new Mono.Data.Sqlite.SqliteCommand(sql, connection).ExecuteReader())
+                {
+                    while (reader.Read())
+                    {
+                        rows.Add(Convert.ToString(reader[0]));
+                    }
+                }
+                return rows.ToArray();
+            }
         }
 
         public override object InitializeLifetimeService()
@@ -166,10 +212,53 @@ namespace Kentico.TestHost
             return Request(pathAndQuery, body, "multipart/form-data; boundary=" + boundary);
         }
 
+        /// <summary>
+        /// Serves the application over HTTP on 127.0.0.1 (a free port) from this domain until the
+        /// process ends: each request goes to the application as Request sends it, with its body,
+        /// content type and SOAP action. Returns the address ("http://127.0.0.1:port/").
+        /// </summary>
+        public string Listen()
+        {
+            System.Net.Sockets.TcpListener free = new System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0);
+            free.Start();
+            string address = "http://127.0.0.1:" + ((System.Net.IPEndPoint)free.LocalEndpoint).Port + "/";
+            free.Stop();
+            System.Net.HttpListener listener = new System.Net.HttpListener();
+            listener.Prefixes.Add(address);
+            listener.Start();
+            new System.Threading.Thread(() =>
+            {
+                while (true)
+                {
+                    System.Net.HttpListenerContext context = listener.GetContext();
+                    MemoryStream body = new MemoryStream();
+                    context.Request.InputStream.CopyTo(body);
+                    string answer = Request(context.Request.RawUrl.TrimStart('/'), context.Request.HttpMethod == "POST" ? body.ToArray() : null, context.Request.ContentType, context.Request.Headers["SOAPAction"]);
+                    string[] parts = answer.Split(new[] { "\n\n" }, 2, StringSplitOptions.None);
+                    string[] head = parts[0].Split('\n');
+                    context.Response.StatusCode = int.Parse(head[0]);
+                    foreach (string header in head.Skip(1).Where(h => h.ToLower().StartsWith("content-type: ")))
+                    {
+                        context.Response.ContentType = header.Substring("content-type: ".Length);
+                    }
+                    byte[] data = Encoding.UTF8.GetBytes(parts[1]);
+                    context.Response.OutputStream.Write(data, 0, data.Length);
+                    context.Response.Close();
+                }
+            }) { IsBackground = true }.Start();
+            return address;
+        }
+
         string Request(string pathAndQuery, byte[] body, string contentType)
+        {
+            return Request(pathAndQuery, body, contentType, null);
+        }
+
+        string Request(string pathAndQuery, byte[] body, string contentType, string soapAction)
         {
             StringWriter output = new StringWriter();
             Worker worker = new Worker(pathAndQuery, body, contentType, this, output);
+            worker.SoapAction = soapAction;
             HttpRuntime.ProcessRequest(worker);
             worker.Done.WaitOne(TimeSpan.FromSeconds(60));
             referer = worker.Address + "/" + pathAndQuery;
@@ -201,6 +290,7 @@ namespace Kentico.TestHost
             readonly WebApplication app;
             readonly TextWriter output;
             readonly string page;
+            public string SoapAction;
             public int Status = 200;
             public StringBuilder Headers = new StringBuilder();
             public System.Threading.ManualResetEvent Done = new System.Threading.ManualResetEvent(false);
@@ -246,6 +336,16 @@ namespace Kentico.TestHost
                     return cookie.ToString();
                 }
                 return base.GetKnownRequestHeader(index);
+            }
+
+            public override string GetUnknownRequestHeader(string name)
+            {
+                return name.ToLower() == "soapaction" ? SoapAction : base.GetUnknownRequestHeader(name);
+            }
+
+            public override string[][] GetUnknownRequestHeaders()
+            {
+                return SoapAction == null ? base.GetUnknownRequestHeaders() : new[] { new[] { "SOAPAction", SoapAction } };
             }
 
             public override void SendStatus(int statusCode, string statusDescription) { Status = statusCode; }

@@ -1,0 +1,1 @@
+<%@ WebService Language="C#" Class="Kentico.CMS.SyncWebService.SyncServer" %>

@@ -1,0 +1,62 @@
+using System.Text.RegularExpressions;
+using Kentico.TestHost;
+using Xunit;
+
+namespace Kentico.CMSDesk.Tests
+{
+    /// <summary>
+    /// Content staging to the receiving service (033), started in-process with its own database and
+    /// served over HTTP on 127.0.0.1; the desk's server points at it.
+    /// </summary>
+    public class StagingTests : IClassFixture<Desk>
+    {
+        readonly Desk desk;
+
+        public StagingTests(Desk desk)
+        {
+            this.desk = desk;
+        }
+
+        string Post(string url, params string[] fields)
+        {
+            return desk.App.Request(url, WebApplication.PostBack(desk.Open(url), fields));
+        }
+
+        /// <summary>
+        /// Adds a server for the receiver in the desk; returns the server's row on ManageServers.
+        /// </summary>
+        internal static string AddServer(Desk desk, string name, WebApplication receiver)
+        {
+            const string url = "cmsdesk/tools/Staging/EditServer.aspx?id=0";
+            desk.App.Request(url, WebApplication.PostBack(desk.Open(url), "txtServerName", name, "txtServerURL", receiver.Listen() + "SyncReceiver.asmx", "btnOK", "OK"));
+            return name;
+        }
+
+        [Fact]
+        public void UpdateMoveAndDeleteReachTheReceiversDatabaseThroughSynchronizeAll()
+        {
+            WebApplication receiver = WebApplication.Start("033_KenticoCMSSyncWebService", true);
+            AddServer(desk, "Receiver", receiver);
+
+            const string url = "cmsdesk/content/edit.aspx?idpath=/2&action=insert&classname=cms.file";
+            desk.App.Request(url, WebApplication.PostBack(desk.Open(url), "CMSForm1$ctl00$FileDescription", "Manual", "CMSForm1$ctl00$btnOK", "OK"), "CMSForm1$ctl00$FileBinary$fileUpload", "manual.txt", System.Text.Encoding.UTF8.GetBytes("Read me first."));
+            string nodeId = Regex.Match(desk.Open("cmsdesk/content/TreeData.aspx?nodeid=/2&value=/2&action=expandnode"), @"nodeTxt_/2/(\d+)\\"" class=\\""TreeNodeText\\"" title=\\""manual.txt").Groups[1].Value;
+            desk.Open("cmsdesk/content/Relationships.aspx?idpath=/2/" + nodeId);
+            Post("cmsdesk/content/editrelationship.aspx?MainNodeID=" + nodeId, "otherNodeID", "9", "drpRelationshipName", "1", "btnOK", "OK");
+            desk.Open("cmsdesk/content/TreeData.aspx?action=move&sourceIDPath=/7/12&idpath=/4");
+            desk.Open("cmsdesk/content/TreeData.aspx?action=delete&idpath=/7/8/10&destroy=false&culture=en-us");
+
+            string tasks = desk.Open("cmsdesk/tools/Staging/ApproveChanges.aspx");
+            Assert.Contains("<td>Update document /home/manual-txt</td>", tasks);
+            Assert.Contains("<td>Move document /products/Bluetooth headset HS-3 to /news/Bluetooth headset HS-3</td>", tasks);
+            Assert.Contains("<td>Delete document /products/nokia/Nokia 6680</td>", tasks);
+            desk.App.Request("cmsdesk/tools/Staging/ApproveChanges.aspx", WebApplication.PostBack(tasks, "btnSyncAll", "Synchronize all"));
+
+            Assert.DoesNotContain("<td>Update document", desk.Open("cmsdesk/tools/Staging/ApproveChanges.aspx"));
+            Assert.Equal(new[] { "Manual" }, receiver.Query("SELECT FileDescription FROM CMS_File"));
+            Assert.Equal(new[] { "9" }, receiver.Query("SELECT r.RightNodeID FROM CMS_Relationship r JOIN CMS_Tree t ON t.NodeID = r.LeftNodeID WHERE t.AliasPath = '/home/manual-txt'"));
+            Assert.Equal(new[] { "/news/Bluetooth headset HS-3" }, receiver.Query("SELECT AliasPath FROM CMS_Tree WHERE NodeName = 'Bluetooth headset HS-3'"));
+            Assert.Empty(receiver.Query("SELECT NodeID FROM CMS_Tree WHERE NodeName = 'Nokia 6680'"));
+        }
+    }
+}
