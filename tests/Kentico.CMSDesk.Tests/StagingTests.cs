@@ -57,6 +57,49 @@ namespace Kentico.CMSDesk.Tests
             Assert.Equal(new[] { "9" }, receiver.Query("SELECT r.RightNodeID FROM CMS_Relationship r JOIN CMS_Tree t ON t.NodeID = r.LeftNodeID WHERE t.AliasPath = '/home/manual-txt'"));
             Assert.Equal(new[] { "/news/Bluetooth headset HS-3" }, receiver.Query("SELECT AliasPath FROM CMS_Tree WHERE NodeName = 'Bluetooth headset HS-3'"));
             Assert.Empty(receiver.Query("SELECT NodeID FROM CMS_Tree WHERE NodeName = 'Nokia 6680'"));
+
+            const string news = "cmsdesk/content/news_edit.aspx?idpath=/4/6&action=edit";
+            desk.App.Request(news, WebApplication.PostBack(desk.Open(news), "txtNewsTitle", "Our store is open", "btnOK", "OK"));
+            CompleteSynchronization(desk, "Receiver");
+            Assert.DoesNotContain("<td>Update document", desk.Open("cmsdesk/tools/Staging/ApproveChanges.aspx"));
+            Assert.Equal(new[] { "Our store is open" }, receiver.Query("SELECT NewsTitle FROM CMS_News WHERE NewsID = 2"));
+        }
+
+        /// <summary>
+        /// Clicks the server's complete synchronization on ManageServers.
+        /// </summary>
+        internal static void CompleteSynchronization(Desk desk, string server)
+        {
+            string servers = desk.Open("cmsdesk/tools/Staging/ManageServers.aspx");
+            string sync = Regex.Match(servers, "<td>" + server + "</td><td><a[^>]*__doPostBack\\(&#39;(QueryDataGrid1\\$ctl\\d+\\$btnCompleteSync)&#39;").Groups[1].Value;
+            desk.App.Request("cmsdesk/tools/Staging/ManageServers.aspx", WebApplication.PostBack(servers, "__EVENTTARGET", sync));
+        }
+    }
+
+    /// <summary>
+    /// Receivers that refuse the desk's tasks: one with another password, one started plainly
+    /// (not behind the licence check).
+    /// </summary>
+    public class StagingRefusalTests : IClassFixture<Desk>
+    {
+        readonly Desk desk;
+
+        public StagingRefusalTests(Desk desk)
+        {
+            this.desk = desk;
+        }
+
+        [Theory]
+        [InlineData("Other password", "Microsoft.Web.Services2.Security.SecurityFault: The security token could not be authenticated or authorized")]
+        [InlineData("Plain", "The document could not be updated: Your license key")]
+        public void CompleteSynchronizationEndsWithTheReceiversRefusal(string server, string refusal)
+        {
+            StagingTests.AddServer(desk, server, server == "Plain" ? WebApplication.Start("033_KenticoCMSSyncWebService") : WebApplication.Start("033_KenticoCMSSyncWebService", "CMSStagingServicePassword", "other"));
+            StagingTests.CompleteSynchronization(desk, server);
+
+            string tasks = desk.Open("cmsdesk/tools/Staging/ApproveChanges.aspx");
+            string status = Regex.Match(tasks, "href=\"(SynchronizationStatus.aspx\\?taskId=\\d+)\" target=\"_blank\">FAILED</a>").Groups[1].Value;
+            Assert.Matches("<td>" + server + "</td><td>[^<]*</td><td>" + refusal, desk.Open("cmsdesk/tools/Staging/" + status));
         }
     }
 }
