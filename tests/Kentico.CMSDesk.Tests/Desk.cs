@@ -15,10 +15,15 @@ namespace Kentico.CMSDesk.Tests
     /// </summary>
     public class Desk
     {
-        public readonly WebApplication App = WebApplication.Start("002_KenticoCMSCMSDesk", true);
+        public readonly WebApplication App;
 
-        public Desk()
+        public Desk() : this(WebApplication.Start("002_KenticoCMSCMSDesk", true))
         {
+        }
+
+        protected Desk(WebApplication app)
+        {
+            App = app;
             Assert.StartsWith("302", SignIn(App, "administrator", ""));
         }
 

@@ -1,3 +1,8 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using System.Security.Cryptography;
+using System.Security.Cryptography.X509Certificates;
 using System.Text.RegularExpressions;
 using Kentico.TestHost;
 using Xunit;
@@ -100,6 +105,79 @@ namespace Kentico.CMSDesk.Tests
             string tasks = desk.Open("cmsdesk/tools/Staging/ApproveChanges.aspx");
             string status = Regex.Match(tasks, "href=\"(SynchronizationStatus.aspx\\?taskId=\\d+)\" target=\"_blank\">FAILED</a>").Groups[1].Value;
             Assert.Matches("<td>" + server + "</td><td>[^<]*</td><td>" + refusal, desk.Open("cmsdesk/tools/Staging/" + status));
+        }
+    }
+
+    /// <summary>
+    /// The desk with the X.509 setting on, signing with a client certificate of the machine's
+    /// personal store (installed here with its private key, as an administrator installs it).
+    /// </summary>
+    public class X509Desk : Desk, IDisposable
+    {
+        public static X509Certificate2 Certificate;
+        static RSACryptoServiceProvider key;
+
+        public X509Desk() : base(WebApplication.Start("002_KenticoCMSCMSDesk", "CMSStagingServiceUseX509Certificates", "true", "CMSStagingServiceX509ClientBase64KeyId", Convert.ToBase64String(Install().GetPublicKey())))
+        {
+        }
+
+        static X509Certificate2 Install()
+        {
+            string folder = Path.Combine(Path.GetTempPath(), "kentico-certificate-" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(folder);
+            foreach (string arguments in new[] { "req -x509 -newkey rsa:2048 -nodes -keyout key.pem -out cert.pem -days 2 -subj /CN=staging-client", "pkcs12 -export -in cert.pem -inkey key.pem -out client.pfx -passout pass:x -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1" })
+            {
+                Process.Start(new ProcessStartInfo("openssl", arguments) { WorkingDirectory = folder, UseShellExecute = false, RedirectStandardError = true }).WaitForExit();
+            }
+            Certificate = new X509Certificate2(Path.Combine(folder, "client.pfx"), "x", X509KeyStorageFlags.Exportable);
+            X509Store store = new X509Store(StoreName.My, StoreLocation.LocalMachine);
+            store.Open(OpenFlags.ReadWrite);
+            store.Add(Certificate);
+            store.Close();
+            // Mono finds the private key of a stored certificate among the machine's key pairs, under the hex of the certificate's hash.
+            CspParameters container = new CspParameters { KeyContainerName = BitConverter.ToString(new Mono.Security.X509.X509Certificate(Certificate.RawData).Hash).Replace("-", ""), Flags = CspProviderFlags.UseMachineKeyStore };
+            key = new RSACryptoServiceProvider(container);
+            key.ImportParameters(((RSA)Certificate.PrivateKey).ExportParameters(true));
+            key.PersistKeyInCsp = true;
+            return Certificate;
+        }
+
+        public void Dispose()
+        {
+            X509Store store = new X509Store(StoreName.My, StoreLocation.LocalMachine);
+            store.Open(OpenFlags.ReadWrite);
+            store.Remove(Certificate);
+            store.Close();
+            key.PersistKeyInCsp = false;
+            key.Clear();
+        }
+    }
+
+    public class StagingX509Tests : IClassFixture<X509Desk>
+    {
+        readonly X509Desk desk;
+
+        public StagingX509Tests(X509Desk desk)
+        {
+            this.desk = desk;
+        }
+
+        [Fact]
+        public void SignedTaskReachesTheReceiverThatKnowsTheCertificateAndIsRefusedByAnother()
+        {
+            string keyId = Convert.ToBase64String(new Microsoft.Web.Services2.Security.Tokens.X509SecurityToken(new Microsoft.Web.Services2.Security.X509.X509Certificate(X509Desk.Certificate.RawData)).KeyIdentifier.Value);
+            WebApplication receiver = WebApplication.Start("033_KenticoCMSSyncWebService", "CMSStagingServiceUseX509Certificates", "true", "CMSStagingServiceX509ClientBase64KeyId", keyId);
+            StagingTests.AddServer(desk, "Receiver", receiver);
+            StagingTests.AddServer(desk, "Other", WebApplication.Start("033_KenticoCMSSyncWebService", "CMSStagingServiceUseX509Certificates", "true", "CMSStagingServiceX509ClientBase64KeyId", Convert.ToBase64String(new byte[20])));
+
+            desk.Open("cmsdesk/content/TreeData.aspx?action=move&sourceIDPath=/7/12&idpath=/4");
+            desk.App.Request("cmsdesk/tools/Staging/ApproveChanges.aspx", WebApplication.PostBack(desk.Open("cmsdesk/tools/Staging/ApproveChanges.aspx"), "btnSyncAll", "Synchronize all"));
+
+            string status = Regex.Match(desk.Open("cmsdesk/tools/Staging/ApproveChanges.aspx"), "href=\"(SynchronizationStatus.aspx\\?taskId=\\d+)\" target=\"_blank\">FAILED</a>").Groups[1].Value;
+            string page = desk.Open("cmsdesk/tools/Staging/" + status);
+            Assert.Equal(new[] { "/news/Bluetooth headset HS-3" }, receiver.Query("SELECT AliasPath FROM CMS_Tree WHERE NodeName = 'Bluetooth headset HS-3'"));
+            Assert.Matches("<td>Other</td><td>[^<]*</td><td>Microsoft.Web.Services2.Security.SecurityFault: The security token could not be authenticated or authorized", page);
+            Assert.Matches("<td>Receiver</td><td>[^<]*</td><td>Synchronized</td>", page);
         }
     }
 }
