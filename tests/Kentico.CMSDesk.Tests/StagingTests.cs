@@ -28,13 +28,12 @@ namespace Kentico.CMSDesk.Tests
         }
 
         /// <summary>
-        /// Adds a server for the receiver in the desk; returns the server's row on ManageServers.
+        /// Adds a server in the desk whose URL is the receiver's service, served over HTTP.
         /// </summary>
-        internal static string AddServer(Desk desk, string name, WebApplication receiver)
+        internal static void AddServer(Desk desk, string name, WebApplication receiver)
         {
             const string url = "cmsdesk/tools/Staging/EditServer.aspx?id=0";
             desk.App.Request(url, WebApplication.PostBack(desk.Open(url), "txtServerName", name, "txtServerURL", receiver.Listen() + "SyncReceiver.asmx", "btnOK", "OK"));
-            return name;
         }
 
         [Fact]
