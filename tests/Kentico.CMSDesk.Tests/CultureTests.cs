@@ -9,7 +9,7 @@ namespace Kentico.CMSDesk.Tests
     /// </summary>
     public class MultilingualDesk : Desk
     {
-        public MultilingualDesk() : base("CMSUseMultilingualSupport", "true")
+        public MultilingualDesk() : base(WebApplication.Start("002_KenticoCMSCMSDesk", "CMSUseMultilingualSupport", "true"))
         {
         }
     }

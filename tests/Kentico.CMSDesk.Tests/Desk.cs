@@ -17,16 +17,13 @@ namespace Kentico.CMSDesk.Tests
     {
         public readonly WebApplication App;
 
-        public Desk() : this(new string[0])
+        public Desk() : this(WebApplication.Start("002_KenticoCMSCMSDesk", true))
         {
         }
 
-        /// <summary>
-        /// The desk with the given settings of its web.config (key and value pairs).
-        /// </summary>
-        protected Desk(params string[] settings)
+        protected Desk(WebApplication app)
         {
-            App = WebApplication.Start("002_KenticoCMSCMSDesk", true, true, settings);
+            App = app;
             Assert.StartsWith("302", SignIn(App, "administrator", ""));
         }
 
