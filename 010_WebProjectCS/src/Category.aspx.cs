@@ -10,6 +10,7 @@ namespace WebProjectCS
     using System.Web.UI.HtmlControls;
 
     using Kentico.CMS.TreeEngine;
+    using TreeNode = Kentico.CMS.TreeEngine.TreeNode;
     using Kentico.CMS.CMSControls;
 
     public partial class Product_Category : System.Web.UI.Page

@@ -81,7 +81,7 @@ namespace WebProjectCS
         /// <summary>
         /// Checks permissions for specified node
         /// </summary>
-        public static bool IsAuthorizedPerNode(string path, TreePathTypeEnum pathType, string permissionName)
+        public static bool IsAuthorizedPerNode(string path, TreePathTypeEnum pathType, NodePermissionsEnum permission)
         {
             TreeProvider tree = WebProjectCS.Functions.GetTreeProvider();
             
@@ -89,7 +89,7 @@ namespace WebProjectCS
             TreeSecurityProvider security = new TreeSecurityProvider(tree);
 
             // Check specified permission
-            return security.IsAuthorizedPerNode(path, pathType, permissionName);
+            return security.IsAuthorizedPerNode(path, pathType, permission);
         }
 
         /// <summary>
