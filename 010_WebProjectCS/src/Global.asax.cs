@@ -39,7 +39,7 @@ namespace WebProjectCS
             requestPath = Request.CurrentExecutionFilePath.Substring(Request.ApplicationPath.Length);
 
             // Rewrite URL v smyslu Virtual path provider
-            if ((requestPath.LastIndexOf("/") > 0) && !requestPath.ToLower().StartsWith("/cmsdesk") && !requestPath.ToLower().StartsWith("cmsdesk"))
+            if (!requestPath.ToLower().StartsWith("/cmsdesk") && !requestPath.ToLower().StartsWith("cmsdesk"))
             {
                 UrlRewriter.RewriteUrl(WebProjectCS.Functions.GetConnectionString());
             }

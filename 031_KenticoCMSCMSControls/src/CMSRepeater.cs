@@ -28,12 +28,13 @@ namespace Kentico.CMS.CMSControls
 		#region "Document selection properties"
 
 		/// <summary>
-		/// Path of the documents to be selected, e.g. /news/%.
+		/// Path of the documents to be selected, e.g. /news/%; if not set, the documents under the
+		/// alias path of the aliaspath query string parameter (a friendly URL's page).
 		/// </summary>
 		[Category("Behavior"), DefaultValue(""), Description("Path of the documents to be selected, e.g. /news/%.")]
 		public string SelectNodesPath
 		{
-			get { return Convert.ToString(ViewState["SelectNodesPath"]) + ""; }
+			get { return (Convert.ToString(ViewState["SelectNodesPath"]) + "" == "") && (Context != null) && (Page.Request.QueryString["aliaspath"] + "" != "") ? Page.Request.QueryString["aliaspath"].TrimEnd('/') + "/%" : Convert.ToString(ViewState["SelectNodesPath"]) + ""; }
 			set { ViewState["SelectNodesPath"] = value; }
 		}
 

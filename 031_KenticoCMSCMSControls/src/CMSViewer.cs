@@ -32,12 +32,13 @@ namespace Kentico.CMS.CMSControls
 		#region "Document selection properties"
 
 		/// <summary>
-		/// Path of the documents to be selected, e.g. /news/%.
+		/// Path of the documents to be selected, e.g. /news/%; if not set, the alias path of the
+		/// aliaspath query string parameter (a friendly URL's page).
 		/// </summary>
 		[Category("Behavior"), DefaultValue(""), Description("Path of the documents to be selected, e.g. /news/%.")]
 		public string SelectNodesPath
 		{
-			get { return Convert.ToString(ViewState["SelectNodesPath"]) + ""; }
+			get { return (Convert.ToString(ViewState["SelectNodesPath"]) + "" == "") && (Context != null) ? Page.Request.QueryString["aliaspath"] + "" : Convert.ToString(ViewState["SelectNodesPath"]) + ""; }
 			set { ViewState["SelectNodesPath"] = value; }
 		}
 
@@ -234,6 +235,13 @@ namespace Kentico.CMS.CMSControls
 					return;
 				}
 				ds = (DataSet)CommonControlFunctions.GetCachedData(this, CacheMinutes, CacheItemName, delegate { return CommonControlFunctions.SelectDocuments(TreeProvider, SelectNodesPath, SelectNodesPathType, PreferredCultureCode, SelectNodesClassName, SelectNodesWhere, SelectNodesOrderBy, SelectNodesMaxRelativeLevel, ViewMode == CMSViewerViewModeEnum.LiveSite, CheckPermissionsForUserID); });
+				// Without a class name the documents are selected again as the first one's class,
+				// with the fields of that class.
+				if ((SelectNodesClassName == "") && (ds != null) && (ds.Tables.Count > 0) && (ds.Tables[0].Rows.Count > 0))
+				{
+					string className = Convert.ToString(ds.Tables[0].Rows[0]["ClassName"]);
+					ds = CommonControlFunctions.SelectDocuments(TreeProvider, SelectNodesPath, SelectNodesPathType, PreferredCultureCode, className, SelectNodesWhere, SelectNodesOrderBy, SelectNodesMaxRelativeLevel, ViewMode == CMSViewerViewModeEnum.LiveSite, CheckPermissionsForUserID);
+				}
 			}
 			if ((ds == null) || (ds.Tables.Count == 0) || (ds.Tables[0].Rows.Count == 0))
 			{
