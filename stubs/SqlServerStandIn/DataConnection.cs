@@ -87,7 +87,9 @@ namespace SqlServerStandIn
         {
             if (mTransaction == null)
             {
-                mTransaction = mNativeConnection.BeginTransaction();
+                // Deferred, as SQL Server takes its locks with the statements: until this
+                // transaction writes, other connections may write.
+                mTransaction = mNativeConnection.BeginTransaction(true);
             }
         }
 
