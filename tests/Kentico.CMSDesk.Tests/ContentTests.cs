@@ -1,4 +1,6 @@
+using System.Collections.Specialized;
 using System.Text.RegularExpressions;
+using System.Web;
 using Kentico.TestHost;
 using Xunit;
 
@@ -32,7 +34,7 @@ namespace Kentico.CMSDesk.Tests
         [InlineData("cmsdesk/content/SelectNodeView.aspx?ftbname=x&idpath=/7/8/9", "<td>File name</td>")]
         [InlineData("cmsdesk/content/viewframeset.aspx?idpath=/2", "ViewHeader.aspx")]
         [InlineData("cmsdesk/content/ViewHeader.aspx?idpath=/2", "name=\"ViewMode\" value=\"radShowPublishedVersion\"")]
-        [InlineData("cmsdesk/content/view.aspx?idpath=/2", "Welcome to the Mobile Store")]
+        [InlineData("cmsdesk/content/view.aspx?idpath=/2", "Location: /home.aspx")]
         [InlineData("cmsdesk/browse/default.aspx", "browsemenu.aspx")]
         [InlineData("cmsdesk/browse/browsemenu.aspx?action=browse", "redirBrowse.aspx?target=")]
         [InlineData("cmsdesk/browse/redirBrowse.aspx?target=/home", "Location: /home")]
@@ -123,6 +125,25 @@ namespace Kentico.CMSDesk.Tests
             desk.App.Request(url, WebApplication.PostBack(page, field, value, button, "OK"));
 
             Assert.Contains("value=\"" + value + "\"", desk.Open(url));
+        }
+
+        [Theory]
+        [InlineData("/2", "default.aspx")]
+        [InlineData("/7/8", "Category.aspx")]
+        public void MenuItemIsSavedAsItsEditorRendersIt(string idPath, string template)
+        {
+            string url = "cmsdesk/content/menuitem_edit.aspx?idpath=" + idPath + "&action=edit";
+            string page = desk.Open(url);
+            Assert.Contains("value=\"" + template + "\"", page);
+
+            NameValueCollection form = WebApplication.PostBack(page, "btnOK", "OK");
+            foreach (Match m in Regex.Matches(page, "<input type=\"text\"(?: value=\"([^\"]*)\")? name=\"([^\"]*)\"|<input id=\"[^\"]*\" type=\"checkbox\" name=\"([^\"]*)\" (checked)|<select name=\"([^\"]*)\"[^>]*>\\s*(?:<option value[^>]*>[^<]*</option>\\s*)*<option selected=\"selected\" value=\"([^\"]*)\""))
+            {
+                form[m.Groups[2].Value + m.Groups[3].Value + m.Groups[5].Value] = HttpUtility.HtmlDecode(m.Groups[1].Value) + (m.Groups[4].Success ? "on" : "") + m.Groups[6].Value;
+            }
+            form["txtPageTitle"] = "Mobile Store " + idPath;
+            Assert.Contains("The changes were saved.", desk.App.Request(url, form));
+            Assert.Contains("value=\"Mobile Store " + idPath + "\"", desk.Open(url));
         }
 
         [Fact]
