@@ -7,7 +7,7 @@
 <form id="Form1" method="post" runat="server">
 <h1>CMSImageSelector</h1>
 <asp:Label id="lblSelectImage" runat="server" Text="Select an image from the files folder:" /><br />
-<cms:CMSImageSelector id="CMSImageSelector1" runat="server" FileManagerVirtualPath="/cmsdesk" ShowImagePreview="true" ImageWidth="100" />
+<cms:CMSImageSelector id="CMSImageSelector1" runat="server" FileManagerVirtualPath="~/cmsdesk/filemanager" ShowImagePreview="true" ImageWidth="100" />
 <asp:Button id="Button1" runat="server" Text="Show selected path" /><br />
 Selected path: <asp:Label id="lblSelectedPath" runat="server" />
 </form>

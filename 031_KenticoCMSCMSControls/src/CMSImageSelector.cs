@@ -206,22 +206,13 @@ namespace Kentico.CMS.CMSControls
 
 
 		/// <summary>
-		/// Returns the URL of the image path, the way the generated transformations make it: the
-		/// CMSFilesFolder setting without its trailing "/files" (or "~" without the setting), then the path.
+		/// Returns the URL of the image path: the CMSFilesFolder setting, then the path (as the file
+		/// manager makes the preview's address).
 		/// </summary>
 		/// <param name="imagePath">Image path</param>
 		public static string GetImageUrl(string imagePath)
 		{
-			string filesFolder = (ConfigurationManager.AppSettings["CMSFilesFolder"] + "").Trim();
-			if (filesFolder == "")
-			{
-				return "~" + imagePath;
-			}
-			if (filesFolder.ToLower().EndsWith("/files"))
-			{
-				return filesFolder.Substring(0, filesFolder.Length - "/files".Length).TrimEnd('/') + imagePath;
-			}
-			return filesFolder + imagePath;
+			return (ConfigurationManager.AppSettings["CMSFilesFolder"] + "").Trim() + imagePath;
 		}
 
 

@@ -56,7 +56,7 @@ namespace Kentico.ControlsExamples.Tests
         [InlineData("CMSDataList.aspx", "<b>Nokia 6230i</b> 249.00 USD", "<b>Nokia 6680</b> 449.00 USD")]
         [InlineData("CMSDocumentComparison.aspx", "<option value=\"12\">Bluetooth headset HS-3</option>", "<option value=\"11\">Car charger</option>")]
         [InlineData("CMSForm.aspx", "name=\"CMSForm1$ctl00$NewsTitle\"", "name=\"CMSForm1$ctl00$btnOK\" value=\"OK\" id")]
-        [InlineData("CMSImageSelector.aspx", "/cmsdesk/FileManagerFrameset.aspx?style=selectpicturepath", "id=\"Button1\"")]
+        [InlineData("CMSImageSelector.aspx", "/cmsdesk/filemanager/FileManagerFrameset.aspx?style=selectpicturepath", "id=\"Button1\"")]
         [InlineData("CMSListMenu.aspx", "<li class=\"HorizontalCMSListMenuHighlightedLI\"><a href=\"/products.aspx\"", "<a href=\"/products/nokia.aspx\" class=\"DropDownCMSListMenuLink\">Nokia</a>")]
         [InlineData("CMSMenu.aspx", "<li class=\"CMSMenuHighlightedLI\" style=\"position:relative;\"", ">Nokia</a>")]
         [InlineData("CMSRepeater.aspx", "<a href=\"viewDocument.aspx?idpath=/4/5\">Nokia 6680 now in stock</a>", "Items shown: 2")]
@@ -162,6 +162,45 @@ namespace Kentico.ControlsExamples.Tests
 
             Assert.Contains("<td class=\"MulticolumnTableFirstRow\">Bluetooth headset HS-3</td><td class=\"MulticolumnTableFirstRow\">Car charger</td>", page);
             Assert.Contains("<td>USD 59</td><td>USD 19.9</td>", page);
+        }
+
+        /// <summary>
+        /// The selector's button opens the desk's file manager (after signing in); choosing a picture
+        /// there writes its path and preview into the selector, and the page shows the chosen path.
+        /// </summary>
+        [Fact]
+        public void ImageSelectorTakesThePictureChosenInTheDesksFileManager()
+        {
+            string picture = System.IO.Path.Combine(WebApplication.RepositoryRoot, "002_KenticoCMSCMSDesk/src/files/selected.gif");
+            try
+            {
+                string selector = Open("CMSImageSelector.aspx");
+                string fileManager = Regex.Match(System.Web.HttpUtility.HtmlDecode(selector), "window.open\\('/([^']*)'").Groups[1].Value;
+                Assert.Contains("Location: /LogonForm.aspx?ReturnUrl=", app.Request(fileManager, null));
+                string logon = app.Request("LogonForm.aspx", null);
+                PostBack("LogonForm.aspx", logon, new NameValueCollection { { "LogonForm1$ctl01", "administrator" }, { "LogonForm1$ctl03", "" }, { "LogonForm1$btnSubmit", "Log on" } });
+
+                const string newItem = "cmsdesk/filemanager/FileManagerNew.aspx?idpath=/";
+                byte[] gif = System.Convert.FromBase64String("R0lGODlhAQABAIAAAP///wAAACH5BAEAAAAALAAAAAABAAEAAAICRAEAOw==");
+                Assert.Contains("The file was uploaded.", app.Request(newItem, WebApplication.PostBack(app.Request(newItem, null), "NewItem", "radFile", "btnOK", "OK"), "upload", "selected.gif", gif));
+
+                string tree = "cmsdesk/filemanager/" + Regex.Match(app.Request(fileManager, null), "name=\"tree\" src=\"([^\"]*)\"").Groups[1].Value;
+                Assert.StartsWith("200", app.Request(tree, null));
+                string listing = "cmsdesk/filemanager/FileManagerListing.aspx?idpath=/selected.gif&" + tree.Substring(tree.IndexOf('?') + 1);
+                string view = Regex.Match(app.Request(listing, null), "Location: /(\\S*)").Groups[1].Value;
+                string header = "cmsdesk/filemanager/" + System.Web.HttpUtility.HtmlDecode(Regex.Match(app.Request(view, null), "name=\"header\" src=\"([^\"]*)\"").Groups[1].Value);
+                string chosen = app.Request(header, null);
+                Assert.Contains("getElementById('CMSImageSelector1_txtImagePath').value = '/selected.gif';", chosen);
+                Assert.Contains("getElementById('CMSImageSelector1_imgPreview').src = '/files/selected.gif';", chosen);
+
+                string shown = PostBack("CMSImageSelector.aspx", selector, new NameValueCollection { { "CMSImageSelector1$txtImagePath", "/selected.gif" }, { "Button1", "Show selected path" } });
+                Assert.Contains("Selected path: <span id=\"lblSelectedPath\">/selected.gif</span>", shown);
+                Assert.Contains("id=\"CMSImageSelector1_imgPreview\" src=\"/files/selected.gif\"", shown);
+            }
+            finally
+            {
+                System.IO.File.Delete(picture);
+            }
         }
     }
 }
