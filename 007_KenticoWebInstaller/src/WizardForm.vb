@@ -84,11 +84,16 @@ Public Class WizardForm
                 Dim url As String = "http://localhost/" & Path.GetFileName(target.Replace("\"c, "/"c))
                 Dim files() As String = Directory.GetFiles(source, "*", SearchOption.AllDirectories)
                 Dim done As Integer = 0
+                Dim folder As String = Nothing
 
                 For Each file As String In files
                     ' The helpers take Windows paths: the parts are joined with backslashes.
                     Dim dest As String = (target & "\" & file.Substring(source.Length + 1)).Replace("/"c, "\"c)
-                    log.WriteToLog(String.Format(ResMan.GetString("StepDeployment.Copying"), dest))
+                    ' One entry per folder: the log's whole text is rebuilt on each entry.
+                    If Path.GetDirectoryName(file) <> folder Then
+                        folder = Path.GetDirectoryName(file)
+                        log.WriteToLog(String.Format(ResMan.GetString("StepDeployment.Copying"), dest.Substring(0, dest.LastIndexOf("\"c))))
+                    End If
                     Functions.EnsureDiskPath(dest)
                     IO.File.Copy(file, dest, True)
 

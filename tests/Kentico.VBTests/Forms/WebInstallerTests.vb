@@ -1,22 +1,19 @@
 Imports System.Reflection
 Imports System.Windows.Forms
+Imports Kentico.TestHost
 Imports Kentico.WebInstaller
 
 Public Class WebInstallerTests
 
     ''' <summary>
-    ''' The licence-key step refuses keys; the test itself then shows the step behind it and the
-    ''' one of the database check (SQL Server), and goes on to deploy a web site and launch it.
+    ''' The licence-key step refuses keys (no key is made); the test itself then shows the step
+    ''' behind it and the one of the database check (SQL Server), and goes on to deploy the C#
+    ''' sample site that the build puts beside the installer, and launch it.
     ''' </summary>
     <Fact>
-    Public Sub MovesThroughItsStepsAndLogsTheDeployment()
-        Dim source As String = Path.Combine(Path.GetTempPath(), "webinstaller-" & Guid.NewGuid().ToString("N"))
-        Dim target As String = source & "-site"
-        Directory.CreateDirectory(Path.Combine(source, "VB", "Pages"))
-        File.WriteAllText(Path.Combine(source, "VB", "web.config"), "<add key=""CMSConnectionString"" value=""##CONNECTIONSTRING##"" /><add key=""CMSLicenseKey"" value=""##LICENSEKEY##"" />")
-        File.WriteAllText(Path.Combine(source, "VB", "Site.vbproj"), "<VisualStudioProject><Build><config Name=""Debug"" OutputPath=""bin\"" /></Build></VisualStudioProject>")
-        File.WriteAllText(Path.Combine(source, "VB", "Site.vbproj.webinfo"), "<VisualStudioUNCWeb><Web URLPath=""http://localhost/Site/Site.vbproj"" /></VisualStudioUNCWeb>")
-        File.WriteAllText(Path.Combine(source, "VB", "Pages", "Default.aspx"), "page")
+    Public Sub MovesThroughItsStepsAndDeploysTheSampleSite()
+        Dim site As String = Path.Combine(WebApplication.RepositoryRoot, "010_WebProjectCS", "src")
+        Dim target As String = Path.Combine(Path.GetTempPath(), "webinstaller-" & Guid.NewGuid().ToString("N"))
 
         Using form As New WizardForm()
             form.Show()
@@ -24,25 +21,33 @@ Public Class WebInstallerTests
             Dim stepPanel As Panel = Find(Of Panel)(form, "pnlStep")
 
             nextButton.PerformClick()
-            Find(Of TextBox)(form, "txtLicenseKey").Text = "ABCDEF-GHIJ"
+            Find(Of TextBox)(form, "txtLicenseKey").Text = WebApplication.NoKey
             Assert.Equal({"The license key is not valid."}, AnsweringMessageBoxes(AddressOf nextButton.PerformClick))
             Assert.IsType(Of StepLicenseKey)(stepPanel.Controls(0))
 
             GetType(WizardForm).GetMethod("ShowStep", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, {3})
             Dim installer As Installer = CType(stepPanel.Controls(0), AbstractStep).Installer
-            installer.SourcePath = source
+            installer.SourcePath = Path.Combine(WebApplication.RepositoryRoot, "007_KenticoWebInstaller", "src", "bin", "Debug", "Files")
             nextButton.PerformClick()
+            Find(Of RadioButton)(form, "radLanguageCS").Checked = True
             Find(Of TextBox)(form, "txtDiskPath").Text = target
             nextButton.PerformClick()
 
             Assert.IsType(Of StepDeployment)(stepPanel.Controls(0))
-            Assert.StartsWith("Deployment finished.", Find(Of TextBox)(form, "txtStatus").Text)
+            Dim deploymentLog As String = Find(Of TextBox)(form, "txtStatus").Text
+            Assert.StartsWith("Deployment finished.", deploymentLog)
+            Assert.Contains("Copying files to " & target.Replace("/"c, "\"c) & "\cmsdesk\content" & vbCrLf, deploymentLog)
             Assert.Equal(100, Find(Of ProgressBar)(form, "progBar").Value)
-            Assert.Equal("page", File.ReadAllText(Path.Combine(target, "Pages", "Default.aspx")))
-            Assert.Equal("<add key=""CMSConnectionString"" value=""Persist Security Info=False;Integrated Security=SSPI;database=;server=(local);"" /><add key=""CMSLicenseKey"" value=""ABCDEF-GHIJ"" />", File.ReadAllText(Path.Combine(target, "web.config")))
+            Assert.Equal(File.ReadAllText(Path.Combine(site, "default.aspx")), File.ReadAllText(Path.Combine(target, "default.aspx")))
+            Assert.Equal(File.ReadAllText(Path.Combine(site, "cmsdesk", "logon.aspx")), File.ReadAllText(Path.Combine(target, "cmsdesk", "logon.aspx")))
+            Assert.Contains("<AssemblyName>WebProjectCS</AssemblyName>", File.ReadAllText(Path.Combine(target, "WebProjectCS.csproj")))
+            Assert.False(Directory.Exists(Path.Combine(target, "bin")))
+            Dim config As New Xml.XmlDocument()
+            config.Load(Path.Combine(target, "web.config"))
+            Assert.Equal("Persist Security Info=False;Integrated Security=SSPI;database=;server=(local);", config.SelectSingleNode("/configuration/appSettings/add[@key='CMSConnectionString']/@value").Value)
+            Assert.Equal(WebApplication.NoKey, config.SelectSingleNode("/configuration/appSettings/add[@key='CMSLicenseKey']/@value").Value)
             Dim siteName As String = Path.GetFileName(target)
-            Assert.Contains("URLPath=""http://localhost/" & siteName & "/Site.vbproj""", File.ReadAllText(Path.Combine(target, "Site.vbproj.webinfo")))
-            Assert.Contains("OutputPath=""" & target & "\bin\""", File.ReadAllText(Path.Combine(target, "Site.vbproj")))
+            Assert.Contains("URLPath=""http://localhost/" & siteName & "/WebProjectCS.csproj""", File.ReadAllText(Path.Combine(target, "WebProjectCS.csproj.webinfo")))
 
             nextButton.PerformClick()
             Assert.IsType(Of StepLaunch)(stepPanel.Controls(0))
@@ -50,7 +55,6 @@ Public Class WebInstallerTests
             nextButton.PerformClick()
             Assert.False(form.Visible)
         End Using
-        Directory.Delete(source, True)
         Directory.Delete(target, True)
     End Sub
 
