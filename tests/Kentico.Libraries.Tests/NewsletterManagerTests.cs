@@ -8,22 +8,25 @@ using Kentico.CMS.Newsletter;
 using Kentico.CMS.TreeEngine;
 using Xunit;
 
-[assembly: CollectionBehavior(DisableTestParallelization = true)]
-
 namespace Kentico.Libraries.Tests
 {
     /// <summary>
-    /// The newsletter manager as a library on a new copy of the sample database (the settings of
-    /// app.config) and behind the licence check (the test's own act), its mails going to the SMTP sink on 127.0.0.1:25.
+    /// The newsletter manager as a library on a new copy of the sample database, behind the licence
+    /// check (the test's own act), in an application domain of its own with the settings of
+    /// app.config: a request context made by another test switches a domain to the web's settings.
     /// </summary>
-    public class NewsletterManagerTests
+    public class NewsletterRun : MarshalByRefObject
     {
         readonly TreeProvider tree;
 
-        public NewsletterManagerTests()
+        public static NewsletterRun Start()
         {
-            // Outside a request: the metadata folder is relative to the working directory.
-            System.Web.HttpContext.Current = null;
+            AppDomain domain = AppDomain.CreateDomain("newsletter", null, AppDomain.CurrentDomain.SetupInformation);
+            return (NewsletterRun)domain.CreateInstanceAndUnwrap(typeof(NewsletterRun).Assembly.FullName, typeof(NewsletterRun).FullName);
+        }
+
+        public NewsletterRun()
+        {
             Directory.SetCurrentDirectory(AppDomain.CurrentDomain.BaseDirectory);
             string root = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."));
             File.Delete("newsletter.db");
@@ -32,7 +35,10 @@ namespace Kentico.Libraries.Tests
             tree = new TreeProvider();
         }
 
-        TreeNode NewIssue(string subject, DateTime releaseDate)
+        /// <summary>
+        /// Inserts an issue of the sample newsletter; returns its node ID.
+        /// </summary>
+        public int NewIssue(string subject, DateTime releaseDate)
         {
             TreeNode issue = new TreeNode("cms.newsletterissue", tree);
             issue.SetValue("NodeName", subject);
@@ -41,24 +47,43 @@ namespace Kentico.Libraries.Tests
             issue.SetValue("NewsletterBody", "<p>" + subject + "</p>");
             issue.SetValue("NewsletterReleaseDate", releaseDate);
             issue.Insert("/newsletters/Mobile Store news", TreePathTypeEnum.Explicit);
-            return issue;
+            return Convert.ToInt32(issue.GetValue("NodeID"));
         }
 
+        public void SendAllScheduledIssues(string webApplicationRootUrl)
+        {
+            new NewsletterManager(tree).SendAllScheduledIssues(webApplicationRootUrl);
+        }
+
+        public object GetValue(int nodeId, string columnName)
+        {
+            return tree.SelectSingleNode(nodeId).GetValue(columnName);
+        }
+
+        public int EmailsToBeSent()
+        {
+            return tree.Connection.ExecuteQuery("CMS.NewsletterEmail.SelectEmailsToBeSend", null).Tables[0].Rows.Count;
+        }
+    }
+
+    public class NewsletterManagerTests
+    {
         /// <summary>
         /// Issues whose release date has passed get an e-mail per subscriber scheduled, and the
-        /// scheduled e-mails (with the one of the sample data that failed) are sent; an issue
-        /// released later waits.
+        /// scheduled e-mails (with the one of the sample data that failed) are sent to the SMTP sink
+        /// on 127.0.0.1:25; an issue released later waits.
         /// </summary>
         [Fact]
         public void ScheduledIssuesAreSentToTheSubscribers()
         {
-            NewIssue("Summer offers", DateTime.Now.AddHours(-1));
-            TreeNode later = NewIssue("Autumn offers", DateTime.Now.AddDays(7));
+            NewsletterRun run = NewsletterRun.Start();
+            int due = run.NewIssue("Summer offers", DateTime.Now.AddHours(-1));
+            int later = run.NewIssue("Autumn offers", DateTime.Now.AddDays(7));
             string mails = Path.Combine(Path.GetTempPath(), "newsletter-mails-" + Guid.NewGuid().ToString("N"));
             Process sink = StartSmtpSink(mails);
             try
             {
-                new NewsletterManager(tree).SendAllScheduledIssues("http://127.0.0.1/");
+                run.SendAllScheduledIssues("http://127.0.0.1/");
             }
             finally
             {
@@ -70,9 +95,9 @@ namespace Kentico.Libraries.Tests
             Assert.All(sent, mail => Assert.Contains("To: john.smith@example.com", mail));
             Assert.Contains(sent, mail => mail.Contains("Subject: Summer offers") && mail.Contains("NewsletterUnsubscribe.aspx?Email=john.smith@example.com&SubscriberID=1&NewsletterID=1"));
             Assert.Contains(sent, mail => mail.Contains("Subject: New phones in March"));
-            Assert.Equal(1, Convert.ToInt32(tree.SelectSingleNode("/newsletters/Mobile Store news/Summer offers", TreePathTypeEnum.Single).GetValue("NewsletterSentEmails")));
-            Assert.Null(tree.SelectSingleNode(Convert.ToInt32(later.GetValue("NodeID"))).GetValue("NewsletterTimeReleased"));
-            Assert.Empty(tree.Connection.ExecuteQuery("CMS.NewsletterEmail.SelectEmailsToBeSend", null).Tables[0].Rows);
+            Assert.Equal(1, Convert.ToInt32(run.GetValue(due, "NewsletterSentEmails")));
+            Assert.Null(run.GetValue(later, "NewsletterTimeReleased"));
+            Assert.Equal(0, run.EmailsToBeSent());
         }
 
         /// <summary>
