@@ -1,0 +1,1 @@
+../../002_KenticoCMSCMSDesk/src/GetFile.aspx
