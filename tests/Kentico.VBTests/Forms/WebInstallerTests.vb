@@ -7,12 +7,14 @@ Public Class WebInstallerTests
 
     ''' <summary>
     ''' The licence-key step refuses keys (no key is made); the test itself then shows the step
-    ''' behind it and the one of the database check (SQL Server), and goes on to deploy the C#
-    ''' sample site that the build puts beside the installer, and launch it.
+    ''' behind it and the one of the database check (SQL Server), and goes on to deploy the
+    ''' sample site of the chosen language that the build puts beside the installer, and launch it.
     ''' </summary>
-    <Fact>
-    Public Sub MovesThroughItsStepsAndDeploysTheSampleSite()
-        Dim site As String = Path.Combine(WebApplication.RepositoryRoot, "010_WebProjectCS", "src")
+    <Theory>
+    <InlineData("CS", "010_WebProjectCS", "WebProjectCS.csproj")>
+    <InlineData("VB", "013_WebProjectVB", "WebProjectVB.vbproj")>
+    Public Sub MovesThroughItsStepsAndDeploysTheSampleSite(ByVal language As String, ByVal folder As String, ByVal project As String)
+        Dim site As String = Path.Combine(WebApplication.RepositoryRoot, folder, "src")
         Dim target As String = Path.Combine(Path.GetTempPath(), "webinstaller-" & Guid.NewGuid().ToString("N"))
 
         Using form As New WizardForm()
@@ -29,7 +31,7 @@ Public Class WebInstallerTests
             Dim installer As Installer = CType(stepPanel.Controls(0), AbstractStep).Installer
             installer.SourcePath = Path.Combine(WebApplication.RepositoryRoot, "007_KenticoWebInstaller", "src", "bin", "Debug", "Files")
             nextButton.PerformClick()
-            Find(Of RadioButton)(form, "radLanguageCS").Checked = True
+            Find(Of RadioButton)(form, "radLanguage" & language).Checked = True
             Find(Of TextBox)(form, "txtDiskPath").Text = target
             nextButton.PerformClick()
 
@@ -40,14 +42,14 @@ Public Class WebInstallerTests
             Assert.Equal(100, Find(Of ProgressBar)(form, "progBar").Value)
             Assert.Equal(File.ReadAllText(Path.Combine(site, "default.aspx")), File.ReadAllText(Path.Combine(target, "default.aspx")))
             Assert.Equal(File.ReadAllText(Path.Combine(site, "cmsdesk", "logon.aspx")), File.ReadAllText(Path.Combine(target, "cmsdesk", "logon.aspx")))
-            Assert.Contains("<AssemblyName>WebProjectCS</AssemblyName>", File.ReadAllText(Path.Combine(target, "WebProjectCS.csproj")))
+            Assert.Contains("<AssemblyName>" & Path.GetFileNameWithoutExtension(project) & "</AssemblyName>", File.ReadAllText(Path.Combine(target, project)))
             Assert.False(Directory.Exists(Path.Combine(target, "bin")))
             Dim config As New Xml.XmlDocument()
             config.Load(Path.Combine(target, "web.config"))
             Assert.Equal("Persist Security Info=False;Integrated Security=SSPI;database=;server=(local);", config.SelectSingleNode("/configuration/appSettings/add[@key='CMSConnectionString']/@value").Value)
             Assert.Equal(WebApplication.NoKey, config.SelectSingleNode("/configuration/appSettings/add[@key='CMSLicenseKey']/@value").Value)
             Dim siteName As String = Path.GetFileName(target)
-            Assert.Contains("URLPath=""http://localhost/" & siteName & "/WebProjectCS.csproj""", File.ReadAllText(Path.Combine(target, "WebProjectCS.csproj.webinfo")))
+            Assert.Contains("URLPath=""http://localhost/" & siteName & "/" & project & """", File.ReadAllText(Path.Combine(target, project & ".webinfo")))
 
             nextButton.PerformClick()
             Assert.IsType(Of StepLaunch)(stepPanel.Controls(0))
