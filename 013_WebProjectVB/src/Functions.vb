@@ -71,11 +71,11 @@ Public Class Functions
     ''' Check current user's Per-Node permissions.
     ''' </summary>
     ''' <param name="path">Node path</param>
-    ''' <param name="permissionName">Permission codename</param>
-    Public Shared Function IsAuthorizedPerNode(ByVal path As String, ByVal pathType As TreePathTypeEnum, ByVal permissionName As String) As Boolean
+    ''' <param name="permission">Permission</param>
+    Public Shared Function IsAuthorizedPerNode(ByVal path As String, ByVal pathType As TreePathTypeEnum, ByVal permission As NodePermissionsEnum) As Boolean
 
         Dim securityProvider As New TreeSecurityProvider(GetTreeProvider)
-        Return securityProvider.IsAuthorizedPerNode(path, pathType, permissionName)
+        Return securityProvider.IsAuthorizedPerNode(path, pathType, permission)
 
     End Function
 
