@@ -1,6 +1,5 @@
 using System;
 using System.Diagnostics;
-using System.Net.Sockets;
 using System.Text.RegularExpressions;
 using Kentico.TestHost;
 using Xunit;
@@ -34,29 +33,6 @@ namespace Kentico.CMSDesk.Tests
         {
             string logon = app.Request("cmsdesk/logon.aspx", null);
             return app.Request("cmsdesk/logon.aspx", WebApplication.PostBack(logon, "LogonForm1$ctl01", userName, "LogonForm1$ctl03", password, "LogonForm1$btnSubmit", "Log on"));
-        }
-
-        /// <summary>
-        /// Starts Debian's aiosmtpd on the SMTP server of web.config (127.0.0.1:25), keeping the
-        /// mails in the Maildir folder.
-        /// </summary>
-        public static Process StartSmtpSink(string folder)
-        {
-            Process sink = Process.Start(new ProcessStartInfo("/usr/bin/python3", "-m aiosmtpd -n -l 127.0.0.1:25 -c aiosmtpd.handlers.Mailbox " + folder) { UseShellExecute = false });
-            for (int i = 0; i < 100; i++)
-            {
-                try
-                {
-                    new TcpClient("127.0.0.1", 25).Close();
-                    return sink;
-                }
-                catch (SocketException)
-                {
-                    System.Threading.Thread.Sleep(100);
-                }
-            }
-            sink.Kill();
-            throw new InvalidOperationException("The SMTP sink did not start.");
         }
 
         /// <summary>

@@ -67,7 +67,7 @@ namespace Kentico.CMSDesk.Tests
             Assert.Contains("Failed to send the newsletter to john.smith@example.com", desk.Open(status));
 
             string mails = Path.Combine(Path.GetTempPath(), "newsletter-mails-" + Guid.NewGuid().ToString("N"));
-            Process sink = Desk.StartSmtpSink(mails);
+            Process sink = WebApplication.StartSmtpSink(mails);
             try
             {
                 Post(status, "QueryDataGrid1$ctl01$btnResend", "Resend");

@@ -81,7 +81,7 @@ namespace Kentico.CMSDesk.Tests
             Post(lockUrl, "btnCheckIn", "Check in");
             string publish = "cmsdesk/content/publish.aspx?idpath=/4/5";
             string mails = Path.Combine(Path.GetTempPath(), "workflow-mails-" + Guid.NewGuid().ToString("N"));
-            Process sink = Desk.StartSmtpSink(mails);
+            Process sink = WebApplication.StartSmtpSink(mails);
             try
             {
                 Assert.Contains("value=\"Approve\"", Post(publish, "btnSubmitToApprove", "Submit for approval", "txtComment", "please", "chkSendMail", "on"));

@@ -2,10 +2,10 @@ using System;
 using System.Diagnostics;
 using System.IO;
 using System.Linq;
-using System.Net.Sockets;
 using System.Reflection;
 using Kentico.CMS.Newsletter;
 using Kentico.CMS.TreeEngine;
+using Kentico.TestHost;
 using Xunit;
 
 namespace Kentico.Libraries.Tests
@@ -80,7 +80,7 @@ namespace Kentico.Libraries.Tests
             int due = run.NewIssue("Summer offers", DateTime.Now.AddHours(-1));
             int later = run.NewIssue("Autumn offers", DateTime.Now.AddDays(7));
             string mails = Path.Combine(Path.GetTempPath(), "newsletter-mails-" + Guid.NewGuid().ToString("N"));
-            Process sink = StartSmtpSink(mails);
+            Process sink = WebApplication.StartSmtpSink(mails);
             try
             {
                 run.SendAllScheduledIssues("http://127.0.0.1/");
@@ -100,27 +100,5 @@ namespace Kentico.Libraries.Tests
             Assert.Equal(0, run.EmailsToBeSent());
         }
 
-        /// <summary>
-        /// Starts Debian's aiosmtpd on the SMTP server of app.config, keeping the mails in the
-        /// Maildir folder.
-        /// </summary>
-        static Process StartSmtpSink(string folder)
-        {
-            Process sink = Process.Start(new ProcessStartInfo("/usr/bin/python3", "-m aiosmtpd -n -l 127.0.0.1:25 -c aiosmtpd.handlers.Mailbox " + folder) { UseShellExecute = false });
-            for (int i = 0; i < 100; i++)
-            {
-                try
-                {
-                    new TcpClient("127.0.0.1", 25).Close();
-                    return sink;
-                }
-                catch (SocketException)
-                {
-                    System.Threading.Thread.Sleep(100);
-                }
-            }
-            sink.Kill();
-            throw new InvalidOperationException("The SMTP sink did not start.");
-        }
     }
 }

@@ -48,6 +48,29 @@ namespace Kentico.TestHost
         public const string NoKey = "CS00-0000000-00000000-000000";
 
         /// <summary>
+        /// Starts Debian's aiosmtpd on the SMTP server of the settings (127.0.0.1:25), keeping the
+        /// mails in the Maildir folder.
+        /// </summary>
+        public static Process StartSmtpSink(string folder)
+        {
+            Process sink = Process.Start(new ProcessStartInfo("/usr/bin/python3", "-m aiosmtpd -n -l 127.0.0.1:25 -c aiosmtpd.handlers.Mailbox " + folder) { UseShellExecute = false });
+            for (int i = 0; i < 100; i++)
+            {
+                try
+                {
+                    new System.Net.Sockets.TcpClient("127.0.0.1", 25).Close();
+                    return sink;
+                }
+                catch (System.Net.Sockets.SocketException)
+                {
+                    System.Threading.Thread.Sleep(100);
+                }
+            }
+            sink.Kill();
+            throw new InvalidOperationException("The SMTP sink did not start.");
+        }
+
+        /// <summary>
         /// Starts the application of the folder (e.g. "015_APIExamplesCS") as a user starts it.
         /// </summary>
         public static WebApplication Start(string folder)

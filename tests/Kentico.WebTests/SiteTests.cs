@@ -1,7 +1,6 @@
 using System;
 using System.Diagnostics;
 using System.IO;
-using System.Net.Sockets;
 using System.Text.RegularExpressions;
 using System.Web;
 using Kentico.TestHost;
@@ -86,7 +85,7 @@ namespace Kentico.WebTests
         public void VisitorSubscribesOnTheHomePageAndUnsubscribesFromTheMailsLink()
         {
             string mails = Path.Combine(Path.GetTempPath(), "site-mails-" + Guid.NewGuid().ToString("N"));
-            Process sink = StartSmtpSink(mails);
+            Process sink = WebApplication.StartSmtpSink(mails);
             try
             {
                 Assert.Contains("CMSNewsletterSubscriptionError\">Please enter a valid e-mail address.", Subscribe(""));
@@ -110,29 +109,6 @@ namespace Kentico.WebTests
         {
             string home = app.Request("default.aspx", null);
             return app.Request("default.aspx", WebApplication.PostBack(home, "NewsletterSubscriptionDialog1$ctl04", email, "NewsletterSubscriptionDialog1$ctl10", "Subscribe"));
-        }
-
-        /// <summary>
-        /// Starts Debian's aiosmtpd on the SMTP server of web.config (127.0.0.1:25), keeping the
-        /// mails in the Maildir folder.
-        /// </summary>
-        static Process StartSmtpSink(string folder)
-        {
-            Process sink = Process.Start(new ProcessStartInfo("/usr/bin/python3", "-m aiosmtpd -n -l 127.0.0.1:25 -c aiosmtpd.handlers.Mailbox " + folder) { UseShellExecute = false });
-            for (int i = 0; i < 100; i++)
-            {
-                try
-                {
-                    new TcpClient("127.0.0.1", 25).Close();
-                    return sink;
-                }
-                catch (SocketException)
-                {
-                    System.Threading.Thread.Sleep(100);
-                }
-            }
-            sink.Kill();
-            throw new InvalidOperationException("The SMTP sink did not start.");
         }
 
         [Fact]
