@@ -234,14 +234,17 @@ namespace Kentico.CMS.CMSControls
 				{
 					return;
 				}
-				ds = (DataSet)CommonControlFunctions.GetCachedData(this, CacheMinutes, CacheItemName, delegate { return CommonControlFunctions.SelectDocuments(TreeProvider, SelectNodesPath, SelectNodesPathType, PreferredCultureCode, SelectNodesClassName, SelectNodesWhere, SelectNodesOrderBy, SelectNodesMaxRelativeLevel, ViewMode == CMSViewerViewModeEnum.LiveSite, CheckPermissionsForUserID); });
-				// Without a class name the documents are selected again as the first one's class,
-				// with the fields of that class.
-				if ((SelectNodesClassName == "") && (ds != null) && (ds.Tables.Count > 0) && (ds.Tables[0].Rows.Count > 0))
+				ds = (DataSet)CommonControlFunctions.GetCachedData(this, CacheMinutes, CacheItemName, delegate
 				{
-					string className = Convert.ToString(ds.Tables[0].Rows[0]["ClassName"]);
-					ds = CommonControlFunctions.SelectDocuments(TreeProvider, SelectNodesPath, SelectNodesPathType, PreferredCultureCode, className, SelectNodesWhere, SelectNodesOrderBy, SelectNodesMaxRelativeLevel, ViewMode == CMSViewerViewModeEnum.LiveSite, CheckPermissionsForUserID);
-				}
+					DataSet selected = SelectDocuments(SelectNodesClassName);
+					// Without a class name the documents are selected again as the first one's class,
+					// with the fields of that class.
+					if ((SelectNodesClassName == "") && (selected != null) && (selected.Tables.Count > 0) && (selected.Tables[0].Rows.Count > 0))
+					{
+						selected = SelectDocuments(Convert.ToString(selected.Tables[0].Rows[0]["ClassName"]));
+					}
+					return selected;
+				});
 			}
 			if ((ds == null) || (ds.Tables.Count == 0) || (ds.Tables[0].Rows.Count == 0))
 			{
@@ -255,6 +258,15 @@ namespace Kentico.CMS.CMSControls
 				transformationName = (SelectNodesClassName != "" ? SelectNodesClassName : ds.Tables[0].TableName) + ".default";
 			}
 			writer.Write(Transform(ds, transformationName, ViewMode != CMSViewerViewModeEnum.MultipleItems, Page.Request.ApplicationPath));
+		}
+
+
+		/// <summary>
+		/// Selects the documents of the selection properties as the given class.
+		/// </summary>
+		DataSet SelectDocuments(string className)
+		{
+			return CommonControlFunctions.SelectDocuments(TreeProvider, SelectNodesPath, SelectNodesPathType, PreferredCultureCode, className, SelectNodesWhere, SelectNodesOrderBy, SelectNodesMaxRelativeLevel, ViewMode == CMSViewerViewModeEnum.LiveSite, CheckPermissionsForUserID);
 		}
 
 
