@@ -72,6 +72,9 @@ namespace Kentico.CMS.CMSDesk
                         this.CheckSystemSettings();
                     } 
 
+                    // The forms sign-in's default page (Mono's RedirectFromLoginPage goes to the application's root instead)
+                    this.LogonForm1.RedirectTo = System.Web.Security.FormsAuthentication.DefaultUrl;
+
                     // Expanded path in content tree
                     if (Request.QueryString["expandidpath"] + "" != "")
                     {

@@ -191,7 +191,7 @@ namespace Kentico.TestHost
             const BindingFlags flags = BindingFlags.NonPublic | BindingFlags.Static;
             manager.GetField("mLicenseWasCheckedOK", flags).SetValue(null, true);
             Hashtable results = (Hashtable)manager.GetField("mCheckedURLsResults", flags).GetValue(null);
-            results[new Worker("", null, null, this, null).Address] = Enum.Parse(Type.GetType("Kentico.LicenseProvider.LicenseValidityResultEnum, Kentico.LicenseProvider"), "OK");
+            results[new Worker("", null, null, this).Address] = Enum.Parse(Type.GetType("Kentico.LicenseProvider.LicenseValidityResultEnum, Kentico.LicenseProvider"), "OK");
         }
 
         /// <summary>
@@ -234,7 +234,9 @@ namespace Kentico.TestHost
         /// <summary>
         /// Serves the application over HTTP on 127.0.0.1 (a free port) from this domain until the
         /// process ends: each request goes to the application as Request sends it, with its body,
-        /// content type and SOAP action. Returns the address ("http://127.0.0.1:port/").
+        /// content type, SOAP action and referrer, and its answer goes back whole (status, every
+        /// header, body). A request that the client abandons ends only that request. Returns the
+        /// address ("http://127.0.0.1:port/").
         /// </summary>
         public string Listen()
         {
@@ -250,19 +252,29 @@ namespace Kentico.TestHost
                 while (true)
                 {
                     System.Net.HttpListenerContext context = listener.GetContext();
-                    MemoryStream body = new MemoryStream();
-                    context.Request.InputStream.CopyTo(body);
-                    string answer = Request(context.Request.RawUrl.TrimStart('/'), context.Request.HttpMethod == "POST" ? body.ToArray() : null, context.Request.ContentType, context.Request.Headers["SOAPAction"]);
-                    string[] parts = answer.Split(new[] { "\n\n" }, 2, StringSplitOptions.None);
-                    string[] head = parts[0].Split('\n');
-                    context.Response.StatusCode = int.Parse(head[0]);
-                    foreach (string header in head.Skip(1).Where(h => h.ToLower().StartsWith("content-type: ")))
+                    try
                     {
-                        context.Response.ContentType = header.Substring("content-type: ".Length);
+                        MemoryStream body = new MemoryStream();
+                        context.Request.InputStream.CopyTo(body);
+                        Worker worker = Run(context.Request.RawUrl.TrimStart('/'), context.Request.HttpMethod == "POST" ? body.ToArray() : null, context.Request.ContentType, context.Request.Headers["SOAPAction"], context.Request.Headers["Referer"]);
+                        context.Response.StatusCode = worker.Status;
+                        foreach (string header in worker.Headers.ToString().Split(new[] { '\n' }, StringSplitOptions.RemoveEmptyEntries))
+                        {
+                            string name = header.Substring(0, header.IndexOf(':'));
+                            if (name.ToLower() != "content-length")
+                            {
+                                context.Response.Headers.Add(name, header.Substring(name.Length + 2));
+                            }
+                        }
+                        byte[] data = worker.Body.ToArray();
+                        context.Response.ContentLength64 = data.Length;
+                        context.Response.OutputStream.Write(data, 0, data.Length);
+                        context.Response.Close();
                     }
-                    byte[] data = Encoding.UTF8.GetBytes(parts[1]);
-                    context.Response.OutputStream.Write(data, 0, data.Length);
-                    context.Response.Close();
+                    catch (Exception e) when (e is IOException || e is System.Net.HttpListenerException || e is ObjectDisposedException)
+                    {
+                        // The client went away before the answer was written.
+                    }
                 }
             }) { IsBackground = true }.Start();
             return address;
@@ -270,18 +282,19 @@ namespace Kentico.TestHost
 
         string Request(string pathAndQuery, byte[] body, string contentType)
         {
-            return Request(pathAndQuery, body, contentType, null);
+            Worker worker = Run(pathAndQuery, body, contentType, null, referer);
+            referer = worker.Address + "/" + pathAndQuery;
+            return worker.Status + "\n" + worker.Headers + "\n" + Encoding.UTF8.GetString(worker.Body.ToArray());
         }
 
-        string Request(string pathAndQuery, byte[] body, string contentType, string soapAction)
+        Worker Run(string pathAndQuery, byte[] body, string contentType, string soapAction, string referer)
         {
-            StringWriter output = new StringWriter();
-            Worker worker = new Worker(pathAndQuery, body, contentType, this, output);
+            Worker worker = new Worker(pathAndQuery, body, contentType, this);
             worker.SoapAction = soapAction;
+            worker.Referer = referer;
             HttpRuntime.ProcessRequest(worker);
             worker.Done.WaitOne(TimeSpan.FromSeconds(60));
-            referer = worker.Address + "/" + pathAndQuery;
-            return worker.Status + "\n" + worker.Headers + "\n" + output;
+            return worker;
         }
 
         /// <summary>
@@ -307,18 +320,18 @@ namespace Kentico.TestHost
             readonly byte[] body;
             readonly string contentType;
             readonly WebApplication app;
-            readonly TextWriter output;
             readonly string page;
             public string SoapAction;
+            public string Referer;
+            public MemoryStream Body = new MemoryStream();
             public int Status = 200;
             public StringBuilder Headers = new StringBuilder();
             public System.Threading.ManualResetEvent Done = new System.Threading.ManualResetEvent(false);
 
-            public Worker(string pathAndQuery, byte[] body, string contentType, WebApplication app, TextWriter output)
-                : base(pathAndQuery.Split('?')[0], pathAndQuery.Contains("?") ? pathAndQuery.Substring(pathAndQuery.IndexOf('?') + 1) : "", output)
+            public Worker(string pathAndQuery, byte[] body, string contentType, WebApplication app)
+                : base(pathAndQuery.Split('?')[0], pathAndQuery.Contains("?") ? pathAndQuery.Substring(pathAndQuery.IndexOf('?') + 1) : "", TextWriter.Null)
             {
                 this.app = app;
-                this.output = output;
                 this.body = body;
                 this.contentType = contentType;
                 page = "/" + pathAndQuery.Split('?')[0];
@@ -347,7 +360,7 @@ namespace Kentico.TestHost
                 if (index == HeaderContentType && body != null) return contentType;
                 if (index == HeaderContentLength && body != null) return body.Length.ToString();
                 if (index == HeaderHost) return GetServerName() + ":" + GetLocalPort();
-                if (index == HeaderReferer) return app.referer;
+                if (index == HeaderReferer) return Referer;
                 if (index == HeaderCookie && app.cookies.Count > 0)
                 {
                     StringBuilder cookie = new StringBuilder();
@@ -384,11 +397,18 @@ namespace Kentico.TestHost
                 }
             }
 
+            public override void SendResponseFromMemory(byte[] data, int length)
+            {
+                Body.Write(data, 0, length);
+            }
+
             public override void SendResponseFromFile(string filename, long offset, long length)
             {
-                using (StreamReader file = new StreamReader(filename))
+                using (FileStream file = File.OpenRead(filename))
                 {
-                    output.Write(file.ReadToEnd());
+                    file.Seek(offset, SeekOrigin.Begin);
+                    byte[] data = new byte[length < 0 ? file.Length - offset : length];
+                    SendResponseFromMemory(data, file.Read(data, 0, data.Length));
                 }
             }
 
