@@ -228,6 +228,7 @@ namespace Kentico.CMS.CMSControls
 			if (ImagePath != "")
 			{
 				mImagePreviewControl.ImageUrl = GetImageUrl(ImagePath);
+				mImagePreviewControl.Style.Remove("display");
 			}
 			else
 			{

@@ -196,6 +196,7 @@ namespace Kentico.ControlsExamples.Tests
                 string shown = PostBack("CMSImageSelector.aspx", selector, new NameValueCollection { { "CMSImageSelector1$txtImagePath", "/selected.gif" }, { "Button1", "Show selected path" } });
                 Assert.Contains("Selected path: <span id=\"lblSelectedPath\">/selected.gif</span>", shown);
                 Assert.Contains("id=\"CMSImageSelector1_imgPreview\" src=\"/files/selected.gif\"", shown);
+                Assert.DoesNotContain("display:none", shown);
             }
             finally
             {
