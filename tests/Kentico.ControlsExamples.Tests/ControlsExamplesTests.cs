@@ -203,5 +203,27 @@ namespace Kentico.ControlsExamples.Tests
                 System.IO.File.Delete(picture);
             }
         }
+
+        /// <summary>
+        /// The picker's button is the desk's calendar image and opens the desk's calendar on the
+        /// box's date, with the time box and the empty choice; its OK writes the value into the box.
+        /// </summary>
+        [Fact]
+        public void DateTimePickerOpensTheDesksCalendarWhoseOKWritesTheValueIntoTheBox()
+        {
+            string picker = System.Web.HttpUtility.HtmlDecode(Open("DateTimePicker.aspx"));
+            Assert.Contains("<img align=\"middle\" src=\"/cmsdesk/calendar/calendar.gif\"", picker);
+            Assert.Contains("Content-Type: image/gif", app.Request("cmsdesk/calendar/calendar.gif", null));
+            Match open = Regex.Match(picker, "window.open\\('/(cmsdesk/calendar/calendar.aspx\\?seldate=)'\\+ document.getElementById\\('DateTimePicker1__TextBox'\\).value \\+'([^']*)'");
+            string calendar = open.Groups[1].Value + "2%2f1%2f2006+9%3a00%3a00+AM" + open.Groups[2].Value.Replace("\\x26", "&");
+            string shown = app.Request(calendar, null);
+            Assert.Contains(">February 2006<", shown);
+            Assert.Contains("style=\"background-color:Silver;color:White;width:14%;\"><a href=\"javascript:__doPostBack('calDate','2223')\" style=\"color:White\">1</a>", shown);
+            Assert.Contains("<input type=\"text\" value=\"09:00:00\" name=\"txtTime\"", shown);
+            Assert.Contains("name=\"btnEmpty\"", shown);
+
+            string ok = PostBack(calendar, shown, new NameValueCollection { { "txtTime", "14:05" }, { "btnOK", "OK" } });
+            Assert.Contains("window.opener.document.getElementById('DateTimePicker1__TextBox').value = '2/1/2006 14:05:00'; window.close();", ok);
+        }
     }
 }
