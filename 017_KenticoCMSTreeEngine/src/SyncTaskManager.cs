@@ -292,8 +292,9 @@ namespace Kentico.CMS.TreeEngine
 				startingAliasPath += "/";
 			}
 
+			// "_%" wants at least one character after the slash, so the root ("/") is not among its own descendants.
 			// Ordering by level then ID logs parents before their children.
-			DataSet children = TreeProvider.SelectNodes(startingAliasPath + "%", TreePathTypeEnum.AliasPath, "", "", "NodeLevel, NodeID");
+			DataSet children = TreeProvider.SelectNodes(startingAliasPath + "_%", TreePathTypeEnum.AliasPath, "", "", "NodeLevel, NodeID");
 
 			if ((children != null) && (children.Tables.Count > 0))
 			{

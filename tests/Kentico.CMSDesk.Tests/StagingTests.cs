@@ -67,6 +67,9 @@ namespace Kentico.CMSDesk.Tests
             CompleteSynchronization(desk, "Receiver");
             Assert.DoesNotContain("<td>Update document", desk.Open("cmsdesk/tools/Staging/ApproveChanges.aspx"));
             Assert.Equal(new[] { "Our store is open" }, receiver.Query("SELECT NewsTitle FROM CMS_News WHERE NewsID = 2"));
+            Assert.Equal(new[] { "/" }, receiver.Query("SELECT AliasPath FROM CMS_Tree WHERE NodeLevel = 0"));
+            CompleteSynchronization(desk, "Receiver");
+            Assert.DoesNotContain("<td>Update document", desk.Open("cmsdesk/tools/Staging/ApproveChanges.aspx"));
         }
 
         /// <summary>
