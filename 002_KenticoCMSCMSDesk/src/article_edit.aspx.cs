@@ -99,6 +99,10 @@ namespace Kentico.CMS.CMSDesk {
 				node.SetValue("ArticleName", (object)this.txtArticleName.Text);
 				node.SetValue("ArticleText", (object)this.txtArticleText.Text);
 
+				// Multilanguage support - set NodeAlias, same with default culture version
+				if (Functions.UseMultilingualSupport() && "" + Request.QueryString["defaultcultureidpath"] != "") {
+					node.SetValue("NodeAlias", (object)Convert.ToString(tree.SelectSingleNode(Request.QueryString["defaultcultureidpath"], TreePathTypeEnum.ExactPath).GetValue("NodeAlias")));
+				}
 				node.Insert(Convert.ToString(this.ViewState["IDPath"]), TreePathTypeEnum.ExactPath);
 			} else {
 				node = tree.SelectSingleNode(Convert.ToString(this.ViewState["IDPath"]), TreePathTypeEnum.ExactPath);

@@ -128,6 +128,10 @@ namespace Kentico.CMS.CMSDesk {
 				node = tree.SelectSingleNode(Convert.ToString(this.ViewState["IDPath"]), TreePathTypeEnum.ExactPath);
 			}
 
+			// Multilanguage support - set NodeAlias, same with default culture version
+			if (Functions.UseMultilingualSupport() && "" + Request.QueryString["defaultcultureidpath"] != "") {
+				node.SetValue("NodeAlias", (object)Convert.ToString(tree.SelectSingleNode(Request.QueryString["defaultcultureidpath"], TreePathTypeEnum.ExactPath).GetValue("NodeAlias")));
+			}
 			node.SetValue("NodeName", (object)this.txtNewsTitle.Text);
 			node.SetValue("NewsTitle", (object)this.txtNewsTitle.Text);
 			node.SetValue("NewsSummary", (object)this.txtNewsSummary.Text);

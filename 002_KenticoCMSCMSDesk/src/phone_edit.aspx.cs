@@ -175,6 +175,10 @@ namespace Kentico.CMS.CMSDesk {
 				node = tree.SelectSingleNode(Convert.ToString(this.ViewState["IDPath"]), TreePathTypeEnum.ExactPath);
 			}
 
+			// Multilanguage support - set NodeAlias, same with default culture version
+			if (Functions.UseMultilingualSupport() && "" + Request.QueryString["defaultcultureidpath"] != "") {
+				node.SetValue("NodeAlias", (object)Convert.ToString(tree.SelectSingleNode(Request.QueryString["defaultcultureidpath"], TreePathTypeEnum.ExactPath).GetValue("NodeAlias")));
+			}
 			node.SetValue("PhoneName", (object)this.txtPhoneName.Text);
 			node.SetValue("NodeName", (object)this.txtPhoneName.Text);
 			node.SetValue("PhoneMainPoints", (object)this.txtPhoneMainPoints.Text);

@@ -1,3 +1,4 @@
+using System.Linq;
 using System.Text.RegularExpressions;
 using Kentico.TestHost;
 using Xunit;
@@ -50,6 +51,22 @@ namespace Kentico.CMSDesk.Tests
             Assert.Contains("value=\"Kontakt\"", desk.Open(german));
             Assert.Contains("The changes were saved.", desk.App.Request(german, WebApplication.PostBack(desk.Open(german), "txtPageTitle", "Mobile Store - Kontakt", "btnOK", "OK")));
             Assert.Contains("value=\"Mobile Store - Kontakt\"", desk.Open(german));
+        }
+
+        [Theory]
+        [InlineData("news_edit", "txtNewsTitle", "Opening", "txtNewsText", "Open", "txtNewsReleaseDate", "1/2/2006")]
+        [InlineData("article_edit", "txtArticleName", "Offer", "txtArticleText", "Cheap")]
+        [InlineData("phone_edit", "txtPhoneName", "N70", "txtPhoneWeight", "1", "txtPhoneStandByHours", "1", "txtPhoneTalkTimeHours", "1", "txtPhonePrice", "1")]
+        public void CultureVersionMadeThroughTheClassEditPageIsTheSameDocument(string page, params string[] fields)
+        {
+            string insert = "cmsdesk/content/" + page + ".aspx?idpath=/16/18&action=insert";
+            string[] form = fields.Concat(new[] { "btnOK", "OK" }).ToArray();
+            string english = Regex.Match(desk.App.Request(insert, WebApplication.PostBack(desk.Open(insert), form), "upload", "", new byte[0]), "RefreshAfterInsert\\('(/16/18/\\d+)'").Groups[1].Value;
+            string url = Follow(desk.App.Request("cmsdesk/content/viewframeset.aspx?idpath=" + english + "&culture=de-de", null));
+            string german = Follow(desk.App.Request(Follow(desk.App.Request(url, WebApplication.PostBack(desk.Open(url), "btnCreateNew", "Create"))), null));
+            desk.App.Request(german, WebApplication.PostBack(desk.Open(german), form.Concat(new[] { fields[0], "Deutsch " + page }).ToArray()), "upload", "", new byte[0]);
+
+            Assert.StartsWith("cmsdesk/content/" + page + ".aspx?idpath=/17/", Follow(desk.App.Request("cmsdesk/content/edit.aspx?idpath=" + english + "&culture=de-de", null)));
         }
 
         [Fact]
