@@ -106,7 +106,7 @@ namespace Kentico.CMS.CMSDesk
                 lblPageDescription.Text = ResMan.GetString("MenuItem_Edit.PageDescription");
                 lblMenuItemType.Text = ResMan.GetString("MenuItem_Edit.MenuItemType");
                 lblShowInSiteMap.Text = ResMan.GetString("MenuItem_Edit.ShowInSiteMap");
-                ltlSelectTemplate.Text = @"<input type=""button"" class=""FormButton"" onclick=""window.open('SelectTemplateListing.aspx', '_blank', 'height=400,width=600,left=50,top=50,location=no,menubar=no,resizable=yes,scrollbars=yes,status=no,titlebar=yes,toolbar=no');"" value=""" + ResMan.GetString("MenuItem_Edit.SelectTemplate") + @""">";
+                ltlSelectTemplate.Text = @"<input type=""button"" class=""FormButton"" onclick=""window.open('SelectTemplateListing.aspx?ControlIDHid=" + txtPageTemplate.ClientID + "&ControlIDTxt=" + lblPageTemplate.ClientID + @"', '_blank', 'height=400,width=600,left=50,top=50,location=no,menubar=no,resizable=yes,scrollbars=yes,status=no,titlebar=yes,toolbar=no');"" value=""" + ResMan.GetString("MenuItem_Edit.SelectTemplate") + @""">";
 
                 HideAllPanels();
 

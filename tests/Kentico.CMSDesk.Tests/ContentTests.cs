@@ -128,9 +128,9 @@ namespace Kentico.CMSDesk.Tests
         }
 
         [Theory]
-        [InlineData("/2", "default.aspx")]
-        [InlineData("/7/8", "Category.aspx")]
-        public void MenuItemIsSavedAsItsEditorRendersIt(string idPath, string template)
+        [InlineData("/2", "default.aspx", "Category.aspx")]
+        [InlineData("/7/8", "Category.aspx", "default.aspx")]
+        public void MenuItemIsSavedAsItsEditorRendersIt(string idPath, string template, string chosen)
         {
             string url = "cmsdesk/content/menuitem_edit.aspx?idpath=" + idPath + "&action=edit";
             string page = desk.Open(url);
@@ -141,9 +141,13 @@ namespace Kentico.CMSDesk.Tests
             {
                 form[m.Groups[2].Value + m.Groups[3].Value + m.Groups[5].Value] = HttpUtility.HtmlDecode(m.Groups[1].Value) + (m.Groups[4].Success ? "on" : "") + m.Groups[6].Value;
             }
+            string listing = "cmsdesk/content/" + Regex.Match(page, "window.open\\('(SelectTemplateListing.aspx\\?ControlIDHid=txtPageTemplate&ControlIDTxt=[^']+)'").Groups[1].Value;
+            string ok = desk.App.Request(listing, WebApplication.PostBack(desk.Open(listing), "lstTemplates", chosen, "btnOK", "OK"));
+            form["txtPageTemplate"] = Regex.Match(ok, "getElementById\\('txtPageTemplate'\\).value = '([^']*)'").Groups[1].Value;
             form["txtPageTitle"] = "Mobile Store " + idPath;
             Assert.Contains("The changes were saved.", desk.App.Request(url, form));
-            Assert.Contains("value=\"Mobile Store " + idPath + "\"", desk.Open(url));
+            Assert.Contains("value=\"Mobile Store " + idPath + "\"", page = desk.Open(url));
+            Assert.Contains("value=\"" + chosen + "\"", page);
         }
 
         [Fact]
