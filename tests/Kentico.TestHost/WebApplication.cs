@@ -404,12 +404,9 @@ namespace Kentico.TestHost
 
             public override void SendResponseFromFile(string filename, long offset, long length)
             {
-                using (FileStream file = File.OpenRead(filename))
-                {
-                    file.Seek(offset, SeekOrigin.Begin);
-                    byte[] data = new byte[length < 0 ? file.Length - offset : length];
-                    SendResponseFromMemory(data, file.Read(data, 0, data.Length));
-                }
+                // The whole file: the application's files are symbolic links, whose own length Mono gives.
+                byte[] data = File.ReadAllBytes(filename);
+                SendResponseFromMemory(data, data.Length);
             }
 
             public override void EndOfRequest() { Done.Set(); }
