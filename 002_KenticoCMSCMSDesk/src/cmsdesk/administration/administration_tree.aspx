@@ -4,11 +4,13 @@
 <html>
 <head>
   <title>AdministrationTree</title>
+  <script type="text/javascript" src="../Design/tree.js"></script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">
     <asp:Literal ID="ltlRootNode" runat="server" />
     <cms:Tree ID="Tree1" runat="server" RenderPage="AdministrationTreeData.aspx" RenderFrame="treedata" />
+    <script type="text/javascript">TreeID = 1; LoadingText = document.getElementById("TreeLoadingText").value; PageName = "AdministrationTreeData.aspx"; ExpandNode("/", "/");</script>
     <asp:Literal ID="ltlLoadingText" runat="server" />
   </form>
 </body>

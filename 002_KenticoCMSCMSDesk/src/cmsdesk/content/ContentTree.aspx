@@ -4,11 +4,12 @@
 <html>
 <head>
   <title>ContentTree</title>
+  <script type="text/javascript" src="../Design/tree.js"></script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">
-    <cms:Tree ID="Tree1" runat="server" RenderPage="TreeData.aspx" RenderFrame="treedata" />
     <asp:Literal ID="ltlRootNode" runat="server" />
+    <cms:Tree ID="Tree1" runat="server" RenderPage="TreeData.aspx" RenderFrame="treedata" />
     <asp:Literal ID="ltlInitialScript" runat="server" />
   </form>
 </body>

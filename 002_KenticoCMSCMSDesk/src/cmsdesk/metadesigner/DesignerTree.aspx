@@ -4,11 +4,13 @@
 <html>
 <head>
   <title>DesignerTree</title>
+  <script type="text/javascript" src="../Design/tree.js"></script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">
     <asp:Literal ID="ltlRootNode" runat="server" />
     <cms:Tree ID="Tree1" runat="server" RenderPage="DesignerTreeData.aspx" RenderFrame="treedata" />
+    <script type="text/javascript">TreeID = 1; LoadingText = document.getElementById("TreeLoadingText").value; PageName = "DesignerTreeData.aspx"; ExpandNode("/", "/");</script>
   </form>
 </body>
 </html>
