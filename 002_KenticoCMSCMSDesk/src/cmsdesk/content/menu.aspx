@@ -29,7 +29,7 @@
 <body>
   <form id="form1" method="post" runat="server">
     <input type="hidden" id="idpath" value="<%= HttpUtility.HtmlAttributeEncode(Request.QueryString["idpath"] + "") %>" />
-    <input type="hidden" id="viewmode" value="" />
+    <input type="hidden" id="viewmode" value="view" />
     <skm:Menu ID="Menu1" runat="server" />
     <skm:Menu ID="Menu2" runat="server" />
     <skm:Menu ID="Menu3" runat="server" />
