@@ -3,6 +3,10 @@
 <html>
 <head>
   <title>ApplicationEdit</title>
+  <script type="text/javascript">
+    function Cancel() { location.href = 'ApplicationList.aspx'; }
+    function RefreshTree() { parent.frames['tree'].ReloadSelectedNode(); }
+  </script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">

@@ -3,6 +3,10 @@
 <html>
 <head>
   <title>ClassEdit</title>
+  <script type="text/javascript">
+    function RefreshTree() { parent.frames['tree'].ReloadSelectedNode(); }
+    function RefreshTreeAfterInsert() { parent.frames['tree'].ReloadSelectedNode(); }
+  </script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">

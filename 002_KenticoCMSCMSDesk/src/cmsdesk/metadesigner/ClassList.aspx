@@ -4,6 +4,10 @@
 <html>
 <head>
   <title>ClassList</title>
+  <script type="text/javascript">
+    function ConfirmDelete() { return confirm(document.getElementById('confirmationText').value); }
+    function Reload() { location.href = location.href; }
+  </script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">

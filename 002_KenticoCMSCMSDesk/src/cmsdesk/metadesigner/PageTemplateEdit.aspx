@@ -4,6 +4,9 @@
 <html>
 <head>
   <title>PageTemplateEdit</title>
+  <script type="text/javascript">
+    function Cancel() { location.href = 'PageTemplateList.aspx'; }
+  </script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">

@@ -3,6 +3,9 @@
 <html>
 <head>
   <title>PermissionNameEdit</title>
+  <script type="text/javascript">
+    function Cancel(classId, resourceId) { location.href = 'PermissionNameList.aspx?classid=' + classId + '&resourceid=' + resourceId; }
+  </script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">

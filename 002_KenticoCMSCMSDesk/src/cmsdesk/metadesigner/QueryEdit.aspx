@@ -3,6 +3,9 @@
 <html>
 <head>
   <title>QueryEdit</title>
+  <script type="text/javascript">
+    function Cancel(classId) { location.href = 'QueryList.aspx?classid=' + classId; }
+  </script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">

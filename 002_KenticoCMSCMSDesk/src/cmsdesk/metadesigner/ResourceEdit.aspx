@@ -3,6 +3,11 @@
 <html>
 <head>
   <title>ResourceEdit</title>
+  <script type="text/javascript">
+    function Cancel() { location.href = 'ResourceList.aspx'; }
+    function RefreshTree() { parent.frames['tree'].ReloadSelectedNode(); }
+    function RefreshTreeAfterInsert() { parent.frames['tree'].ReloadSelectedNode(); }
+  </script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">

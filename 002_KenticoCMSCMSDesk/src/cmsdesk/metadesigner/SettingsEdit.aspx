@@ -3,6 +3,9 @@
 <html>
 <head>
   <title>SettingsEdit</title>
+  <script type="text/javascript">
+    function Cancel(classId) { location.href = 'SettingsList.aspx?classid=' + classId; }
+  </script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">

@@ -3,6 +3,9 @@
 <html>
 <head>
   <title>TransformationEdit</title>
+  <script type="text/javascript">
+    function Cancel(classId) { location.href = 'TransformationList.aspx?classid=' + classId; }
+  </script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">
