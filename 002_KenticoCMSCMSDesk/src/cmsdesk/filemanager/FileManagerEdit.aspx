@@ -3,6 +3,10 @@
 <html>
 <head>
   <title>FileManagerEdit</title>
+  <script type="text/javascript">
+    function Cancel(parentIDPath) { location.href = 'FileManagerListing.aspx?idpath=' + encodeURIComponent(parentIDPath); }
+    function Refresh(idpath, parentID) { parent.frames['treedata'].location.href = 'FileManagerTreeData.aspx?action=expandnode&nodeid=' + encodeURIComponent(parentID) + '&selectID=' + encodeURIComponent(idpath); }
+  </script>
 </head>
 <body>
   <form id="form1" method="post" enctype="multipart/form-data" runat="server">

@@ -3,6 +3,10 @@
 <html>
 <head>
   <title>FileManagerNew</title>
+  <script type="text/javascript">
+    function Cancel(idpath) { location.href = 'FileManagerListing.aspx?idpath=' + encodeURIComponent(idpath); }
+    function RefreshTree() { parent.frames['tree'].ReloadSelectedNode(); }
+  </script>
 </head>
 <body>
   <form id="form1" method="post" enctype="multipart/form-data" runat="server">
