@@ -4,6 +4,10 @@
 <html>
 <head>
   <title>Relationships</title>
+  <script type="text/javascript">
+    function ConfirmDelete() { return confirm(document.getElementById('confirmationText').value); }
+    function DeleteDenied() { alert(document.getElementById('confirmationText').value); window.event.preventDefault(); }
+  </script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">
