@@ -3,6 +3,9 @@
 <html>
 <head>
   <title>SelectNodeDialog</title>
+  <script type="text/javascript">
+    function selectNode(targetID, nodeID, path) { var d = window.top.opener.document; d.getElementById(targetID).value = nodeID; d.getElementById(targetID + '_name').value = path; window.top.opener.focus(); window.top.close(); }
+  </script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">

@@ -4,6 +4,9 @@
 <html>
 <head>
   <title>Listing</title>
+  <script type="text/javascript">
+    function unfold(idpath) { parent.frames['header'].SelectNodeWithoutSelectingMode(idpath); parent.frames['tree'].SelectNode(idpath); }
+  </script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">
