@@ -3,6 +3,10 @@
 <html>
 <head>
   <title>ForumEdit</title>
+  <script type="text/javascript">
+    function GoBack() { location.href = 'ForumGroupList.aspx'; }
+    function GoBackQuery(query) { location.href = 'ForumGroupList.aspx' + query; }
+  </script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">
