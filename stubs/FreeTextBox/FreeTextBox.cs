@@ -3,7 +3,9 @@
 // callers (002 article_edit, news_edit, phone_edit; 004 BasicForm; 020 FreeTextBox page) with
 // only the members they use: the editor renders a textarea of HTML source whose posted value
 // comes back into Text; its settings are kept in view state; the toolbars that callers add are
-// rendered as buttons that insert their HTML at the caret of the textarea.
+// rendered as buttons that insert their HTML at the caret of the textarea, through the page's
+// FTB_InsertText(editor, html), which the desk's file and document dialogs also call on the page
+// that opened them (002 FileViewHeader, ViewFile, SelectNodeView).
 using System;
 using System.Collections.Generic;
 using System.Collections.Specialized;
@@ -87,6 +89,12 @@ namespace FreeTextBoxControls
             writer.AddAttribute("data-buttonrendermode", ButtonRenderMode.ToString());
         }
 
+        protected override void OnPreRender(EventArgs e)
+        {
+            base.OnPreRender(e);
+            Page.ClientScript.RegisterClientScriptBlock(typeof(FreeTextBox), "FTB_InsertText", "function FTB_InsertText(editor, html) { var t = document.getElementById(editor + '_Text'); var p = t.selectionStart; t.value = t.value.substring(0, p) + html + t.value.substring(p); }", true);
+        }
+
         protected override void RenderContents(HtmlTextWriter writer)
         {
             string textAreaId = ClientID + "_Text";
@@ -100,7 +108,7 @@ namespace FreeTextBoxControls
                         writer.AddAttribute(HtmlTextWriterAttribute.Type, "button");
                         writer.AddAttribute(HtmlTextWriterAttribute.Title, item.GetType().Name);
                         writer.AddAttribute(HtmlTextWriterAttribute.Value, item.GetType().Name);
-                        writer.AddAttribute(HtmlTextWriterAttribute.Onclick, "var t=document.getElementById('" + textAreaId + "');var p=t.selectionStart;t.value=t.value.substring(0,p)+'" + item.Html + "'+t.value.substring(p);");
+                        writer.AddAttribute(HtmlTextWriterAttribute.Onclick, "FTB_InsertText('" + ClientID + "', '" + item.Html + "');");
                         writer.RenderBeginTag(HtmlTextWriterTag.Input);
                         writer.RenderEndTag();
                     }

@@ -2,7 +2,10 @@
 // which no package registry here serves. Written from this project's callers (002
 // PageTemplateEdit, UserControlEdit; 004 BasicForm; 031 CMSEditableRegion) with only the members
 // they use: the editor renders a textarea of HTML source whose posted value comes back into
-// Value; its settings and the Config entries are kept in view state and rendered with it.
+// Value; its settings and the Config entries are kept in view state and rendered with it. The
+// page gets the editor's SetUrl(url), which the desk's file and document dialogs call on the page
+// that opened them (002 FileViewHeader, ViewFile, SelectNodeView, SelectNodeDialog): it puts the
+// address in at the caret of the editor's textarea (the focused one where the page has several).
 using System;
 using System.Collections;
 using System.Collections.Specialized;
@@ -75,6 +78,12 @@ namespace Kentico.FCKeditorV2
         private bool IsEditable
         {
             get { return Enabled && Convert.ToString(Config["Enabled"]) != "false"; }
+        }
+
+        protected override void OnPreRender(EventArgs e)
+        {
+            base.OnPreRender(e);
+            Page.ClientScript.RegisterClientScriptBlock(typeof(FCKeditor), "SetUrl", "function SetUrl(url) { var t = document.activeElement; if (!t || !t.hasAttribute('data-toolbarset')) { t = document.querySelector('textarea[data-toolbarset]'); } var p = t.selectionStart; t.value = t.value.substring(0, p) + url + t.value.substring(p); }", true);
         }
 
         protected override void Render(HtmlTextWriter writer)
