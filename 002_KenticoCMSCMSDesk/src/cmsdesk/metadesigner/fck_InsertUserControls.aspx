@@ -3,6 +3,10 @@
 <html>
 <head>
   <title>fck_InsertUserControls</title>
+  <script type="text/javascript">
+    function insertUserControl(text) { window.opener.SetUrl(text); window.close(); }
+    function Cancel() { window.close(); }
+  </script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">
