@@ -4,6 +4,9 @@
 <html>
 <head>
   <title>ManageServers</title>
+  <script type="text/javascript">
+    function ConfirmDelete() { return confirm(document.getElementById('confirmationText').value); }
+  </script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">
