@@ -129,6 +129,8 @@ namespace Kentico.TestHost
             }
             config.Save(Path.Combine(site, "web.config"));
 
+            // System.Web reads pages case-blind, as under serve's MONO_IOMAP=all (the desk's pages spelt in two ways).
+            Environment.SetEnvironmentVariable("MONO_IOMAP", "all");
             WebApplication app = (WebApplication)ApplicationHost.CreateApplicationHost(typeof(WebApplication), "/", site);
             app.UseDatabase(database);
             if (behindLicenceCheck)

@@ -8,7 +8,8 @@ Public Class WebInstallerTests
     ''' <summary>
     ''' The licence-key step refuses keys (no key is made); the test itself then shows the step
     ''' behind it and the one of the database check (SQL Server), and goes on to deploy the
-    ''' sample site of the chosen language that the build puts beside the installer, and launch it.
+    ''' sample site of the chosen language that the build puts beside the installer, every file
+    ''' under its name, and launch it.
     ''' </summary>
     <Theory>
     <InlineData("CS", "010_WebProjectCS", "WebProjectCS.csproj")>
@@ -42,6 +43,13 @@ Public Class WebInstallerTests
             Assert.Equal(100, Find(Of ProgressBar)(form, "progBar").Value)
             Assert.Equal(File.ReadAllText(Path.Combine(site, "default.aspx")), File.ReadAllText(Path.Combine(target, "default.aspx")))
             Assert.Equal(File.ReadAllText(Path.Combine(site, "cmsdesk", "logon.aspx")), File.ReadAllText(Path.Combine(target, "cmsdesk", "logon.aspx")))
+            ' The folders spelt in two ways (content and Content, tools and Tools ...) too.
+            Dim source As String = Path.Combine(installer.SourcePath, language)
+            Dim deployed As New List(Of String)(Directory.GetFiles(target, "*", SearchOption.AllDirectories))
+            For Each name As String In Directory.GetFiles(source, "*", SearchOption.AllDirectories)
+                Assert.Contains(target & name.Substring(source.Length), deployed)
+            Next
+            Assert.Contains(Path.Combine(target, "cmsdesk", "Content", "edit.aspx"), deployed)
             Assert.Contains("<AssemblyName>" & Path.GetFileNameWithoutExtension(project) & "</AssemblyName>", File.ReadAllText(Path.Combine(target, project)))
             Assert.False(Directory.Exists(Path.Combine(target, "bin")))
             Dim config As New Xml.XmlDocument()
