@@ -93,6 +93,13 @@ Public Class StepSample
 
   End Sub
 
+  ' Shown by the wizard: the language chosen on the language step is checked, and can be changed here.
+  Private Sub StepSample_ParentChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.ParentChanged
+    If Not (Me.Parent Is Nothing) Then
+      If Me.Installer.PreferredLanguage = "CS" Then Me.radLanguageCS.Checked = True Else Me.radLanguageVB.Checked = True
+    End If
+  End Sub
+
   Private Sub StepSample_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
     Me.lblDiskPath.Text = ResMan.GetString("StepSample.lblDiskPath")
     Me.lblLanguage.Text = ResMan.GetString("StepSample.lblLanguage")

@@ -8,8 +8,8 @@ Public Class WebInstallerTests
     ''' <summary>
     ''' The licence-key step refuses keys (no key is made); the test itself then shows the step
     ''' behind it and the one of the database check (SQL Server), and goes on to deploy the
-    ''' sample site of the chosen language that the build puts beside the installer, every file
-    ''' under its name, and launch it.
+    ''' sample site of the language chosen on the language step (the sample step follows it) that
+    ''' the build puts beside the installer, every file under its name, and launch it.
     ''' </summary>
     <Theory>
     <InlineData("CS", "010_WebProjectCS", "WebProjectCS.csproj")>
@@ -31,8 +31,8 @@ Public Class WebInstallerTests
             GetType(WizardForm).GetMethod("ShowStep", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, {3})
             Dim installer As Installer = CType(stepPanel.Controls(0), AbstractStep).Installer
             installer.SourcePath = Path.Combine(WebApplication.RepositoryRoot, "007_KenticoWebInstaller", "src", "bin", "Debug", "Files")
+            Find(Of RadioButton)(form, If(language = "CS", "RadioButton2", "radVB")).Checked = True
             nextButton.PerformClick()
-            Find(Of RadioButton)(form, "radLanguage" & language).Checked = True
             Find(Of TextBox)(form, "txtDiskPath").Text = target
             nextButton.PerformClick()
 
