@@ -18,8 +18,15 @@
 <body>
   <form id="form1" method="post" runat="server">
     <input type="hidden" id="idpath" value="<%= HttpUtility.HtmlAttributeEncode(Request.QueryString["idpath"] + "") %>" />
-    <asp:Panel ID="pnlRefreshScript" runat="server"></asp:Panel>
-    <asp:Panel ID="pnlEmptyScript" runat="server"></asp:Panel>
+    <input type="hidden" id="viewmode" value="" />
+    <asp:Panel ID="pnlRefreshScript" runat="server"><script type="text/javascript">
+      function ReloadSelectedNode() { UpdateContentAndClose(top.opener ? top.opener.location.href : ''); }
+      function RefreshAfterInsert(idpath, parentIDPath) { ReloadSelectedNode(); }
+    </script></asp:Panel>
+    <asp:Panel ID="pnlEmptyScript" runat="server"><script type="text/javascript">
+      function ReloadSelectedNode() { }
+      function RefreshAfterInsert(idpath, parentIDPath) { }
+    </script></asp:Panel>
     <skm:Menu ID="Menu2" runat="server" />
     <asp:Label ID="lblCulture" runat="server" />
     <asp:DropDownList ID="lstCultures" runat="server" />
