@@ -4,6 +4,9 @@
 <html>
 <head>
   <title>Header</title>
+  <script type="text/javascript">
+    function selTabControlItem(index) { BasicTabControl_SelectTab('TabControl1_tabs', document.getElementById('TabControl1_tabs').getElementsByTagName('td')[index]); }
+  </script>
 </head>
 <body>
   <form id="form1" method="post" runat="server">
