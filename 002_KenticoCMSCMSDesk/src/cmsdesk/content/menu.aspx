@@ -16,6 +16,7 @@
     function ReloadSelectedNode() { parent.frames['tree'].ReloadSelectedNode(); }
     function RefreshAfterInsert(idpath, parentIDPath) { parent.frames['tree'].location.href = 'tree.aspx?ExpandIDPath=' + encodeURIComponent(idpath); SelectNodeWithMode(idpath, 'edit'); }
     function SelectNodeWithMode(idpath, mode) { if (mode != '') { SetMode(mode); } SelectNode(idpath); }
+    function SelectNodeWithModeExtra(idpath, mode, classname, url) { setTimeout(function () { SelectNodeWithoutSelectingMode(idpath); if (mode == 'new') { parent.frames['details'].location.href = 'Edit.aspx?idpath=' + SelectedIDPath() + '&action=insert&classname=' + encodeURIComponent(classname); } else if (mode == 'delete') { Delete(); } else { ChooseMode(mode); } }, 0); }
     function ChangeCulture() { document.cookie = 'CMSPreferredCulture=' + document.getElementById('lstCultures').value + '; path=/'; SelectNode(document.getElementById('idpath').value); }
     function NewItem() { ShowDetails('NewDoc.aspx'); }
     function Delete() { ShowDetails('delete.aspx'); }
