@@ -11,7 +11,7 @@
     function ShowDetails(page) { parent.frames['details'].location.href = page + '?idpath=' + SelectedIDPath() + '&culture=' + encodeURIComponent(document.getElementById('lstCultures').value); }
     function SetMode(mode) { document.getElementById('viewmode').value = mode; }
     function ChooseMode(mode) { SetMode(mode); ShowDetails(modePages[mode]); }
-    function SelectNode(idpath) { document.getElementById('idpath').value = idpath; ChooseMode(document.getElementById('viewmode').value || defaultMode || 'view'); }
+    function SelectNode(idpath) { document.getElementById('idpath').value = idpath; ChooseMode(document.getElementById('viewmode').value || defaultMode); }
     function SelectNodeWithoutSelectingMode(idpath) { document.getElementById('idpath').value = idpath; }
     function ReloadSelectedNode() { parent.frames['tree'].ReloadSelectedNode(); }
     function RefreshAfterInsert(idpath, parentIDPath) { parent.frames['tree'].location.href = 'tree.aspx?ExpandIDPath=' + encodeURIComponent(idpath); SelectNodeWithMode(idpath, 'edit'); }
