@@ -1,4 +1,5 @@
 using System;
+using System.IO;
 using Kentico.TestHost;
 using OpenQA.Selenium;
 using OpenQA.Selenium.Chrome;
@@ -88,6 +89,30 @@ namespace Kentico.CMSDesk.Tests
             browser.Find(By.Id("nodeTxt_/13/14"), "desktop", "tree").Click();         // Mobile Store news
 
             browser.Wait(d => browser.Find(By.TagName("body"), "desktop", "details", "viewer").Text.Contains("New phones in March"));
+        }
+
+        [Fact]
+        public void FileManagerNewFolderAppearsInItsTree()
+        {
+            string folder = Path.Combine(WebApplication.RepositoryRoot, "002_KenticoCMSCMSDesk", "src", "files", "BrowserMenuTest");
+            try
+            {
+                browser.SignIn();
+                browser.Driver.Navigate().GoToUrl(browser.Address + "cmsdesk/filemanager/filemanagerframeset.aspx");
+                browser.Find(By.CssSelector("a[href='javascript:NewItem();'] img"), "header").Click();
+                browser.Find(By.Id("radFolder"), "details").Click();
+                browser.Find(By.CssSelector("#txtFolderName:not([disabled])"), "details").SendKeys("BrowserMenuTest");
+                browser.Find(By.Id("btnOK"), "details").Click();
+
+                Assert.Equal("BrowserMenuTest", browser.Find(By.Id("nodeTxt_/BrowserMenuTest"), "tree").Text);
+            }
+            finally
+            {
+                if (Directory.Exists(folder))
+                {
+                    Directory.Delete(folder);
+                }
+            }
         }
     }
 }
