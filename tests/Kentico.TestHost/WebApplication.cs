@@ -407,7 +407,8 @@ namespace Kentico.TestHost
                 using (FileStream file = File.OpenRead(filename))
                 {
                     file.Seek(offset, SeekOrigin.Begin);
-                    byte[] data = new byte[length < 0 ? file.Length - offset : length];
+                    // Mono takes a symbolic link's own size for the file's length: a whole file goes whole.
+                    byte[] data = new byte[length < 0 || offset == 0 && length == new FileInfo(filename).Length ? file.Length - offset : length];
                     SendResponseFromMemory(data, file.Read(data, 0, data.Length));
                 }
             }
