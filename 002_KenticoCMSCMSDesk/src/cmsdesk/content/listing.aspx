@@ -13,7 +13,7 @@
     <asp:Label ID="lblSearchFor" runat="server" />
     <asp:TextBox ID="txtSearchFor" runat="server" />
     <asp:Button ID="btnSearch" runat="server" />
-    <asp:ImageButton ID="ImageButton1" runat="server" />
+    <asp:ImageButton ID="ImageButton1" runat="server" ImageUrl="~/cmsdesk/Design/Icons/blank.gif" />
     <asp:Label ID="Label1" runat="server" />
     <asp:Literal ID="ltlScript" runat="server" />
     <cms:CMSDataGrid ID="CMSDataGrid1" runat="server" AutoGenerateColumns="false">

@@ -12,10 +12,10 @@
 <asp:Label ID="lblStepEdit" runat="server" />
 <asp:Label ID="lblSteps" runat="server" />
 <asp:ListBox ID="lstSteps" runat="server" AutoPostBack="true" />
-<asp:ImageButton ID="btnUpStep" runat="server" AlternateText="Up" />
-<asp:ImageButton ID="btnDownStep" runat="server" AlternateText="Down" />
-<asp:ImageButton ID="btnNewStep" runat="server" AlternateText="New" />
-<asp:ImageButton ID="btnDeleteStep" runat="server" AlternateText="Delete" />
+<asp:ImageButton ID="btnUpStep" runat="server" ImageUrl="~/cmsdesk/Design/Icons/blank.gif" AlternateText="Up" />
+<asp:ImageButton ID="btnDownStep" runat="server" ImageUrl="~/cmsdesk/Design/Icons/blank.gif" AlternateText="Down" />
+<asp:ImageButton ID="btnNewStep" runat="server" ImageUrl="~/cmsdesk/Design/Icons/blank.gif" AlternateText="New" />
+<asp:ImageButton ID="btnDeleteStep" runat="server" ImageUrl="~/cmsdesk/Design/Icons/blank.gif" AlternateText="Delete" />
 <asp:Label ID="lblStepPublished" runat="server" />
 <asp:Label ID="lblStepProperties" runat="server" />
 <asp:Label ID="lblStepDisplayName" runat="server" />
@@ -26,8 +26,8 @@
 <asp:Panel ID="pnlRoles" runat="server">
   <asp:Label ID="lblAllowedRoles" runat="server" />
   <asp:ListBox ID="lstAllowedRoles" runat="server" SelectionMode="Multiple" />
-  <asp:ImageButton ID="btnAddRole" runat="server" AlternateText="Add" />
-  <asp:ImageButton ID="btnRemoveRole" runat="server" AlternateText="Remove" />
+  <asp:ImageButton ID="btnAddRole" runat="server" ImageUrl="~/cmsdesk/Design/Icons/blank.gif" AlternateText="Add" />
+  <asp:ImageButton ID="btnRemoveRole" runat="server" ImageUrl="~/cmsdesk/Design/Icons/blank.gif" AlternateText="Remove" />
 </asp:Panel>
 <asp:TextBox ID="txtUpdate" runat="server" style="display:none" />
 <asp:Button ID="btnUpdate" runat="server" style="display:none" />

@@ -2,10 +2,10 @@
 <asp:Label ID="lblAttributes" runat="server" />
 <asp:Label ID="lblProperties" runat="server" />
 <asp:ListBox ID="lstAttributes" runat="server" />
-<asp:ImageButton ID="btnUpAttribute" runat="server" />
-<asp:ImageButton ID="btnDownAttribute" runat="server" />
-<asp:ImageButton ID="btnNewAttribute" runat="server" />
-<asp:ImageButton ID="btnDeleteAttribute" runat="server" />
+<asp:ImageButton ID="btnUpAttribute" runat="server" ImageUrl="~/cmsdesk/Design/Icons/blank.gif" />
+<asp:ImageButton ID="btnDownAttribute" runat="server" ImageUrl="~/cmsdesk/Design/Icons/blank.gif" />
+<asp:ImageButton ID="btnNewAttribute" runat="server" ImageUrl="~/cmsdesk/Design/Icons/blank.gif" />
+<asp:ImageButton ID="btnDeleteAttribute" runat="server" ImageUrl="~/cmsdesk/Design/Icons/blank.gif" />
 <asp:Label ID="lblAttributeName" runat="server" />
 <asp:Label ID="lblAttributeType" runat="server" />
 <asp:Label ID="lblAttributeSize" runat="server" />
