@@ -46,9 +46,9 @@ function SelectNode(id) {
     selected.value = id;
 }
 
-// Loads the selected node's children again (after a delete, copy or move)
+// Loads the selected node's children again (after a delete, copy or move); none selected, the root's
 function ReloadSelectedNode() {
-    var id = document.getElementById('selectedNode_' + TreeID).value;
+    var id = document.getElementById('selectedNode_' + TreeID).value || '/';
     if (document.getElementById('sub_' + id)) {
         ExpandedNodes[id] = false;
         ExpandNode(id, id);
