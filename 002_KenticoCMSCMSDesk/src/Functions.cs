@@ -1597,7 +1597,8 @@ namespace Kentico.CMS.CMSDesk
             }
 
             
-            return HttpContext.Current.Server.UrlPathEncode(url);
+            // HttpUtility's: Mono's Server.UrlPathEncode encodes the slashes too
+            return HttpUtility.UrlPathEncode(url);
         }
 
 
@@ -1661,7 +1662,8 @@ namespace Kentico.CMS.CMSDesk
           }
           
 
-          return HttpContext.Current.Server.UrlPathEncode(url);
+          // HttpUtility's: Mono's Server.UrlPathEncode encodes the slashes too
+          return HttpUtility.UrlPathEncode(url);
         }
     }
 }
