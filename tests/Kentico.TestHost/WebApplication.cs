@@ -190,10 +190,17 @@ namespace Kentico.TestHost
         void PassLicenseCheck()
         {
             Type manager = Type.GetType("Kentico.LicenseProvider.LicenseManager, Kentico.LicenseProvider");
-            const BindingFlags flags = BindingFlags.NonPublic | BindingFlags.Static;
-            manager.GetField("mLicenseWasCheckedOK", flags).SetValue(null, true);
-            Hashtable results = (Hashtable)manager.GetField("mCheckedURLsResults", flags).GetValue(null);
-            results[new Worker("", null, null, this).Address] = Enum.Parse(Type.GetType("Kentico.LicenseProvider.LicenseValidityResultEnum, Kentico.LicenseProvider"), "OK");
+            manager.GetField("mLicenseWasCheckedOK", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, true);
+            CheckedAddresses()[new Worker("", null, null, this).Address] = Enum.Parse(Type.GetType("Kentico.LicenseProvider.LicenseValidityResultEnum, Kentico.LicenseProvider"), "OK");
+        }
+
+        /// <summary>
+        /// The licence check's results by address, in the application's domain.
+        /// </summary>
+        static Hashtable CheckedAddresses()
+        {
+            Type manager = Type.GetType("Kentico.LicenseProvider.LicenseManager, Kentico.LicenseProvider");
+            return (Hashtable)manager.GetField("mCheckedURLsResults", BindingFlags.NonPublic | BindingFlags.Static).GetValue(null);
         }
 
         /// <summary>
@@ -236,16 +243,24 @@ namespace Kentico.TestHost
         /// <summary>
         /// Serves the application over HTTP on 127.0.0.1 (a free port) from this domain until the
         /// process ends: each request goes to the application as Request sends it, with its body,
-        /// content type, SOAP action and referrer, and its answer goes back whole (status, every
-        /// header, body). A request that the client abandons ends only that request. Returns the
+        /// content type, SOAP action and referrer, at the listened address, and its answer goes back
+        /// whole (status, every header, body). A request that the client abandons ends only that
+        /// request. Returns the
         /// address ("http://127.0.0.1:port/").
         /// </summary>
         public string Listen()
         {
             System.Net.Sockets.TcpListener free = new System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0);
             free.Start();
-            string address = "http://127.0.0.1:" + ((System.Net.IPEndPoint)free.LocalEndpoint).Port + "/";
+            string host = "127.0.0.1:" + ((System.Net.IPEndPoint)free.LocalEndpoint).Port;
+            string address = "http://" + host + "/";
             free.Stop();
+            // The requests come to the listened address, which has the check's result of the host's own.
+            object result = CheckedAddresses()[new Worker("", null, null, this).Address];
+            if (result != null)
+            {
+                CheckedAddresses()["http://" + host] = result;
+            }
             System.Net.HttpListener listener = new System.Net.HttpListener();
             listener.Prefixes.Add(address);
             listener.Start();
@@ -258,7 +273,7 @@ namespace Kentico.TestHost
                     {
                         MemoryStream body = new MemoryStream();
                         context.Request.InputStream.CopyTo(body);
-                        Worker worker = Run(context.Request.RawUrl.TrimStart('/'), context.Request.HttpMethod == "POST" ? body.ToArray() : null, context.Request.ContentType, context.Request.Headers["SOAPAction"], context.Request.Headers["Referer"]);
+                        Worker worker = Run(context.Request.RawUrl.TrimStart('/'), context.Request.HttpMethod == "POST" ? body.ToArray() : null, context.Request.ContentType, context.Request.Headers["SOAPAction"], context.Request.Headers["Referer"], host);
                         context.Response.StatusCode = worker.Status;
                         foreach (string header in worker.Headers.ToString().Split(new[] { '\n' }, StringSplitOptions.RemoveEmptyEntries))
                         {
@@ -284,16 +299,17 @@ namespace Kentico.TestHost
 
         string Request(string pathAndQuery, byte[] body, string contentType)
         {
-            Worker worker = Run(pathAndQuery, body, contentType, null, referer);
+            Worker worker = Run(pathAndQuery, body, contentType, null, referer, null);
             referer = worker.Address + "/" + pathAndQuery;
             return worker.Status + "\n" + worker.Headers + "\n" + Encoding.UTF8.GetString(worker.Body.ToArray());
         }
 
-        Worker Run(string pathAndQuery, byte[] body, string contentType, string soapAction, string referer)
+        Worker Run(string pathAndQuery, byte[] body, string contentType, string soapAction, string referer, string host)
         {
             Worker worker = new Worker(pathAndQuery, body, contentType, this);
             worker.SoapAction = soapAction;
             worker.Referer = referer;
+            worker.Host = host ?? worker.Host;
             HttpRuntime.ProcessRequest(worker);
             worker.Done.WaitOne(TimeSpan.FromSeconds(60));
             return worker;
@@ -325,6 +341,7 @@ namespace Kentico.TestHost
             readonly string page;
             public string SoapAction;
             public string Referer;
+            public string Host = "localhost:8080";
             public MemoryStream Body = new MemoryStream();
             public int Status = 200;
             public StringBuilder Headers = new StringBuilder();
@@ -351,8 +368,8 @@ namespace Kentico.TestHost
             public override string GetFilePath() { return page; }
             public override string GetPathInfo() { return ""; }
             public override string GetRawUrl() { return page + (GetQueryString() == "" ? "" : "?" + GetQueryString()); }
-            public override string GetServerName() { return "localhost"; }
-            public override int GetLocalPort() { return 8080; }
+            public override string GetServerName() { return Host.Split(':')[0]; }
+            public override int GetLocalPort() { return int.Parse(Host.Split(':')[1]); }
             public override string GetHttpVerbName() { return body == null ? "GET" : "POST"; }
             public override byte[] GetPreloadedEntityBody() { return body; }
             public override bool IsEntireEntityBodyIsPreloaded() { return true; }
