@@ -245,8 +245,7 @@ namespace Kentico.TestHost
         /// process ends: each request goes to the application as Request sends it, with its body,
         /// content type, SOAP action and referrer, at the listened address, and its answer goes back
         /// whole (status, every header, body). A request that the client abandons ends only that
-        /// request. Returns the
-        /// address ("http://127.0.0.1:port/").
+        /// request. Returns the address ("http://127.0.0.1:port/").
         /// </summary>
         public string Listen()
         {
@@ -256,10 +255,11 @@ namespace Kentico.TestHost
             string address = "http://" + host + "/";
             free.Stop();
             // The requests come to the listened address, which has the check's result of the host's own.
-            object result = CheckedAddresses()[new Worker("", null, null, this).Address];
+            Hashtable results = CheckedAddresses();
+            object result = results[new Worker("", null, null, this).Address];
             if (result != null)
             {
-                CheckedAddresses()["http://" + host] = result;
+                results["http://" + host] = result;
             }
             System.Net.HttpListener listener = new System.Net.HttpListener();
             listener.Prefixes.Add(address);
