@@ -27,12 +27,12 @@
     <asp:Label ID="lblHeader" runat="server" />
     <asp:Label ID="lblInfo" runat="server" />
     <asp:Label ID="lblUsersRoles" runat="server" />
-    <asp:ListBox ID="lstOperators" runat="server" />
+    <asp:ListBox ID="lstOperators" runat="server" AutoPostBack="True" />
     <asp:Label ID="lblFullControl" runat="server" />
     <asp:Label ID="lblAllow" runat="server" />
     <asp:Label ID="lblDeny" runat="server" />
-    <asp:CheckBox ID="chkFullControlAllow" runat="server" />
-    <asp:CheckBox ID="chkFullControlDeny" runat="server" />
+    <asp:CheckBox ID="chkFullControlAllow" runat="server" AutoPostBack="True" />
+    <asp:CheckBox ID="chkFullControlDeny" runat="server" AutoPostBack="True" />
     <asp:Label ID="lblRead" runat="server" />
     <asp:Label ID="lblModify" runat="server" />
     <asp:Label ID="lblCreate" runat="server" />
@@ -40,20 +40,20 @@
     <asp:Label ID="lblDestroy" runat="server" />
     <asp:Label ID="lblExploreTree" runat="server" />
     <asp:Label ID="lblManagePermissions" runat="server" />
-    <asp:CheckBox ID="chkReadAllow" runat="server" />
-    <asp:CheckBox ID="chkReadDeny" runat="server" />
-    <asp:CheckBox ID="chkModifyAllow" runat="server" />
-    <asp:CheckBox ID="chkModifyDeny" runat="server" />
-    <asp:CheckBox ID="chkCreateAllow" runat="server" />
-    <asp:CheckBox ID="chkCreateDeny" runat="server" />
-    <asp:CheckBox ID="chkDeleteAllow" runat="server" />
-    <asp:CheckBox ID="chkDeleteDeny" runat="server" />
-    <asp:CheckBox ID="chkDestroyAllow" runat="server" />
-    <asp:CheckBox ID="chkDestroyDeny" runat="server" />
-    <asp:CheckBox ID="chkExploreTreeAllow" runat="server" />
-    <asp:CheckBox ID="chkExploreTreeDeny" runat="server" />
-    <asp:CheckBox ID="chkManagePermissionsAllow" runat="server" />
-    <asp:CheckBox ID="chkManagePermissionsDeny" runat="server" />
+    <asp:CheckBox ID="chkReadAllow" runat="server" AutoPostBack="True" />
+    <asp:CheckBox ID="chkReadDeny" runat="server" AutoPostBack="True" />
+    <asp:CheckBox ID="chkModifyAllow" runat="server" AutoPostBack="True" />
+    <asp:CheckBox ID="chkModifyDeny" runat="server" AutoPostBack="True" />
+    <asp:CheckBox ID="chkCreateAllow" runat="server" AutoPostBack="True" />
+    <asp:CheckBox ID="chkCreateDeny" runat="server" AutoPostBack="True" />
+    <asp:CheckBox ID="chkDeleteAllow" runat="server" AutoPostBack="True" />
+    <asp:CheckBox ID="chkDeleteDeny" runat="server" AutoPostBack="True" />
+    <asp:CheckBox ID="chkDestroyAllow" runat="server" AutoPostBack="True" />
+    <asp:CheckBox ID="chkDestroyDeny" runat="server" AutoPostBack="True" />
+    <asp:CheckBox ID="chkExploreTreeAllow" runat="server" AutoPostBack="True" />
+    <asp:CheckBox ID="chkExploreTreeDeny" runat="server" AutoPostBack="True" />
+    <asp:CheckBox ID="chkManagePermissionsAllow" runat="server" AutoPostBack="True" />
+    <asp:CheckBox ID="chkManagePermissionsDeny" runat="server" AutoPostBack="True" />
     <asp:Button ID="btnOK" runat="server" />
   </form>
 </body>

@@ -6,7 +6,7 @@
 </head>
 <body>
   <form id="form1" method="post" runat="server">
-    <asp:ListBox ID="lstTemplates" runat="server" />
+    <asp:ListBox ID="lstTemplates" runat="server" AutoPostBack="True" />
     <asp:Button ID="btnOK" runat="server" />
     <asp:Button ID="btnCancel" runat="server" />
     <asp:Literal ID="ltlScript" runat="server" />

@@ -7,9 +7,9 @@
 <body>
   <form id="form1" method="post" runat="server">
     <asp:Label ID="lblHeader" runat="server" />
-    <asp:RadioButton ID="radShowLastVersion" runat="server" GroupName="ViewMode" />
-    <asp:RadioButton ID="radShowPublishedVersion" runat="server" GroupName="ViewMode" Checked="true" />
-    <asp:RadioButton ID="radEdit" runat="server" GroupName="ViewMode" />
+    <asp:RadioButton ID="radShowLastVersion" runat="server" AutoPostBack="True" GroupName="ViewMode" />
+    <asp:RadioButton ID="radShowPublishedVersion" runat="server" AutoPostBack="True" GroupName="ViewMode" Checked="true" />
+    <asp:RadioButton ID="radEdit" runat="server" AutoPostBack="True" GroupName="ViewMode" />
     <asp:Literal ID="ltlScript" runat="server" />
   </form>
 </body>

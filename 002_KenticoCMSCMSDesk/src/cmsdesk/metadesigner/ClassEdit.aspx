@@ -15,7 +15,7 @@
     <asp:Label ID="lblApplicationName" runat="server" />
     <asp:Label ID="lblUseVersioningAndWorkflow" runat="server" />
     <asp:DropDownList ID="drpWorkflow" runat="server" />
-    <asp:CheckBox ID="chkUseVersioning" runat="server" />
+    <asp:CheckBox ID="chkUseVersioning" runat="server" AutoPostBack="True" />
     <asp:Label ID="lblWorkflow" runat="server" />
     <asp:Label ID="lblHeader" runat="server" />
     <asp:Label ID="lblError" runat="server" />

@@ -23,7 +23,7 @@
     <asp:Button ID="btnOK" runat="server" />
     <asp:Button ID="btnCancel" runat="server" />
     <asp:Literal ID="ltlScript" runat="server" />
-    <asp:CheckBox ID="chkShowInToolsMenu" runat="server" />
+    <asp:CheckBox ID="chkShowInToolsMenu" runat="server" AutoPostBack="True" />
     <asp:Label ID="lblResourceURL" runat="server" />
     <asp:TextBox ID="txtResourceURL" runat="server" />
     <asp:Label ID="lblShowInToolsMenu" runat="server" />

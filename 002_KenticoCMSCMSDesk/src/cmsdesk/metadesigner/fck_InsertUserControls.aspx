@@ -13,7 +13,7 @@
     <asp:Button ID="btnOK" runat="server" />
     <asp:Literal ID="ltlScript" runat="server" />
     <asp:Label ID="lblSelectUserControl" runat="server" />
-    <asp:ListBox ID="lstUserControls" runat="server" />
+    <asp:ListBox ID="lstUserControls" runat="server" AutoPostBack="True" />
     <asp:Label ID="lblUserControlName" runat="server" />
     <asp:Literal ID="ltlUserControlDescription" runat="server" />
     <asp:Label ID="lblUserControlParametrName" runat="server" />
