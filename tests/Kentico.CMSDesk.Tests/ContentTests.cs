@@ -85,6 +85,30 @@ namespace Kentico.CMSDesk.Tests
             Assert.Contains("Accessories", desk.Open("cmsdesk/content/listing.aspx?idpath=/7"));
         }
 
+        [Theory]
+        [InlineData("/7", true)]
+        [InlineData("/7/8/9", false)]
+        public void NewDocShowsEitherTheAllowedTypesOrThatNoneIsAllowed(string idPath, bool allowed)
+        {
+            string page = desk.Open("cmsdesk/content/NewDoc.aspx?idpath=" + idPath);
+
+            Assert.Equal(allowed, page.Contains("name=\"lstClasses\""));
+            Assert.Equal(!allowed, page.Contains("No document types are allowed under this document."));
+        }
+
+        [Fact]
+        public void MenuItemTypeChosenPostsBackAndShowsItsPanel()
+        {
+            const string url = "cmsdesk/content/menuitem_edit.aspx?idpath=/2&action=edit";
+            string page = desk.Open(url);
+            Assert.Matches("<select name=\"drpMenuItemType\" onchange=\"[^\"]*__doPostBack", page);
+            Assert.DoesNotContain("name=\"txtMenuItemURL\"", page);
+
+            string chosen = desk.App.Request(url, WebApplication.PostBack(page, "__EVENTTARGET", "drpMenuItemType", "drpMenuItemType", "pageurl"));
+            Assert.Contains("name=\"txtMenuItemURL\"", chosen);
+            Assert.DoesNotContain("name=\"txtPageTemplate\"", chosen);
+        }
+
         [Fact]
         public void CMSFormOfEditInsertsAProduct()
         {

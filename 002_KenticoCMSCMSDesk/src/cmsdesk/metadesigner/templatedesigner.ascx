@@ -1,7 +1,7 @@
 <%@ Control Language="C#" AutoEventWireup="false" Inherits="Kentico.CMS.CMSDesk.TemplateDesigner" %>
 <asp:Label ID="lblAttributes" runat="server" />
 <asp:Label ID="lblProperties" runat="server" />
-<asp:ListBox ID="lstAttributes" runat="server" />
+<asp:ListBox ID="lstAttributes" runat="server" AutoPostBack="True" />
 <asp:ImageButton ID="btnUpAttribute" runat="server" ImageUrl="~/cmsdesk/Design/Icons/blank.gif" />
 <asp:ImageButton ID="btnDownAttribute" runat="server" ImageUrl="~/cmsdesk/Design/Icons/blank.gif" />
 <asp:ImageButton ID="btnNewAttribute" runat="server" ImageUrl="~/cmsdesk/Design/Icons/blank.gif" />
@@ -10,38 +10,45 @@
 <asp:Label ID="lblAttributeType" runat="server" />
 <asp:Label ID="lblAttributeSize" runat="server" />
 <asp:Label ID="lblAttributeAllowEmpty" runat="server" />
+<asp:CheckBox ID="chkDisplayInForm" runat="server" AutoPostBack="True" />
 <asp:Panel ID="pnlDisplayInForm" runat="server">
-      <asp:CheckBox ID="chkDisplayInForm" runat="server" />
+      <asp:Label ID="lblFieldType" runat="server" />
+      <asp:ListBox ID="lstFieldType" runat="server" AutoPostBack="True" />
+      <asp:TextBox ID="txtFieldCaption" runat="server" />
+      <asp:TextBox ID="txtDescription" runat="server" />
+      <asp:Label ID="lblFieldCaption" runat="server" />
+      <asp:Label ID="lblFieldDescription" runat="server" />
     </asp:Panel>
-<asp:Label ID="lblFieldType" runat="server" />
-<asp:ListBox ID="lstFieldType" runat="server" />
-<asp:TextBox ID="txtFieldCaption" runat="server" />
-<asp:TextBox ID="txtDescription" runat="server" />
 <asp:TextBox ID="txtAttributeName" runat="server" />
 <asp:TextBox ID="txtAttributeSize" runat="server" />
-<asp:ListBox ID="lstAttributeType" runat="server" />
+<asp:ListBox ID="lstAttributeType" runat="server" AutoPostBack="True" />
 <asp:CheckBox ID="chkAllowEmpty" runat="server" />
-<asp:Label ID="lblFieldCaption" runat="server" />
-<asp:Label ID="lblFieldDescription" runat="server" />
 <asp:Button ID="btnOK" runat="server" />
 <asp:Label ID="lblErrorMessage" runat="server" />
 <asp:Label ID="lblInfo" runat="server" />
 <asp:Literal ID="ltlConfirmText" runat="server" />
 <asp:Literal ID="ltlScript" runat="server" />
-<asp:Panel ID="pnlTextAreaSettings" runat="server"></asp:Panel>
-<asp:Label ID="lblTextAreaCols" runat="server" />
-<asp:Label ID="lblTextAreaRows" runat="server" />
-<asp:TextBox ID="txtTextAreaRows" runat="server" />
-<asp:TextBox ID="txtTextAreaCols" runat="server" />
-<asp:Panel ID="pnlHTMLAreaSettings" runat="server"></asp:Panel>
-<asp:Panel ID="pnlDropDownListSettings" runat="server"></asp:Panel>
-<asp:Label ID="lblHTMLAreaWidth" runat="server" />
-<asp:Label ID="lblHTMLAreaHeight" runat="server" />
-<asp:TextBox ID="txtHTMLAreaWidth" runat="server" />
-<asp:TextBox ID="txtHTMLAreaHeight" runat="server" />
-<asp:RadioButton ID="radDropDownListOptions" runat="server" />
-<asp:RadioButton ID="radDropDownListSQL" runat="server" />
-<asp:TextBox ID="txtDropDownListOptions" runat="server" />
+<asp:Panel ID="pnlTextAreaSettings" runat="server">
+      <asp:Label ID="lblTextAreaCols" runat="server" />
+      <asp:Label ID="lblTextAreaRows" runat="server" />
+      <asp:TextBox ID="txtTextAreaRows" runat="server" />
+      <asp:TextBox ID="txtTextAreaCols" runat="server" />
+      <asp:Label ID="lblTextAreaSize" runat="server" />
+      <asp:TextBox ID="txtTextAreaSize" runat="server" />
+    </asp:Panel>
+<asp:Panel ID="pnlHTMLAreaSettings" runat="server">
+      <asp:Label ID="lblHTMLAreaWidth" runat="server" />
+      <asp:Label ID="lblHTMLAreaHeight" runat="server" />
+      <asp:TextBox ID="txtHTMLAreaWidth" runat="server" />
+      <asp:TextBox ID="txtHTMLAreaHeight" runat="server" />
+      <asp:Label ID="lblHTMLAreaSize" runat="server" />
+      <asp:TextBox ID="txtHTMLAreaSize" runat="server" />
+    </asp:Panel>
+<asp:Panel ID="pnlDropDownListSettings" runat="server">
+      <asp:RadioButton ID="radDropDownListOptions" runat="server" />
+      <asp:RadioButton ID="radDropDownListSQL" runat="server" />
+      <asp:TextBox ID="txtDropDownListOptions" runat="server" />
+    </asp:Panel>
 <asp:Panel ID="pnlCalendarSettings" runat="server">
       <asp:CheckBox ID="chkCalendarSettingsEditTime" runat="server" />
     </asp:Panel>
@@ -56,7 +63,3 @@
       <asp:RadioButton ID="radMultipleChoiceSQL" runat="server" />
       <asp:TextBox ID="txtMultipleChoiceOptions" runat="server" />
     </asp:Panel>
-<asp:Label ID="lblTextAreaSize" runat="server" />
-<asp:TextBox ID="txtTextAreaSize" runat="server" />
-<asp:Label ID="lblHTMLAreaSize" runat="server" />
-<asp:TextBox ID="txtHTMLAreaSize" runat="server" />

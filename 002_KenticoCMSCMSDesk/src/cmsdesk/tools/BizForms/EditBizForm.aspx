@@ -15,7 +15,11 @@
     <asp:Label ID="lblHeader" runat="server" />
     <asp:Label ID="lblInfo" runat="server" />
     <asp:Label ID="lblError" runat="server" />
-    <asp:Panel ID="pnlFields" runat="server"></asp:Panel>
+    <asp:Panel ID="pnlFields" runat="server">
+      <asp:Label ID="FormFieldsSubTitle" runat="server" />
+      <asp:Button ID="btnAddField" runat="server" />
+      <uc:BizFormDesigner ID="BizFormDesigner1" runat="server" />
+    </asp:Panel>
     <asp:Label ID="lblFormDisplayName" runat="server" />
     <asp:TextBox ID="txtFormDisplayName" runat="server" />
     <asp:Label ID="lblFormName" runat="server" />
@@ -29,7 +33,6 @@
     <asp:RadioButton ID="radFormAction2" runat="server" />
     <asp:RadioButton ID="radFormAction3" runat="server" />
     <asp:RadioButton ID="radFormAction4" runat="server" />
-    <asp:Button ID="btnAddField" runat="server" />
     <asp:Button ID="btnOK" runat="server" />
     <asp:Button ID="btnCancel" runat="server" />
     <asp:Literal ID="ltlScript" runat="server" />
@@ -43,10 +46,9 @@
     <asp:TextBox ID="txtFormRedirectToUrl" runat="server" />
     <asp:Label ID="lblFormClearAfterSave" runat="server" />
     <asp:Label ID="lblFormNoAction" runat="server" />
-    <uc:BizFormDesigner ID="BizFormDesigner1" runat="server" />
-    <asp:Label ID="FormFieldsSubTitle" runat="server" />
-    <asp:Label ID="lblInsertInfo" runat="server" />
-    <asp:PlaceHolder ID="plcInsertInfo" runat="server"></asp:PlaceHolder>
+    <asp:PlaceHolder ID="plcInsertInfo" runat="server">
+      <asp:Label ID="lblInsertInfo" runat="server" />
+    </asp:PlaceHolder>
     <asp:Literal ID="ltlConfirmScript" runat="server" />
   </form>
 </body>

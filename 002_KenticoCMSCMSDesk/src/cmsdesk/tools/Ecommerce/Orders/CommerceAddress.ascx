@@ -13,6 +13,7 @@
 <asp:TextBox ID="txtZip" runat="server" />
 <asp:Label ID="lblCountry" runat="server" />
 <asp:DropDownList ID="drpCountry" runat="server" />
-<asp:Label ID="lblState" runat="server" />
-<asp:DropDownList ID="drpState" runat="server" />
-<asp:PlaceHolder ID="pnlState" runat="server"></asp:PlaceHolder>
+<asp:PlaceHolder ID="pnlState" runat="server">
+      <asp:Label ID="lblState" runat="server" />
+      <asp:DropDownList ID="drpState" runat="server" />
+    </asp:PlaceHolder>
