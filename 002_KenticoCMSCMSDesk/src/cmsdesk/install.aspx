@@ -17,7 +17,7 @@
         <tr><td colspan="2"><asp:RadioButton ID="radSQLAuthentication" runat="server" GroupName="Authentication" Checked="true" /></td></tr>
         <asp:PlaceHolder ID="plcSQLAuthentication" runat="server">
           <tr><td><asp:Label ID="lblUsername" runat="server" /></td><td><asp:TextBox ID="txtUsername" runat="server" /></td></tr>
-          <tr><td><asp:Label ID="lblPassword" runat="server" /></td><td><asp:TextBox ID="txtPassword" runat="server" /></td></tr>
+          <tr><td><asp:Label ID="lblPassword" runat="server" /></td><td><asp:TextBox ID="txtPassword" runat="server" TextMode="Password" /></td></tr>
         </asp:PlaceHolder>
         <tr><td><asp:Label ID="lblDatabase" runat="server" /></td><td></td></tr>
         <tr><td colspan="2"><asp:RadioButton ID="radCreateNew" runat="server" GroupName="Database" Checked="true" /> <asp:Label ID="lblCreateNew" runat="server" /></td></tr>

@@ -36,9 +36,9 @@
     <asp:Button ID="btnCancel" runat="server" />
     <asp:Literal ID="ltlScript" runat="server" />
     <asp:Label ID="lblPassword" runat="server" />
-    <asp:TextBox ID="txtPassword" runat="server" />
+    <asp:TextBox ID="txtPassword" runat="server" TextMode="Password" />
     <asp:Label ID="lblPassword2" runat="server" />
-    <asp:TextBox ID="txtPassword2" runat="server" />
+    <asp:TextBox ID="txtPassword2" runat="server" TextMode="Password" />
   </form>
 </body>
 </html>
