@@ -8,7 +8,7 @@
 <h1>BasicDataList</h1>
 <p>Phones read by the page through its own SqlConnection (CMSConnectionString).</p>
 <cms:BasicDataList id="BasicDataList1" runat="server" RepeatColumns="2">
-  <ItemTemplate><b><%# Eval("PhoneName") %></b><br /><img src="<%# Eval("PhonePhotoPath") %>" alt="<%# Eval("PhoneName") %>" title="<%# files %>" /></ItemTemplate>
+  <ItemTemplate><b><%# Eval("PhoneName") %></b><br /><img src="<%# files + Eval("PhonePhotoPath") %>" alt="<%# Eval("PhoneName") %>" /></ItemTemplate>
 </cms:BasicDataList>
 </form>
 </body>

@@ -8,7 +8,7 @@
 <h1>CMSDataList</h1>
 <p>The phones (mobilestore.phone) under /products, in two columns.</p>
 <cms:CMSDataList id="CMSDataList1" runat="server" SelectNodesPath="/products/%" SelectNodesClassName="mobilestore.phone" SelectNodesOrderBy="PhoneName" RepeatColumns="2">
-  <ItemTemplate><b><%# Eval("PhoneName") %></b> <%# Eval("PhonePrice", "{0:0.00}") %> USD<br /><img src="<%# Eval("PhonePhotoPath") %>" alt="<%# Eval("PhoneName") %>" title="<%# files %>" /></ItemTemplate>
+  <ItemTemplate><b><%# Eval("PhoneName") %></b> <%# Eval("PhonePrice", "{0:0.00}") %> USD<br /><img src="<%# files + Eval("PhonePhotoPath") %>" alt="<%# Eval("PhoneName") %>" /></ItemTemplate>
 </cms:CMSDataList>
 </form>
 </body>

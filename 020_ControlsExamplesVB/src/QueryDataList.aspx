@@ -8,7 +8,7 @@
 <h1>QueryDataList</h1>
 <p>Phones by the query mobilestore.phone.selectlist:</p>
 <cms:QueryDataList id="QueryDataList1" runat="server" QueryName="mobilestore.phone.selectlist" OrderBy="PhoneName" RepeatColumns="2">
-  <ItemTemplate><b><%# Eval("PhoneName") %></b><br /><img src="<%# Eval("PhonePhotoPath") %>" alt="<%# Eval("PhoneName") %>" title="<%# files %>" /></ItemTemplate>
+  <ItemTemplate><b><%# Eval("PhoneName") %></b><br /><img src="<%# files + Eval("PhonePhotoPath") %>" alt="<%# Eval("PhoneName") %>" /></ItemTemplate>
 </cms:QueryDataList>
 </form>
 </body>

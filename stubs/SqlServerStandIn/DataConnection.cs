@@ -387,13 +387,7 @@ namespace SqlServerStandIn
                     {
                         continue;
                     }
-                    string text = File.ReadAllText(Path.Combine(scriptsFolder, script.Trim()));
-                    if (script.Trim().ToLower().EndsWith("_data.sql"))
-                    {
-                        text = Regex.Replace(text, "/KenticoCMS/files", "/files", RegexOptions.IgnoreCase);
-                        text = Regex.Replace(text, "/CorporateSite/", "/", RegexOptions.IgnoreCase);
-                    }
-                    conn.ExecuteQuery(text, null, MetadataQueryTypeEnum.SQLQuery);
+                    conn.ExecuteQuery(File.ReadAllText(Path.Combine(scriptsFolder, script.Trim())), null, MetadataQueryTypeEnum.SQLQuery);
                 }
             }
             conn.CommitTransaction();

@@ -84,6 +84,15 @@ namespace Kentico.ControlsExamples.Tests
             Assert.Contains(alsoShown, page);
         }
 
+        [Fact]
+        public void PhoneListShowsThePhotoFromTheFilesFolder()
+        {
+            string photo = Regex.Match(Open("CMSDataList.aspx"), "<img src=\"/([^\"]+)\" alt=\"Nokia 6680\"").Groups[1].Value;
+
+            Assert.Equal("files/phones/nokia6680.jpg", photo);
+            Assert.StartsWith("200", app.Request(photo, null));
+        }
+
         /// <summary>
         /// The header's link to the application root (~/) is resolved by Global's output filter.
         /// </summary>

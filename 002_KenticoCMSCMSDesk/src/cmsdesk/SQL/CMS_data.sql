@@ -402,8 +402,8 @@ INSERT INTO [CMS_News] ([NewsID], [NewsTitle], [NewsReleaseDate], [NewsSummary],
 SET IDENTITY_INSERT [CMS_News] OFF;
 
 SET IDENTITY_INSERT [MobileStore_Phone] ON;
-INSERT INTO [MobileStore_Phone] ([PhoneID], [PhoneName], [PhoneDescription], [PhoneMainPoints], [PhonePhotoPath], [PhonePrice], [PhoneWeight], [PhoneStandByHours], [PhoneTalkTimeHours], [PhoneHasCamera], [PhoneHasBluetooth], [PhoneHasGPRS]) VALUES (1, N'Nokia 6230i', N'<p>A compact phone with a 1.3 megapixel camera and an MP3 player.</p>', N'<ul><li>1.3 megapixel camera</li><li>Bluetooth</li><li>MP3 player</li></ul>', N'/KenticoCMS/files/phones/nokia6230i.jpg', 249.0, 99.0, 336, 3, 1, 1, 1);
-INSERT INTO [MobileStore_Phone] ([PhoneID], [PhoneName], [PhoneDescription], [PhoneMainPoints], [PhonePhotoPath], [PhonePrice], [PhoneWeight], [PhoneStandByHours], [PhoneTalkTimeHours], [PhoneHasCamera], [PhoneHasBluetooth], [PhoneHasGPRS]) VALUES (2, N'Nokia 6680', N'<p>A smartphone with two cameras and video calling.</p>', N'<ul><li>Two cameras</li><li>Video calls</li><li>Series 60</li></ul>', N'/KenticoCMS/files/phones/nokia6680.jpg', 449.0, 133.0, 264, 3, 1, 1, 1);
+INSERT INTO [MobileStore_Phone] ([PhoneID], [PhoneName], [PhoneDescription], [PhoneMainPoints], [PhonePhotoPath], [PhonePrice], [PhoneWeight], [PhoneStandByHours], [PhoneTalkTimeHours], [PhoneHasCamera], [PhoneHasBluetooth], [PhoneHasGPRS]) VALUES (1, N'Nokia 6230i', N'<p>A compact phone with a 1.3 megapixel camera and an MP3 player.</p>', N'<ul><li>1.3 megapixel camera</li><li>Bluetooth</li><li>MP3 player</li></ul>', N'/phones/nokia6230i.jpg', 249.0, 99.0, 336, 3, 1, 1, 1);
+INSERT INTO [MobileStore_Phone] ([PhoneID], [PhoneName], [PhoneDescription], [PhoneMainPoints], [PhonePhotoPath], [PhonePrice], [PhoneWeight], [PhoneStandByHours], [PhoneTalkTimeHours], [PhoneHasCamera], [PhoneHasBluetooth], [PhoneHasGPRS]) VALUES (2, N'Nokia 6680', N'<p>A smartphone with two cameras and video calling.</p>', N'<ul><li>Two cameras</li><li>Video calls</li><li>Series 60</li></ul>', N'/phones/nokia6680.jpg', 449.0, 133.0, 264, 3, 1, 1, 1);
 SET IDENTITY_INSERT [MobileStore_Phone] OFF;
 
 SET IDENTITY_INSERT [CMS_Product] ON;
