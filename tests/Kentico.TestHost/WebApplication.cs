@@ -244,8 +244,8 @@ namespace Kentico.TestHost
         /// Serves the application over HTTP on 127.0.0.1 (a free port) from this domain until the
         /// process ends: each request goes to the application as Request sends it, with its body,
         /// content type, SOAP action and referrer, at the listened address, and its answer goes back
-        /// whole (status, every header, body). A request that the client abandons ends only that
-        /// request. Returns the address ("http://127.0.0.1:port/").
+        /// whole (status, every header, body); a folder's request goes to its default.aspx. A request
+        /// that the client abandons ends only that request. Returns the address ("http://127.0.0.1:port/").
         /// </summary>
         public string Listen()
         {
@@ -273,7 +273,10 @@ namespace Kentico.TestHost
                     {
                         MemoryStream body = new MemoryStream();
                         context.Request.InputStream.CopyTo(body);
-                        Worker worker = Run(context.Request.RawUrl.TrimStart('/'), context.Request.HttpMethod == "POST" ? body.ToArray() : null, context.Request.ContentType, context.Request.Headers["SOAPAction"], context.Request.Headers["Referer"], host);
+                        // A folder's default.aspx answers for the folder, as serve's nginx has it.
+                        string url = context.Request.RawUrl.TrimStart('/'), path = url.Split('?')[0];
+                        url = path == "" || path.EndsWith("/") ? path + "default.aspx" + url.Substring(path.Length) : url;
+                        Worker worker = Run(url, context.Request.HttpMethod == "POST" ? body.ToArray() : null, context.Request.ContentType, context.Request.Headers["SOAPAction"], context.Request.Headers["Referer"], host);
                         context.Response.StatusCode = worker.Status;
                         foreach (string header in worker.Headers.ToString().Split(new[] { '\n' }, StringSplitOptions.RemoveEmptyEntries))
                         {
