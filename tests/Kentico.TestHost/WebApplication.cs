@@ -341,7 +341,7 @@ namespace Kentico.TestHost
             readonly byte[] body;
             readonly string contentType;
             readonly WebApplication app;
-            readonly string page;
+            readonly string page, rawPage;
             public string SoapAction;
             public string Referer;
             public string Host = "localhost:8080";
@@ -350,13 +350,15 @@ namespace Kentico.TestHost
             public StringBuilder Headers = new StringBuilder();
             public System.Threading.ManualResetEvent Done = new System.Threading.ManualResetEvent(false);
 
+            // The path goes to the application with its escapes decoded, as a web server gives it ("+" stays); the raw URL and query as sent.
             public Worker(string pathAndQuery, byte[] body, string contentType, WebApplication app)
-                : base(pathAndQuery.Split('?')[0], pathAndQuery.Contains("?") ? pathAndQuery.Substring(pathAndQuery.IndexOf('?') + 1) : "", TextWriter.Null)
+                : base(Uri.UnescapeDataString(pathAndQuery.Split('?')[0]), pathAndQuery.Contains("?") ? pathAndQuery.Substring(pathAndQuery.IndexOf('?') + 1) : "", TextWriter.Null)
             {
                 this.app = app;
                 this.body = body;
                 this.contentType = contentType;
-                page = "/" + pathAndQuery.Split('?')[0];
+                rawPage = "/" + pathAndQuery.Split('?')[0];
+                page = Uri.UnescapeDataString(rawPage);
             }
 
             /// <summary>
@@ -370,7 +372,7 @@ namespace Kentico.TestHost
             public override string GetUriPath() { return page; }
             public override string GetFilePath() { return page; }
             public override string GetPathInfo() { return ""; }
-            public override string GetRawUrl() { return page + (GetQueryString() == "" ? "" : "?" + GetQueryString()); }
+            public override string GetRawUrl() { return rawPage + (GetQueryString() == "" ? "" : "?" + GetQueryString()); }
             public override string GetServerName() { return Host.Split(':')[0]; }
             public override int GetLocalPort() { return int.Parse(Host.Split(':')[1]); }
             public override string GetHttpVerbName() { return body == null ? "GET" : "POST"; }
