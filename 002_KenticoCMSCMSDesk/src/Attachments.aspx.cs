@@ -214,6 +214,12 @@ namespace Kentico.CMS.CMSDesk
 
         private void CMSDataGrid1_Update(object source, DataGridCommandEventArgs e)
         {
+            // Check "modify" permission
+            if (!(Functions.IsAuthorizedPerNode(this.idpath, TreePathTypeEnum.Single, NodePermissionsEnum.Modify) | Functions.IsAuthorizedPerResource("CMS.Content", "Modify")))
+            {
+                Functions.RedirectToAccessDenied(idpath, "Modify attachment (attachments.aspx)");
+                return;
+            }
 
             TextBox txtFileName = (TextBox)e.Item.FindControl("txtFileName");
             Label lblFileExtension = (Label)e.Item.FindControl("lblFileExtension");
@@ -237,7 +243,7 @@ namespace Kentico.CMS.CMSDesk
                 return;
             }
 
-            string fileName = txtFileName.Text.Trim() + lblFileExtension.Text.Trim();
+            string fileName = Path.GetFileName(txtFileName.Text.Trim() + lblFileExtension.Text.Trim());
 
             string newFilePath = this.folderDiskPath + "\\" + fileName;
             string oldFilePath = this.folderDiskPath + "\\" + oldFileName;
