@@ -246,7 +246,11 @@ namespace Kentico.CMS.CMSDesk
             XmlNode node = xml.SelectSingleNode("/form/field[@column='" + columnName + "']");
 
             // Move the node down one position
-            node.ParentNode.InsertAfter(node, GetNextNode(node));
+            XmlNode nextNode = GetNextNode(node);
+            if (nextNode != null)
+            {
+                node.ParentNode.InsertAfter(node, nextNode);
+            }
             // The change is persisted immediately; there is no separate save step.
             xml.Save(GetFormFilePath());
 
@@ -274,7 +278,11 @@ namespace Kentico.CMS.CMSDesk
             XmlNode node = xml.SelectSingleNode("/form/field[@column='" + columnName + "']");
 
             // Move the node up one position
-            node.ParentNode.InsertBefore(node, GetPreviousNode(node));
+            XmlNode previousNode = GetPreviousNode(node);
+            if (previousNode != null)
+            {
+                node.ParentNode.InsertBefore(node, previousNode);
+            }
             xml.Save(GetFormFilePath());
 
             LoadAttributes();

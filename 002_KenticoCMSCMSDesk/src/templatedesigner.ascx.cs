@@ -288,6 +288,10 @@ namespace Kentico.CMS.CMSDesk
             xml = GetFormXML();
             column = lstAttributes.SelectedValue;
             field = xml.SelectSingleNode("/form/field[@column='" + column + "']");
+            if (field == null || field.NextSibling == null)
+            {
+                return;
+            }
             field.ParentNode.InsertAfter(field, field.NextSibling);
             xml.Save(GetFormFilePath());
 
