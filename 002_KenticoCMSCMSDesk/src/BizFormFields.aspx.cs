@@ -140,6 +140,8 @@ namespace Kentico.CMS.CMSDesk
         {
             // Create string list with selected reports fields
             string repFields = null;
+            ArrayList columnNames = (FormName + "" != "") ? LoadAttributes() : new ArrayList();
+            int index = 0;
             foreach (Control ctrl in pnlFields.Controls)
             {
                 if (ctrl is BizFormField)
@@ -148,16 +150,16 @@ namespace Kentico.CMS.CMSDesk
                     string columnName = null;
                     if (fld.Checked)
                     {
-                        // The column is looked up by caption, so two fields sharing a caption
-                        // resolve to the first one. A caption containing a double quote breaks the
-                        // XPath.
-                        columnName = ((XmlDocument)FormXml).SelectSingleNode("/form/field[@fieldcaption=\"" + fld.FieldName + "\"]").Attributes["column"].Value;
+                        // The column is taken by the field's position, matching the order in which
+                        // the field controls were added.
+                        columnName = (string)columnNames[index];
                         if (repFields + "" != "")
                         {
                             repFields += ";";
                         }
                         repFields += columnName;
                     }
+                    index++;
                 }
             }
 
