@@ -153,7 +153,7 @@ namespace Kentico.CMS.CMSDesk {
                             }
                         }
 
-                        ltlScript.Text = ltlScript.Text + " parent.frames['browse'].location.href = 'redirBrowse.aspx?target=" + Server.UrlEncode(Strings.Replace(tmpIDPath, "'", "\\'")) + "'; \r\n";
+                        ltlScript.Text = ltlScript.Text + " parent.frames['browse'].location.href = 'redirBrowse.aspx?target=" + EscapeScriptString(Server.UrlEncode(tmpIDPath)) + "'; \r\n";
                     }
                     else {
                         // No specific ID parameter
@@ -284,7 +284,7 @@ namespace Kentico.CMS.CMSDesk {
             expandAliasPath = Functions.RemoveCultureFromAliasPath(Convert.ToString(userNode.GetValue("AliasPath")));
 
             // Check path
-            return expandAliasPath.StartsWith(userAliasPath);
+            return (expandAliasPath == userAliasPath) || expandAliasPath.StartsWith(userAliasPath.TrimEnd('/') + "/");
         }
 
 
