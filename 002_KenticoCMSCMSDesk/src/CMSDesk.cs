@@ -48,16 +48,19 @@ namespace Kentico.CMS.CMSDesk
 
 			// Obtain value of aliaspath from the design version
 			node = tree.SelectSingleNode(idpath, TreePathTypeEnum.Explicit);
-			aliaspath = Convert.ToString(node.GetValue("AliasPath"));
+			if (node != null)
+			{
+				aliaspath = Convert.ToString(node.GetValue("AliasPath"));
+			}
 
 			// If culture specified get fields from appropriate web version
-			if (Functions.UseMultilingualSupport() & (culture + "" != ""))
+			if (Functions.UseMultilingualSupport() & (culture + "" != "") & (node != null))
 			{
 				node = tree.SelectSingleNode("/" + culture + Functions.RemoveCultureFromAliasPath(aliaspath), TreePathTypeEnum.Single);
 			}
 
 			// Check permissions
-			if (Functions.IsAuthorizedPerResource("CMS.Content", "Read") | Functions.IsAuthorizedPerNode(Convert.ToString(node.GetValue("idpath")), TreePathTypeEnum.Explicit, NodePermissionsEnum.Read))
+			if (Functions.IsAuthorizedPerResource("CMS.Content", "Read") | ((node != null) && Functions.IsAuthorizedPerNode(Convert.ToString(node.GetValue("idpath")), TreePathTypeEnum.Explicit, NodePermissionsEnum.Read)))
 			{
 				string pageURL = null;
 				if (node != null)
@@ -66,7 +69,7 @@ namespace Kentico.CMS.CMSDesk
 
 					if (culture + "" != "")
 					{
-						pageURL = pageURL + "?lang=" + culture;
+						pageURL = pageURL + "?lang=" + EncodeForScript(culture);
 					}
 
 
@@ -95,11 +98,11 @@ namespace Kentico.CMS.CMSDesk
 						{
 							scriptLastVersion =
 							"parent.frames['viewer'].location.href = '" + ResolveUrl(cmsViewPageValue) + "?idpath=" +
-							idpath + "&culture=" +
-							Request.QueryString["culture"] + "&versionhistoryid=" +
+							EncodeForScript(idpath) + "&culture=" +
+							EncodeForScript(Request.QueryString["culture"]) + "&versionhistoryid=" +
 							Convert.ToInt32(node.GetValue("CheckedOutVersionHistoryID")).ToString() + "&style=" +
-							Request.QueryString["style"] + "&ftbname=" +
-							Request.QueryString["ftbName"] + "';";
+							EncodeForScript(Request.QueryString["style"]) + "&ftbname=" +
+							EncodeForScript(Request.QueryString["ftbName"]) + "';";
 
 							radShowLastVersion.Visible = true;
 							radShowLastVersion.Attributes.Add("OnClick", "javascript:" + scriptLastVersion);
@@ -117,9 +120,9 @@ namespace Kentico.CMS.CMSDesk
 							scriptPublishedVersion =
 							"parent.frames['viewer'].location.href = '" + ResolveUrl(cmsViewPageValue) + "?idpath=" +
 							Convert.ToString(publishedVersion.GetValue("IDPath")) + "&culture=" +
-							Request.QueryString["culture"] + "&style=" +
-							Request.QueryString["style"] + "&ftbname=" +
-							Request.QueryString["ftbName"] + "';";
+							EncodeForScript(Request.QueryString["culture"]) + "&style=" +
+							EncodeForScript(Request.QueryString["style"]) + "&ftbname=" +
+							EncodeForScript(Request.QueryString["ftbName"]) + "';";
 
 							radShowPublishedVersion.Attributes.Add("OnClick", "javascript:" + scriptPublishedVersion);
 						}
@@ -168,7 +171,7 @@ namespace Kentico.CMS.CMSDesk
 
 							if (culture + "" != "")
 							{
-								editPageURL = editPageURL + "?lang=" + culture;
+								editPageURL = editPageURL + "?lang=" + EncodeForScript(culture);
 							}
 
 							radShowLastVersion.Visible = true;
@@ -232,6 +235,11 @@ namespace Kentico.CMS.CMSDesk
 		}
 
         
+		private string EncodeForScript(string value)
+		{
+			return HttpUtility.JavaScriptStringEncode("" + value);
+		}
+
 		private void SwitchMode()
 		{
 			// If postback execute script to refresh with new mode
@@ -358,6 +366,12 @@ namespace Kentico.CMS.CMSDesk
 				return;
 			}
 
+			if (!IsInFilesPath(Functions.GetFilesPath() + Strings.Replace("" + Request.QueryString["idpath"], "/", "\\", 1, -1, 0)))
+			{
+				Functions.RedirectToAccessDenied("CMS.Files", "Modify");
+				return;
+			}
+
 			// Check to see if this is the root folder.
 			if ("" + Request.QueryString["idpath"] == "/")
 			{
@@ -449,6 +463,11 @@ namespace Kentico.CMS.CMSDesk
 				{
 					try
 					{
+						if (!IsInFilesPath(newFilePath))
+						{
+							lblError.Text = ResMan.GetString("FileManager.WriteError");
+							return;
+						}
 						System.IO.File.Move(GetDiskPath(), newFilePath);
 						SetLastSavedName();
 						lblInfo.Text = ResMan.GetString("FileManagerEdit.FileRenamed");
@@ -536,6 +555,13 @@ namespace Kentico.CMS.CMSDesk
 			{
 				this.ViewState["parentidpath"] = Strings.Left(tempIDPath, Strings.Len(tempIDPath) - Strings.Len(Strings.Split(tempIDPath, "/", -1, 0)[Strings.Split(tempIDPath, "/", -1, 0).GetUpperBound(0)]));
 			}
+		}
+
+		private bool IsInFilesPath(string path)
+		{
+			string root = System.IO.Path.GetFullPath(Functions.GetFilesPath()).TrimEnd(System.IO.Path.DirectorySeparatorChar);
+			string fullPath = System.IO.Path.GetFullPath(path).TrimEnd(System.IO.Path.DirectorySeparatorChar);
+			return string.Equals(fullPath, root, StringComparison.OrdinalIgnoreCase) || fullPath.StartsWith(root + System.IO.Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase);
 		}
 
 		private string GetDiskParentPath()
@@ -646,6 +672,12 @@ namespace Kentico.CMS.CMSDesk
 				if (System.IO.Directory.Exists(newPath))
 				{
 					lblError.Text = ResMan.GetString("FileManagerEdit.ErrorExistingFolder");
+					return;
+				}
+
+				if (!IsInFilesPath(newPath))
+				{
+					lblError.Text = ResMan.GetString("FileManager.WriteError");
 					return;
 				}
 
@@ -824,6 +856,12 @@ namespace Kentico.CMS.CMSDesk
 
 			idpath = "" + Request.QueryString["idpath"];
 
+			if (!IsInFilesPath(Functions.GetFilesPath() + Strings.Replace("" + idpath + "", "/", "\\", 1, -1, 0)))
+			{
+				Functions.RedirectToAccessDenied("CMS.Files", "Read");
+				return;
+			}
+
 			myFile = new System.IO.FileInfo(Functions.GetFilesPath() + Strings.Replace("" + idpath + "", "/", "\\", 1, -1, 0));
 			if ((myFile.Attributes & System.IO.FileAttributes.Directory) != System.IO.FileAttributes.Directory)
 			{
@@ -871,6 +909,13 @@ namespace Kentico.CMS.CMSDesk
 			}
 
 			return getFiles;
+		}
+
+		private bool IsInFilesPath(string path)
+		{
+			string root = System.IO.Path.GetFullPath(Functions.GetFilesPath()).TrimEnd(System.IO.Path.DirectorySeparatorChar);
+			string fullPath = System.IO.Path.GetFullPath(path).TrimEnd(System.IO.Path.DirectorySeparatorChar);
+			return string.Equals(fullPath, root, StringComparison.OrdinalIgnoreCase) || fullPath.StartsWith(root + System.IO.Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase);
 		}
 
 		protected System.IO.FileSystemInfo[] GetFileSystemInfos(string relativePath)
