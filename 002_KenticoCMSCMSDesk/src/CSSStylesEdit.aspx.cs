@@ -53,7 +53,15 @@ namespace Kentico.CMS.CMSDesk
                     tr = new StreamReader(getCSSFilePath());
                     txtStyles.Text = tr.ReadToEnd();
                 }
-                catch { }
+                catch (FileNotFoundException)
+                {
+                }
+                catch (Exception ex)
+                {
+                    lblError.Text = ex.Message;
+                    lblError.Visible = true;
+                    btnOK.Enabled = false;
+                }
                 finally
                 {
                     if (tr != null)
