@@ -105,7 +105,7 @@ namespace Kentico.CMS.CMSDesk
                 DC = new Kentico.CMS.DataEngine.DataClass("CMS.Class", ClassID, holder_GC);
 
                 lblApplicationName.Text = Convert.ToString(DC.GetValue("ClassName")).Split('.')[0];
-                txtClassName.Text = Convert.ToString(DC.GetValue("ClassName")).Split('.')[1];
+                txtClassName.Text = Convert.ToString(DC.GetValue("ClassName")).Split(new char[] { '.' }, 2)[1];
                 txtClassDisplayName.Text = Convert.ToString(DC.GetValue("ClassDisplayName"));
                 lblClassIDValue.Text = Convert.ToString(DC.GetValue("ClassID"));
                 chkIsCoupledClass.Checked = Convert.ToBoolean(DC.GetValue("IsCoupledClass"));
