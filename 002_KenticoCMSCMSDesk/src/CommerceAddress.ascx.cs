@@ -258,7 +258,7 @@ namespace Kentico.CMS.CMSDesk
 				this.txtAddress2.Text = Convert.ToString(value.GetValue("AddressLine2"));
 				this.txtCity.Text = Convert.ToString(value.GetValue("AddressCity"));
 				this.txtZip.Text = Convert.ToString(value.GetValue("AddressZip"));
-				this.drpCountry.SelectedValue = Convert.ToString(value.GetValue("AddressCountryID"));
+				this.drpCountry.SelectedValue = Convert.ToString(countryID);
 				this.drpState.SelectedValue = Convert.ToString(value.GetValue("AddressStateID"));
 			}
 		}
