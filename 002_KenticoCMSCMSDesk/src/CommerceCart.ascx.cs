@@ -42,6 +42,9 @@ namespace Kentico.CMS.CMSDesk
 
 		private void Control_Init(System.Object sender, System.EventArgs e)
 		{
+			// Info text is set for the current request only
+			this.lblInfo.EnableViewState = false;
+
 			// Get cart content from session
 			mCommerceCart = (DataSet)Session["CommerceCart"];
 
