@@ -79,7 +79,7 @@ namespace Kentico.CMS.CMSDesk
 			string attrJsPath = HttpUtility.HtmlAttributeEncode(jsPath);
 
 			// create root node of the tree
-			ltlRootNode.Text = " <span id=\"nodeID_" + htmlPath + "><span style=\"WHITE-SPACE : nowrap\"><img src=\"../Design/Tree/i.gif\" style=\"DISPLAY:none\" align=\"top\"><img align=\"top\" style=\"DISPLAY:none\" value=\"" + htmlPath + "\" sample=\"\" id=\"togImg_" + htmlPath + "\" src=\"../Design/Tree/Lminus.gif\"></img></span></span>";
+			ltlRootNode.Text = " <span id=\"nodeID_" + htmlPath + "\"><span style=\"WHITE-SPACE : nowrap\"><img src=\"../Design/Tree/i.gif\" style=\"DISPLAY:none\" align=\"top\"><img align=\"top\" style=\"DISPLAY:none\" value=\"" + htmlPath + "\" sample=\"\" id=\"togImg_" + htmlPath + "\" src=\"../Design/Tree/Lminus.gif\"></img></span></span>";
 			// create root icon node
 			ltlRootNode.Text += @" <span style=""CURSOR:hand"" onclick=""SelectNode('" + attrJsPath + @"');parent.frames['header'].SelectNode('" + attrJsPath + @"');"">";
 			ltlRootNode.Text += @" <img src=""../Design/icons/root.gif"" id=""nodeImg_" + htmlPath + @""" imgC=""../Design/icons/root.gif"" imgE=""../Design/icons/root.gif"" ";

@@ -96,7 +96,7 @@ namespace Kentico.CMS.CMSDesk {
 
             // Set the title
             // ROOT
-            ltlRootNode.Text = " <span id=\"nodeID_" + startingPath + "><span style=\"WHITE-SPACE : nowrap\"><img src=\"../Design/Tree/i.gif\" style=\"DISPLAY:none\" align=\"top\"><img align=\"top\" style=\"DISPLAY:none\" value=\"" + startingPath + "\" sample=\"\" id=\"togImg_" + startingPath + "\" src=\"../Design/Tree/Lminus.gif\"></img></span></span>";
+            ltlRootNode.Text = " <span id=\"nodeID_" + startingPath + "\"><span style=\"WHITE-SPACE : nowrap\"><img src=\"../Design/Tree/i.gif\" style=\"DISPLAY:none\" align=\"top\"><img align=\"top\" style=\"DISPLAY:none\" value=\"" + startingPath + "\" sample=\"\" id=\"togImg_" + startingPath + "\" src=\"../Design/Tree/Lminus.gif\"></img></span></span>";
 
             ltlRootNode.Text = ltlRootNode.Text + " <span style=\"CURSOR:hand\" onclick=\"SelectNode('" + startingPath + "');parent.frames['header'].SelectNode('" + startingPath + "');\">";
             ltlRootNode.Text = ltlRootNode.Text + " <img src=\"../Design/icons/root.gif\" id=\"nodeImg_" + startingPath + "\" imgC=\"../Design/icons/root.gif\" imgE=\"../Design/icons/root.gif\" ";
