@@ -50,7 +50,7 @@ namespace Kentico.CMS.CMSDesk {
                 if (Convert.ToString(Request.QueryString["returnback"]) + "" != "") {
                     // If back URL points to the new document, it means there was an existing document already
                     // -> proceed to the already existing document from the copy/move operation
-                    if ((Microsoft.VisualBasic.Strings.InStr(Request.UrlReferrer.ToString().ToLower(), "edit.aspx") > 0)
+                    if (Request.UrlReferrer != null && (Microsoft.VisualBasic.Strings.InStr(Request.UrlReferrer.ToString().ToLower(), "edit.aspx") > 0)
                         && Microsoft.VisualBasic.Strings.InStr(Request.UrlReferrer.ToString().ToLower(), "action=insert") > 0) {
                         this.ViewState["returnback"] = "edit.aspx?idpath=" + HttpUtility.UrlEncode(idPath) + "&culture=" + HttpUtility.UrlEncode(culture);
                     } else {
@@ -58,7 +58,7 @@ namespace Kentico.CMS.CMSDesk {
                         string returnUrl = (Convert.ToString(Request.QueryString["returnurl"]) + "").Trim();
                         if (returnUrl != "" && IsLocalUrl(returnUrl)) {
                             this.ViewState["returnback"] = returnUrl;
-                        } else {
+                        } else if (Request.UrlReferrer != null) {
                             this.ViewState["returnback"] = Request.UrlReferrer.ToString();
                         }
                     }
@@ -79,7 +79,7 @@ namespace Kentico.CMS.CMSDesk {
                 node = tree.SelectSingleNode(idPath, TreePathTypeEnum.IDPath);
 
                 // redirect to NewCultureVersion.aspx page
-                Response.Redirect("NewCultureVersion.aspx?idpath=" + HttpUtility.UrlEncode(idPath) + "&aliaspath=" + HttpUtility.UrlEncode(Convert.ToString(node.GetValue("aliaspath"))) + "&culture=" + HttpUtility.UrlEncode(culture));
+                Response.Redirect("NewCultureVersion.aspx?idpath=" + HttpUtility.UrlEncode(idPath) + "&aliaspath=" + HttpUtility.UrlEncode(node != null ? Convert.ToString(node.GetValue("aliaspath")) : "") + "&culture=" + HttpUtility.UrlEncode(culture));
                 return;
             }
 
@@ -89,7 +89,7 @@ namespace Kentico.CMS.CMSDesk {
             // init main label
             lblInfo.Text = ResMan.GetString("Delete.Info");
             if (node != null) {
-                lblInfo.Text += " \"" + Convert.ToString(node.GetValue("NodeName")) + "\"?";
+                lblInfo.Text += " \"" + HttpUtility.HtmlEncode(Convert.ToString(node.GetValue("NodeName"))) + "\"?";
             }
 
             // check permission 

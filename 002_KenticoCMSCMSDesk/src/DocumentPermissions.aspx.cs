@@ -176,7 +176,7 @@ namespace Kentico.CMS.CMSDesk
 				if (node == null)
 				{
 					node = tree.SelectSingleNode(idpath, TreePathTypeEnum.ExactPath);
-					Response.Redirect("NewCultureVersion.aspx?idpath=" + idpath + "&aliaspath=" + Convert.ToString(node.GetValue("aliaspath")) + "&culture=" + culture);
+					Response.Redirect("NewCultureVersion.aspx?idpath=" + idpath + "&aliaspath=" + (node != null ? Convert.ToString(node.GetValue("aliaspath")) : "") + "&culture=" + culture);
 					return;
 				}
 				idpath = Convert.ToString(node.GetValue("idpath")); 

@@ -44,7 +44,7 @@ namespace Kentico.CMS.CMSDesk
 
             if (!Page.IsPostBack)
             {
-                ViewState["referer"] = Request.UrlReferrer.ToString();
+                ViewState["referer"] = Convert.ToString(Request.UrlReferrer);
 
                 TreeProvider tree = Functions.GetTreeProvider();
                 int versionHistoryID = int.Parse("" + Request.QueryString["versionHistoryID"]);
