@@ -65,9 +65,9 @@ namespace Kentico.CMS.CMSDesk
 					} else if (Microsoft.VisualBasic.Strings.InStr(strPath, "Transformations", Microsoft.VisualBasic.CompareMethod.Binary) > 0 & Microsoft.VisualBasic.Strings.InStr(strPath, "Transformation_", Microsoft.VisualBasic.CompareMethod.Binary) == 0) {
 						Response.Redirect("TransformationList.aspx?classid=" + strPath.Split('_')[2].Split('/')[0]);
 					} else if (Microsoft.VisualBasic.Strings.InStr(strPath, "Transformation_", Microsoft.VisualBasic.CompareMethod.Binary) > 0) {
-						// Item 3 of the '_' split is everything after the third underscore, so a
-						// transformation name that itself contains '_' arrives cut short.
-						Response.Redirect("TransformationEdit.aspx?transformationname=" + strPath.Split('_')[3]);
+						// Item 3 of a four-part '_' split is everything after the third underscore, so a
+						// transformation name that itself contains '_' arrives whole.
+						Response.Redirect("TransformationEdit.aspx?transformationname=" + strPath.Split(new char[] {'_'}, 4)[3]);
 					} else if (Microsoft.VisualBasic.Strings.InStr(strPath, "Queries", Microsoft.VisualBasic.CompareMethod.Binary) > 0) {
 						Response.Redirect("QueryList.aspx?classid=" + strPath.Split('_')[2].Split('/')[0]);
 					} else if (Microsoft.VisualBasic.Strings.InStr(strPath, "Settings", Microsoft.VisualBasic.CompareMethod.Binary) > 0) {
