@@ -602,6 +602,16 @@ namespace Kentico.CMS.CMSDesk
 				result += ResMan.GetString("EditBizForm.ErrorEmptyRedirectUrl") + " ";
 			}
 
+			if (chkFormSendData.Checked && (txtFormSendFromEmail.Text.Trim() == ""))
+			{
+				result += ResMan.GetString("EditBizForm.ErrorSendFromEmail") + " ";
+			}
+
+			if (chkFormSendData.Checked && (txtFormSendToEmail.Text.Trim() == ""))
+			{
+				result += ResMan.GetString("EditBizForm.ErrorSendToEmail") + " ";
+			}
+
 			return result;
 		}
 	} 
