@@ -69,9 +69,9 @@ namespace Kentico.CMS.CMSDesk
 			tree = Functions.GetTreeProvider();
 			node = null;
 			node = tree.SelectSingleNode(idPath, TreeEngine.TreePathTypeEnum.SingleNode);
-			// A localized node is looked up only for a non-empty culture that differs from
+			// A localized node is looked up only for an existing document and a non-empty culture that differs from
 			// CMSDefaultCultureCode, both compared trimmed and case-insensitively.
-			if (Functions.UseMultilingualSupport() && ((Strings.LCase(Strings.Trim(nodeculture))) != (Strings.LCase(Strings.Trim("" + ConfigurationSettings.AppSettings["CMSDefaultCultureCode"])))) && "" + nodeculture != "")
+			if (node != null && Functions.UseMultilingualSupport() && ((Strings.LCase(Strings.Trim(nodeculture))) != (Strings.LCase(Strings.Trim("" + ConfigurationSettings.AppSettings["CMSDefaultCultureCode"])))) && "" + nodeculture != "")
 			{
                 path = "/" + nodeculture + Functions.RemoveCultureFromAliasPath(Convert.ToString(node.GetValue("AliasPath")));
 				node = tree.SelectSingleNode("/" + nodeculture + Functions.RemoveCultureFromAliasPath(path), TreeEngine.TreePathTypeEnum.MultipleNodes);
@@ -83,7 +83,7 @@ namespace Kentico.CMS.CMSDesk
 			}
 			// The header receives the alias path with the culture removed, taken from the
 			// localized node when one was found.
-			path = Convert.ToString(node.GetValue("AliasPath"));
+			path = (node != null) ? Convert.ToString(node.GetValue("AliasPath")) : "";
 			path = Functions.RemoveCultureFromAliasPath(path);
 
 			if (action.ToLower() == "insert")
