@@ -185,12 +185,17 @@ namespace Kentico.CMS.CMSDesk
 			if (txtPassword.Text != txtPassword2.Text)
 			{
                 errorMessage = errorMessage + ResMan.GetString("EditUser.ErrorPasswordConfirmation") + " ";
-                // On a mismatch both boxes are emptied, which also drops the mask, so the password
-                // must be typed again.
+                // On a mismatch both boxes are emptied; an existing user gets the mask back, so the
+                // stored password is kept unless a new one is typed.
                 txtPassword.Text = "";
                 txtPassword.Attributes.Remove("value");
                 txtPassword2.Text = "";
                 txtPassword2.Attributes.Remove("value");
+                if (UserID != 0)
+                {
+                    txtPassword.Attributes.Add("value", cMaskPassword);
+                    txtPassword2.Attributes.Add("value", cMaskPassword);
+                }
             }
 
 			// Check if entered values are valid
