@@ -125,7 +125,8 @@ namespace Kentico.CMS.CMSDesk
                     // downloads as "Contact_data.xls".
                     Response.AddHeader("content-disposition", "attachment;filename=" + FormName + "_data.xls");
 
-                    Response.ContentEncoding = System.Text.Encoding.UTF7;
+                    Response.ContentEncoding = System.Text.Encoding.UTF8;
+                    Response.BinaryWrite(System.Text.Encoding.UTF8.GetPreamble());
                     Response.ContentType = "application/vnd.xls";
 
                     StringWriter sw = new StringWriter();

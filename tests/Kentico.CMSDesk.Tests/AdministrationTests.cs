@@ -44,6 +44,7 @@ namespace Kentico.CMSDesk.Tests
         [InlineData(Forms + "ViewBizFormEntry.aspx?formid=1&id=1", "Record of the form Contact us")]
         [InlineData(Forms + "EditBizFormEntry.aspx?formid=1&id=1", "Record of the form ContactUs")]
         [InlineData(Forms + "ExportData.aspx?id=1", "filename=ContactUs_data.xls")]
+        [InlineData(Forms + "ExportData.aspx?id=1", "<table")]
         [InlineData(Forms + "TestBizForm.aspx?id=1", "Bizform1$ctl00$Email")]
         [InlineData(Forms + "fck_InsertBizForms.aspx", "ContactUs")]
         public void PageOpens(string url, string content)
