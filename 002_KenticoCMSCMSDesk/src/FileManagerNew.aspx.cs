@@ -181,7 +181,7 @@ namespace Kentico.CMS.CMSDesk {
 		protected void btnCancel_Click(object sender, System.EventArgs e) 
         {
             this.ltlScript.Text = "<script language=\"javascript\">"; 
-            this.ltlScript.Text += "  Cancel('" + Request.QueryString["idpath"] + "');";
+            this.ltlScript.Text += "  Cancel('" + (Request.QueryString["idpath"] + "").Replace("\\", "\\\\").Replace("'", "\\'").Replace("\"", "\\\"").Replace("<", "\\x3c").Replace(">", "\\x3e").Replace("\r", "\\r").Replace("\n", "\\n") + "');";
             this.ltlScript.Text += "</script>";
         }
 
