@@ -72,6 +72,12 @@ namespace Kentico.CMS.CMSDesk {
 			DirectoryInfo di = null;
 
 			FilePath = Functions.GetFilesPath() + Microsoft.VisualBasic.Strings.Replace(relativePath + "", "/", "\\");
+			string RootPath = Path.GetFullPath(Functions.GetFilesPath()).TrimEnd(Path.DirectorySeparatorChar);
+			string FullPath = Path.GetFullPath(FilePath).TrimEnd(Path.DirectorySeparatorChar);
+			if (!string.Equals(FullPath, RootPath, StringComparison.OrdinalIgnoreCase) && !FullPath.StartsWith(RootPath + Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase))
+			{
+				return new FileSystemInfo[0];
+			}
 			di = new DirectoryInfo(FilePath);
 			return di.GetFileSystemInfos();
 		}
