@@ -44,8 +44,8 @@ namespace Kentico.CMS.CMSDesk
 
             if (Strings.LCase("" + Request.QueryString["style"] + "") == "selectimage" & IsFile())
             {
-                ltlPaste.Text = "<span onclick=\"top.window.opener.FTB_InsertText('" + Request.QueryString["ftbName"] + "'";
-                ltlPaste.Text += ", '<img src=\\'" + Request.QueryString["path"] + "\\'>');top.window.close();\" style=\"cursor:hand;position:absolute;left:220px;top:0px;font-size:14px;font-weight:\"><img src=\"../design/buttons/yes.gif\"><u style=\"color:blue\">" + ResMan.GetString("FileViewHeader.PasteImage") + "</u></span>";
+                ltlPaste.Text = "<span onclick=\"top.window.opener.FTB_InsertText('" + ScriptAttr(Request.QueryString["ftbName"]) + "'";
+                ltlPaste.Text += ", '<img src=\\'" + ScriptAttr(HttpUtility.HtmlEncode("" + Request.QueryString["path"]).Replace("'", "&#39;")) + "\\'>');top.window.close();\" style=\"cursor:hand;position:absolute;left:220px;top:0px;font-size:14px;font-weight:\"><img src=\"../design/buttons/yes.gif\"><u style=\"color:blue\">" + ResMan.GetString("FileViewHeader.PasteImage") + "</u></span>";
             }
 
             if (Strings.LCase("" + Request.QueryString["style"] + "") == "selectpicturepath" & IsFile())
@@ -56,21 +56,26 @@ namespace Kentico.CMS.CMSDesk
                 imageControl = "" + Request.QueryString["ftbName"].Split(',')[1];
 
                 ltlPaste.Text = "<span onclick=\"";
-                ltlPaste.Text += "top.window.opener.document.getElementById('" + IDPathControl + "').value = '" + Strings.Right("" + Request.QueryString["path"], Strings.Len("" + Request.QueryString["path"]) - Strings.Len(ConfigurationSettings.AppSettings["CMSFilesFolder"])) + "';";
-                ltlPaste.Text += "if (top.window.opener.document.getElementById('" + imageControl + "') != null) {";
-                ltlPaste.Text += "top.window.opener.document.getElementById('" + imageControl + "').src = '" + Request.QueryString["path"] + "';";
-                ltlPaste.Text += "top.window.opener.document.getElementById('" + imageControl + "').style.display = 'block';}";
+                ltlPaste.Text += "top.window.opener.document.getElementById('" + ScriptAttr(IDPathControl) + "').value = '" + ScriptAttr(Strings.Right("" + Request.QueryString["path"], Strings.Len("" + Request.QueryString["path"]) - Strings.Len(ConfigurationSettings.AppSettings["CMSFilesFolder"]))) + "';";
+                ltlPaste.Text += "if (top.window.opener.document.getElementById('" + ScriptAttr(imageControl) + "') != null) {";
+                ltlPaste.Text += "top.window.opener.document.getElementById('" + ScriptAttr(imageControl) + "').src = '" + ScriptAttr(Request.QueryString["path"]) + "';";
+                ltlPaste.Text += "top.window.opener.document.getElementById('" + ScriptAttr(imageControl) + "').style.display = 'block';}";
                 ltlPaste.Text += "top.window.close();\" style=\"cursor:hand;position:absolute;left:220px;top:0px;font-size:14px;font-weight:\"><img src=\"../design/buttons/yes.gif\"><u style=\"color:blue\">" + ResMan.GetString("FileViewHeader.PasteImage") + "</u></span>";
             }
 
             // ======== Paste function for other editor
             if ((ConfigurationSettings.AppSettings["CMSWysiwygEditor"] + "").ToLower().Trim() != "freetextbox" && ("" + Request.QueryString["style"] + "").ToLower().Trim() == "selectimage" & IsFile())
             {
-                ltlPaste.Text = "<span onclick=\"window.top.opener.SetUrl('" + Request.QueryString["path"].Replace("'", "\\'") + "');window.top.close();window.top.opener.focus();\" style=\"cursor:hand;position:absolute;left:220px;top:0px;font-size:14px;font-weight:\"><img src=\"../design/buttons/yes.gif\"><u style=\"color:blue\">" + ResMan.GetString("FileViewHeader.PasteImage") + "</u></span>";
+                ltlPaste.Text = "<span onclick=\"window.top.opener.SetUrl('" + ScriptAttr(Request.QueryString["path"]) + "');window.top.close();window.top.opener.focus();\" style=\"cursor:hand;position:absolute;left:220px;top:0px;font-size:14px;font-weight:\"><img src=\"../design/buttons/yes.gif\"><u style=\"color:blue\">" + ResMan.GetString("FileViewHeader.PasteImage") + "</u></span>";
             }
 
         }
 
+
+        private string ScriptAttr(string value)
+        {
+            return HttpUtility.HtmlEncode(("" + value).Replace("\\", "\\\\").Replace("'", "\\'").Replace("\r", "\\r").Replace("\n", "\\n"));
+        }
 
         private bool IsFile()
         {
