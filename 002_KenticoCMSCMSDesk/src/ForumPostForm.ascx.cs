@@ -371,11 +371,11 @@ namespace Kentico.CMS.CMSDesk
                 panParentPost.Visible = true;
 
                 this.ViewState["ParentPostID"] = mParentForumPost.PostID;
-                lblParentAuthorValue.Text = mParentForumPost.PostUserName;
-                lblParentSubjectValue.Text = mParentForumPost.PostSubject;
-                lblParentTextValue.Text = mParentForumPost.PostText;
+                lblParentAuthorValue.Text = HttpUtility.HtmlEncode(mParentForumPost.PostUserName);
+                lblParentSubjectValue.Text = HttpUtility.HtmlEncode(mParentForumPost.PostSubject);
+                lblParentTextValue.Text = HttpUtility.HtmlEncode(mParentForumPost.PostText);
                 lblParentTimeValue.Text = mParentForumPost.PostTime.ToString();
-                hypAuthorEmail.Text = mParentForumPost.PostUserEmail;
+                hypAuthorEmail.Text = HttpUtility.HtmlEncode(mParentForumPost.PostUserEmail);
                 hypAuthorEmail.NavigateUrl = "mailto:" + mParentForumPost.PostUserEmail;
                 if (txtSubject.Text + "" == "")
                 {

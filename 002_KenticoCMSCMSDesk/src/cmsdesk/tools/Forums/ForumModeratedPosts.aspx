@@ -13,7 +13,7 @@
         <asp:BoundColumn DataField="PostID" Visible="false" />
         <asp:TemplateColumn><ItemTemplate><asp:CheckBox ID="chkApprove" runat="server" /></ItemTemplate></asp:TemplateColumn>
         <asp:TemplateColumn><ItemTemplate><asp:CheckBox ID="chkDelete" runat="server" /></ItemTemplate></asp:TemplateColumn>
-        <asp:BoundColumn DataField="PostSubject" />
+        <asp:TemplateColumn><ItemTemplate><%# Server.HtmlEncode(Convert.ToString(Eval("PostSubject"))) %></ItemTemplate></asp:TemplateColumn>
       </Columns>
     </cms:QueryDataGrid>
     <asp:Button ID="btnSave" runat="server" />
