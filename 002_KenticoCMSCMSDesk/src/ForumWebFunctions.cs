@@ -239,6 +239,11 @@ namespace Kentico.CMS.CMSDesk
         /// <returns>Whether user CAN.</returns>
         public static bool CanReadRedirect()
         {
+            if (!Functions.IsAuthorizedPerResource(MAIN_NAMESPACE, "Read"))
+            {
+                Functions.RedirectToAccessDenied(MAIN_NAMESPACE, "Read");
+                return false;
+            }
             return true;
         }
 
@@ -250,6 +255,11 @@ namespace Kentico.CMS.CMSDesk
         /// <returns>Whether user CAN.</returns>
         public static bool CanReadRedirect(string className)
         {
+            if (!HasMainPermissions(className, "Read"))
+            {
+                Functions.RedirectToAccessDenied(MAIN_NAMESPACE, "Read");
+                return false;
+            }
             return true;
         }
 
@@ -262,6 +272,11 @@ namespace Kentico.CMS.CMSDesk
         /// <returns>Whether user CAN.</returns>
         public static bool CanReadRedirect(string className, string aliasPath)
         {
+            if (!HasFullPermissions(aliasPath, NodePermissionsEnum.Read))
+            {
+                Functions.RedirectToAccessDenied(MAIN_NAMESPACE, "Read");
+                return false;
+            }
             return true;
         }
 
@@ -781,6 +796,8 @@ namespace Kentico.CMS.CMSDesk
 				string displayName = newForum.ForumDisplayName;
 				string codeName = newForum.ForumCodeName;
 				ValidateNewNames(MAIN_CLASS_PREFIX + "Forum", ref displayName, ref codeName);
+				newForum.ForumDisplayName = displayName;
+				newForum.ForumCodeName = codeName;
 
 				// Save changes to database
 				newForum.Insert();
