@@ -459,7 +459,7 @@ namespace Kentico.CMS.CMSDesk
                   }
               }
 
-              if (Directory.Exists(GetFileFolderPath(sourceAliasPath + @"\NOTHING")))
+              if (Directory.Exists(GetFileFolderPath(sourceAliasPath + "/NOTHING")))
               {
                   EnsureDiskPath(GetFileFolderPath(targetAliasPath) + @"\nothing.txt", GetAttachmentBaseDiskPath());
                   CopyFolder(GetFileFolderPath(sourceAliasPath + "/NOTHING"), GetFileFolderPath(targetAliasPath + "/NOTHING"));
