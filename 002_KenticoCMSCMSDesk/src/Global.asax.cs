@@ -94,10 +94,10 @@ namespace Kentico.CMS.CMSDesk
             Response.Write("<p>An error occurred when processing your request. Please contact your administrator for help.<p>");
 
             // Display the exception message if not in live mode
-            if (xdoc.SelectSingleNode("/configuration/system.web/customErrors[@mode='RemoteOnly']") != null && this.Request.Url.Host.ToLower() == "localhost")
+            if (xdoc.SelectSingleNode("/configuration/system.web/customErrors[@mode='RemoteOnly']") != null && this.Request.IsLocal)
             {
                 Response.Write("<p><span style=\"color:blue;cursor:hand\" onclick=\"if (document.getElementById('error').style.display == 'none') {document.getElementById('error').style.display='block'} else {document.getElementById('error').style.display = 'none'};\">Show error details</span>");
-                Response.Write("<span id=\"error\" style=\"display:none\"><pre>" + Server.GetLastError().ToString() + "</pre></span></p>");
+                Response.Write("<span id=\"error\" style=\"display:none\"><pre>" + Server.HtmlEncode(Server.GetLastError().ToString()) + "</pre></span></p>");
             }
             Response.Write("</body></html>");
             Response.End();
