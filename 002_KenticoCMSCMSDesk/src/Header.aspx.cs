@@ -188,15 +188,16 @@ namespace Kentico.CMS.CMSDesk
             }
             else
             {
+                tabs = tabs.Replace("C", "");
                 if ((ConfigurationSettings.AppSettings["CMSUseSiteModule"] != null) && ((ConfigurationSettings.AppSettings["CMSUseSiteModule"] + "").ToLower() == "true"))
                 {
-                    tabbuttons = new string[tabs.Length + 1, 4];
+                    tabbuttons = new string[tabs.Length + 2, 4];
                 }
                 else
                 {
-                    tabbuttons = new string[tabs.Length - 1, 3];
+                    tabbuttons = new string[tabs.Length + 1, 4];
                 }
-                startId = 0;
+                startId = 1;
             }
 
             tabbuttons[0, 0] = ResMan.GetString("Header.MyDesk");
