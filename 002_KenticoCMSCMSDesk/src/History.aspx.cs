@@ -111,6 +111,12 @@ namespace Kentico.CMS.CMSDesk
             {
                 // No document with such culture -> let the user create new
                 node = tree.SelectSingleNode(idpath, TreePathTypeEnum.Single);
+                if (node == null)
+                {
+                    QueryDataGrid1.Visible = false;
+                    btnDestroyHistory.Visible = false;
+                    return;
+                }
                 Response.Redirect("NewCultureVersion.aspx?idpath=" + HttpUtility.UrlEncode(idpath) + "&aliaspath=" + HttpUtility.UrlEncode(Convert.ToString(node.GetValue("aliaspath"))) + "&culture=" + HttpUtility.UrlEncode(culture));
                 return;
             }
