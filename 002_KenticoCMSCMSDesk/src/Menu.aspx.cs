@@ -329,7 +329,7 @@ namespace Kentico.CMS.CMSDesk
                 {
                     TreeNode treeNode = tree.SelectSingleNode(Request.QueryString["expandidpath"], TreePathTypeEnum.IDPath);
 
-                    currentCultureCode = System.Convert.ToString(treeNode.GetValue("AliasPath")).Split('/')[1];
+                    currentCultureCode = (treeNode != null) ? System.Convert.ToString(treeNode.GetValue("AliasPath")).Split('/')[1] : Functions.GetDefaultCulture();
                 }
                 else
                 {
@@ -357,7 +357,7 @@ namespace Kentico.CMS.CMSDesk
                         cookie.Value = cultureItem.Value;
                         cookie.Path = "/";
                         cookie.Expires = DateAndTime.Now.AddYears(5);
-                        HttpContext.Current.Request.Cookies.Add(cookie);
+                        HttpContext.Current.Response.Cookies.Add(cookie);
                     }
                 }
 
