@@ -189,7 +189,8 @@ namespace Kentico.CMS.CMSDesk
                 strErrMsg = ResMan.GetString("MenuItem_Edit.ErrorEmptyMenuItemCaption") + " ";
 			}
 
-			if (Microsoft.VisualBasic.Information.IsNumeric(this.txtMenuItemOrder.Text) == false)
+			int menuItemOrder;
+			if (int.TryParse(this.txtMenuItemOrder.Text, out menuItemOrder) == false)
 			{
                 strErrMsg = strErrMsg + ResMan.GetString("MenuItem_Edit.ErrorItemOrderNotNumber") + " ";
 			}
