@@ -288,7 +288,7 @@ namespace Kentico.CMS.CMSDesk
 
                 // The template file name is placed inside an XPath literal. If no template
                 // matches, or the match has no name element, the raw file name is shown instead.
-                oNode = GetXML().SelectSingleNode("/templates/template[@filename='" + GetDRValue("MenuItemPageTemplate") + "']");
+                oNode = GetXML().SelectSingleNode("/templates/template[@filename=" + PageTemplateEdit.XPathLiteral(GetDRValue("MenuItemPageTemplate")) + "]");
                 if ((oNode != null) && (oNode.SelectSingleNode("name") != null))
                 {
                     txtPageTemplate.Text = oNode.SelectSingleNode("name").InnerText;

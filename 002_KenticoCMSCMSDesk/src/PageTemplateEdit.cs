@@ -123,7 +123,7 @@ namespace Kentico.CMS.CMSDesk
 			if ( ( Page.IsPostBack == false ) & ( ""+filename+"" != "" ) ) 
 			{
 				XmlDocument doc = GetXML();
-				XmlNode template = doc.SelectSingleNode("/templates/template[@filename='" + filename + "']");
+				XmlNode template = doc.SelectSingleNode("/templates/template[@filename=" + XPathLiteral(filename) + "]");
 				if ( template != null) 
 				{
 					txtPageTemplateName.Text = template.SelectSingleNode("name").InnerText;
@@ -171,7 +171,7 @@ namespace Kentico.CMS.CMSDesk
 			}
 			if( (""+errorMessage) == "" ) 
 			{
-				if ( ((""+filename+"" == "") | (""+filename+"" != "" & !(filename.Equals( txtPageTemplateFileName.Text )))) && ( doc.SelectNodes("/templates/template[@filename='" + txtPageTemplateFileName.Text + "']").Count > 0) )
+				if ( ((""+filename+"" == "") | (""+filename+"" != "" & !(filename.Equals( txtPageTemplateFileName.Text )))) && ( doc.SelectNodes("/templates/template[@filename=" + XPathLiteral(txtPageTemplateFileName.Text) + "]").Count > 0) )
 				{
 					errorMessage += ResMan.GetString("PageTemplateEdit.ErrorExistingPageTemplateFileName") + " ";
 				}
@@ -189,7 +189,7 @@ namespace Kentico.CMS.CMSDesk
 					} 
 					else 
 					{
-						template = doc.SelectSingleNode("/templates/template[@filename='" + filename + "']");               
+						template = doc.SelectSingleNode("/templates/template[@filename=" + XPathLiteral(filename) + "]");               
 					}
 
 					//set values
@@ -231,6 +231,22 @@ namespace Kentico.CMS.CMSDesk
 			XmlDocument doc = new XmlDocument();
 			doc.Load(Functions.GetMetadataPath() + "\\_PageTemplates\\pagetemplates.config");
 			return doc;
+		}
+
+		/// <summary>
+		/// Return the value as a quoted XPath string literal
+		/// </summary>
+		internal static string XPathLiteral(string value) 
+		{
+			if (value.IndexOf("'") < 0) 
+			{
+				return "'" + value + "'";
+			}
+			if (value.IndexOf("\"") < 0) 
+			{
+				return "\"" + value + "\"";
+			}
+			return "concat('" + value.Replace("'", "',\"'\",'") + "')";
 		}
 	}
 }

@@ -86,7 +86,7 @@ namespace Kentico.CMS.CMSDesk
 
 			string filename = Convert.ToString(e.CommandArgument);
 			XmlDocument doc = GetXML();
-			XmlNode template = doc.SelectSingleNode("/templates/template[@filename='" + filename + "']");
+			XmlNode template = doc.SelectSingleNode("/templates/template[@filename=" + PageTemplateEdit.XPathLiteral(filename) + "]");
 			doc.SelectSingleNode("/templates").RemoveChild(template);
 			doc.Save(Functions.GetMetadataPath() + "\\_PageTemplates\\pagetemplates.config");
 			Response.Redirect(this.Page.Request.Url.ToString());

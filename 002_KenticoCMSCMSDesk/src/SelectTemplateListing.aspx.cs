@@ -125,7 +125,7 @@ namespace Kentico.CMS.CMSDesk
             // Displays selected template
             XmlDocument _xml = GetXML();
 
-            XmlNode node = _xml.SelectSingleNode(@"/templates/template[@filename='" + this.lstTemplates.SelectedValue + "']");
+            XmlNode node = _xml.SelectSingleNode("/templates/template[@filename=" + PageTemplateEdit.XPathLiteral(this.lstTemplates.SelectedValue) + "]");
             if (node != null)
             {
                 this.lblTemplateName.Text = node.SelectSingleNode(@"name").InnerText;
