@@ -133,7 +133,7 @@ namespace Kentico.CMS.CMSDesk {
 
                 if (node != null) {
                     // Show data
-                    this.lblNodeNameValue.Text = this.Server.HtmlDecode((string)(node.GetValue("NodeName"))).Replace("\\", "\\\\");
+                    this.lblNodeNameValue.Text = this.Server.HtmlEncode((string)(node.GetValue("NodeName"))).Replace("\\", "\\\\");
                     this.txtNodeAlias.Text = this.Server.HtmlEncode(Convert.ToString(node.GetValue("NodeAlias")));
                     this.txtUrlPath.Text = this.Server.HtmlEncode(Convert.ToString(node.GetValue("UrlPath")));
                     this.lblNodeTypeValue.Text = Convert.ToString(node.GetValue("ClassDisplayName"));
