@@ -86,7 +86,7 @@ namespace Kentico.CMS.CMSDesk
 			// set return back url
 			if ((!Page.IsPostBack) && ("" + Request.QueryString["returnback"] != ""))
 			{
-				this.ViewState["returnback"] = Request.UrlReferrer.ToString();
+				this.ViewState["returnback"] = Convert.ToString(Request.UrlReferrer);
 			}
 
 			#region "Set language for new culture"
@@ -133,14 +133,14 @@ namespace Kentico.CMS.CMSDesk
 				this.btnCancel.Visible = true;
 
 				// after a new document was created, return back to its edit page without the insert action
-				if (Microsoft.VisualBasic.Strings.InStr(Request.UrlReferrer.ToString().ToLower(), "edit.aspx", CompareMethod.Binary) > 0 && Microsoft.VisualBasic.Strings.InStr(Request.UrlReferrer.ToString().ToLower(), "action=insert", CompareMethod.Binary) > 0)
+				if (Microsoft.VisualBasic.Strings.InStr(Convert.ToString(Request.UrlReferrer).ToLower(), "edit.aspx", CompareMethod.Binary) > 0 && Microsoft.VisualBasic.Strings.InStr(Convert.ToString(Request.UrlReferrer).ToLower(), "action=insert", CompareMethod.Binary) > 0)
 				{
 					this.ViewState["returnback"] = "edit.aspx?idpath=" + nodeAliasPath + "&culture=" + cultureCode;
 					
 				}
 				else
 				{
-					this.ViewState["returnback"] = Request.UrlReferrer.ToString();
+					this.ViewState["returnback"] = Convert.ToString(Request.UrlReferrer);
 				}
 			}
 
@@ -174,8 +174,8 @@ namespace Kentico.CMS.CMSDesk
 
 			if (node == null)
 			{
-				node = this.tree.SelectSingleNode(nodeAliasPath, TreePathTypeEnum.Default);
-				Response.Redirect("NewCultureVersion.aspx?idpath=" + nodeAliasPath + "&aliaspath=" + Convert.ToString(node.GetValue("aliaspath")) + "&culture=" + cultureCode);
+				node = this.tree.SelectSingleNode(nodeAliasPath, TreePathTypeEnum.Explicit);
+				Response.Redirect("NewCultureVersion.aspx?idpath=" + nodeAliasPath + "&aliaspath=" + (node != null ? Convert.ToString(node.GetValue("aliaspath")) : "") + "&culture=" + cultureCode);
 				return;
 			}
 
@@ -695,7 +695,14 @@ namespace Kentico.CMS.CMSDesk
 					substitutions[12, 1] = GetDRValue(dr,"fullname");
 
 					// send the mail
-					MailTemplateSender.SendPage(Kentico.CMS.MetadataEngine.MetadataProvider.GetMetadataPath() + "\\_MailTemplates\\WorkflowReject", ConfigurationSettings.AppSettings["CMSSendWorkflowEmailsFrom"], Convert.ToString(dr["Email"]), "", ResMan.GetString("Publish.EmailSubjectRejected") + " " + Convert.ToString(node.GetValue("NodeName")), substitutions);
+					try
+					{
+						MailTemplateSender.SendPage(Kentico.CMS.MetadataEngine.MetadataProvider.GetMetadataPath() + "\\_MailTemplates\\WorkflowReject", ConfigurationSettings.AppSettings["CMSSendWorkflowEmailsFrom"], Convert.ToString(dr["Email"]), "", ResMan.GetString("Publish.EmailSubjectRejected") + " " + Convert.ToString(node.GetValue("NodeName")), substitutions);
+					}
+					catch (Exception ex)
+					{
+						lblError.Text = ResMan.GetString("Publish.SendMailError") + " " + ex.Message;
+					}
 				}
 			}
 		}

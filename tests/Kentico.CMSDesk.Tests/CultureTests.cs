@@ -53,6 +53,13 @@ namespace Kentico.CMSDesk.Tests
             Assert.Contains("value=\"Mobile Store - Kontakt\"", desk.Open(german));
         }
 
+        [Fact]
+        public void PublishingAMissingCultureVersionAsksToCreateIt()
+        {
+            string url = Follow(desk.App.Request("cmsdesk/content/publish.aspx?idpath=/16/18/19&culture=fr-fr", null));
+            Assert.StartsWith("cmsdesk/content/NewCultureVersion.aspx?idpath=/16/18/19&aliaspath=/en-us/", url);
+        }
+
         [Theory]
         [InlineData("news_edit", "txtNewsTitle", "Opening", "txtNewsText", "Open", "txtNewsReleaseDate", "1/2/2006")]
         [InlineData("article_edit", "txtArticleName", "Offer", "txtArticleText", "Cheap")]
