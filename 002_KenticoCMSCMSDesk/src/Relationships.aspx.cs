@@ -123,6 +123,11 @@ namespace Kentico.CMS.CMSDesk
 		/// </summary>
 		public void DeleteItem(Object sender, DataGridCommandEventArgs e)
 		{
+			if (!deleteAllowed)
+			{
+				return;
+			}
+
 			string upperLowerIDs = Convert.ToString(e.CommandArgument);
 			string[] splittedIDs = upperLowerIDs.Split(new char[] {','});
 			int leftNodeID = 0;
