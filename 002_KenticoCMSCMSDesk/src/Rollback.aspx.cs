@@ -75,6 +75,14 @@ namespace Kentico.CMS.CMSDesk
 				enabled = false;
 				lblInfo.Text = ResMan.GetString("Rollback.CannotModifyInThisStep");
 			}
+
+			// check that the version belongs to the document
+			DataClass versionData = new DataClass("cms.versionhistory", this.versionHistoryId, tree.Connection);
+			if (enabled && (versionData.IsEmpty() || Convert.ToInt32(versionData.GetValue("NodeID")) != nodeID))
+			{
+				enabled = false;
+				lblInfo.Text = ResMan.GetString("Rollback.NotAllowedToModify");
+			}
 			btnRollBack.Enabled = enabled;
 		}
 
@@ -87,6 +95,10 @@ namespace Kentico.CMS.CMSDesk
 		/// </summary>
 		private void btnRollBack_Click(object sender, System.EventArgs e)
 		{
+			if (!btnRollBack.Enabled)
+			{
+				return;
+			}
 			VersionManager verMan = new VersionManager(Functions.GetTreeProvider());
             // roll back current version
 			verMan.RollbackVersion(this.versionHistoryId);
