@@ -43,7 +43,7 @@ namespace Kentico.CMS.CMSDesk
             if (node != null)
             {
                 lblNodeName.Text = ResMan.GetString("SelectNodeDialog.NodeName");
-                lblNodeNameValue.Text = System.Convert.ToString(node.GetValue("NodeName"));
+                lblNodeNameValue.Text = HttpUtility.HtmlEncode(System.Convert.ToString(node.GetValue("NodeName")));
 
                 if ("" + Request.QueryString["targetID"] == "FCKEditorLinkDialog")
                 {
@@ -74,11 +74,11 @@ namespace Kentico.CMS.CMSDesk
                 {
 			        if ("" + Request.QueryString["pathtype"] == "aliaspath")
                     {
-	                    this.ltlButton.Text = "<input onclick=\"selectNode('" + EscapeScriptString(Request.QueryString["targetID"]) + "', '" + Convert.ToInt32(node.GetValue("NodeID")).ToString() + "', '" + Convert.ToString(node.GetValue("AliasPath")).Replace(@"'", @"\'") + "');\" type=\"button\" value=\"" + ResMan.GetString("SelectNodeDialog.SelectNode") + "\" class=\"FormButton\">";	
+	                    this.ltlButton.Text = "<input onclick=\"selectNode('" + EscapeScriptString(Request.QueryString["targetID"]) + "', '" + Convert.ToInt32(node.GetValue("NodeID")).ToString() + "', '" + EscapeScriptString(Convert.ToString(node.GetValue("AliasPath"))) + "');\" type=\"button\" value=\"" + ResMan.GetString("SelectNodeDialog.SelectNode") + "\" class=\"FormButton\">";	
 			        }
 			        else
                     {
-				        this.ltlButton.Text = "<input onclick=\"selectNode('" + EscapeScriptString(Request.QueryString["targetID"]) + "', '" + Convert.ToInt32(node.GetValue("NodeID")).ToString() + "', '" + Convert.ToString(node.GetValue("NamePath")).Replace(@"'",@"\'") + "');\" type=\"button\" value=\"" + ResMan.GetString("SelectNodeDialog.SelectNode") + "\" class=\"FormButton\">";	
+				        this.ltlButton.Text = "<input onclick=\"selectNode('" + EscapeScriptString(Request.QueryString["targetID"]) + "', '" + Convert.ToInt32(node.GetValue("NodeID")).ToString() + "', '" + EscapeScriptString(Convert.ToString(node.GetValue("NamePath"))) + "');\" type=\"button\" value=\"" + ResMan.GetString("SelectNodeDialog.SelectNode") + "\" class=\"FormButton\">";	
 			        }
                 }
             }
