@@ -96,7 +96,7 @@ namespace Kentico.CMS.CMSDesk
 					// Default document
 					node = tree.SelectSingleNode(nodeIdPath, TreePathTypeEnum.IDPath);
 					Response.Redirect("NewCultureVersion.aspx?idpath=" + nodeIdPath +
-					                  "&aliaspath=" + HttpUtility.UrlEncode(node.GetValue("aliaspath").ToString()) +
+					                  "&aliaspath=" + HttpUtility.UrlEncode(node != null ? node.GetValue("aliaspath").ToString() : "") +
 					                  "&culture=" + culture);
 					return;
 				}
@@ -233,7 +233,7 @@ namespace Kentico.CMS.CMSDesk
 					}
 					else
 					{
-						this.ltlViewFileValue.Text += lblFilePathValue.Text.Replace("'", "\\'");
+						this.ltlViewFileValue.Text += EncodeScriptString(lblFilePathValue.Text);
 						this.ltlViewFileValue.Text += "';";
 
 						this.ltlViewFileValue.Text += "if (top.window.opener.document.getElementById('" + ImageObject + "') != null) {top.window.opener.document.getElementById('" + ImageObject + "').src = '" + getFileUrl + "?filepath=" + HttpUtility.UrlEncode(lblFilePathValue.Text.Replace("'", "'")) + "';";
@@ -332,7 +332,7 @@ namespace Kentico.CMS.CMSDesk
 					}
 					else
 					{
-						resulHtmlSelect += e.Item.Cells[2].Text.Replace("'", "\\'");
+						resulHtmlSelect += EncodeScriptString(e.Item.Cells[2].Text);
 						resulHtmlSelect += "';";
 
 						resulHtmlSelect += "if (top.window.opener.document.getElementById('" + ImageObject + "') != null) {top.window.opener.document.getElementById('" + ImageObject + "').src = '" + getFileUrl + "?filepath=" + HttpUtility.UrlEncode(e.Item.Cells[2].Text.Replace("'", "'")) + "';";
