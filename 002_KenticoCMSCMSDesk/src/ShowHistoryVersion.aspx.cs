@@ -100,8 +100,8 @@ namespace Kentico.CMS.CMSDesk
 			if (document.ClassName.ToLower() == "cms.file")
 			{
 				// Display info
-				lblFileNameValue.Text = Convert.ToString(document.GetValue("FileName"));
-				lblFilePathValue.Text = Functions.RemoveCultureFromAliasPath(document.GetParentPath(TreePathTypeEnum.AliasPath)) + "/" + Convert.ToString(document.GetValue("FileName"));
+				lblFileNameValue.Text = HttpUtility.HtmlEncode(Convert.ToString(document.GetValue("FileName")));
+				lblFilePathValue.Text = HttpUtility.HtmlEncode(Functions.RemoveCultureFromAliasPath(document.GetParentPath(TreePathTypeEnum.AliasPath)) + "/" + Convert.ToString(document.GetValue("FileName")));
 				lblFileSizeValue.Text = Convert.ToInt32(document.GetValue("FileSize")).ToString();
 
 				// Display preview if image
