@@ -135,7 +135,7 @@ namespace Kentico.CMS.CMSDesk
                             break;
                         }
 
-                        AddRenderScript(this.GetChildNodes(Request.QueryString["nodeid"] + "", Request.QueryString["sample"] + "", Request.QueryString["value"] + ""), Request.QueryString["nodeid"] + "");
+                        AddRenderScript(this.GetChildNodes(idpath, Request.QueryString["sample"] + "", Request.QueryString["value"] + ""), Request.QueryString["nodeid"] + "");
                         if (Request.QueryString["selectID"] + "" != "")
                         {
                             AddSelectNodeScript(Request.QueryString["selectID"] + "", false, true);
@@ -214,7 +214,7 @@ namespace Kentico.CMS.CMSDesk
                     case "copy":
                         int classIdC = Convert.ToInt32(tree.SelectSingleNode(Request.QueryString["sourceIDPath"] + "", TreePathTypeEnum.Desk).GetValue("ClassID"));
                         string classNameC = Convert.ToString(ClassInformationProvider.GetClassRow(classIdC, Functions.GetTreeProvider())["ClassName"]);
-                        if (!(Functions.IsAuthorizedPerResource("CMS.Content", "read") | Functions.IsAuthorizedPerNode(Request.QueryString["sourceIDPath"] + "", TreePathTypeEnum.Desk, NodePermissionsEnum.Read) | Functions.IsAuthorizedPerClass(classNameC, "read")) | !(Functions.IsAuthorizedPerResource("CMS.Content", "create") | Functions.IsAuthorizedPerNode(Request.QueryString["sourceIDPath"] + "", TreePathTypeEnum.Desk, NodePermissionsEnum.Create) | Functions.IsAuthorizedPerClass(classNameC, "create")))
+                        if (!(Functions.IsAuthorizedPerResource("CMS.Content", "read") | Functions.IsAuthorizedPerNode(Request.QueryString["sourceIDPath"] + "", TreePathTypeEnum.Desk, NodePermissionsEnum.Read) | Functions.IsAuthorizedPerClass(classNameC, "read")) | !(Functions.IsAuthorizedPerResource("CMS.Content", "create") | Functions.IsAuthorizedPerNode(idpath, TreePathTypeEnum.Desk, NodePermissionsEnum.Create) | Functions.IsAuthorizedPerClass(classNameC, "create")))
                         {
                             ShowErrorMessage(ResMan.GetString("AccessDenied.NotAllowedToCopyDocument"));
                             break;
@@ -378,7 +378,7 @@ namespace Kentico.CMS.CMSDesk
             }
             else
             {
-                childNodes = tree.SelectNodes(Value + "/%", TreePathTypeEnum.Desk, "", "", "", 1).Tables[0].Rows;
+                childNodes = tree.SelectNodes(NodeID + "/%", TreePathTypeEnum.Desk, "", "", "", 1).Tables[0].Rows;
             }
 
             string shortNodeName;
@@ -707,6 +707,11 @@ namespace Kentico.CMS.CMSDesk
                 {
                     node = tree.CopyNode("/" + ConfigurationSettings.AppSettings["CMSDefaultCultureCode"] + sourcePath, targetPath, TreePathTypeEnum.Wildcard);
                 }
+                // Copy node outside culture structure
+                if (!sourceIsCulture && !targetIsCulture)
+                {
+                    node = tree.CopyNode(sourcePath, targetPath, TreePathTypeEnum.Wildcard);
+                }
 
             }
             else
@@ -860,6 +865,11 @@ namespace Kentico.CMS.CMSDesk
                 if (sourceIsCulture && !targetIsCulture)
                 {
                     newNode = tree.MoveNode("/" + ConfigurationSettings.AppSettings["CMSDefaultCultureCode"] + sourcePath, targetPath, TreePathTypeEnum.Wildcard);
+                }
+                // Move node outside culture structure
+                if (!sourceIsCulture && !targetIsCulture)
+                {
+                    newNode = tree.MoveNode(sourcePath, targetPath, TreePathTypeEnum.Wildcard);
                 }
 
             }
