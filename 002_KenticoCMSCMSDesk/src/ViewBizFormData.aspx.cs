@@ -105,9 +105,14 @@ namespace Kentico.CMS.CMSDesk
                         string[] fs = fields.Split(';');
                         foreach (string f in fs)
                         {
-                            // Unlike the export page, there is no fallback here: a report field
-                            // with no node in the form XML throws on the null result.
-                            string caption = FormXml.SelectSingleNode("/form/field[@column='" + f + "']").Attributes["fieldcaption"].Value;
+                            // A report field with no node in the form XML falls back to its
+                            // column name as the caption.
+                            XmlNode fieldNode = FormXml.SelectSingleNode("/form/field[@column='" + f + "']");
+                            string caption = f;
+                            if (fieldNode != null)
+                            {
+                                caption = fieldNode.Attributes["fieldcaption"].Value;
+                            }
                             BoundColumn coldata = new BoundColumn();
                             coldata.DataField = f;
                             coldata.HeaderText = caption;
@@ -127,7 +132,8 @@ namespace Kentico.CMS.CMSDesk
                         {
                             if (c.ColumnName.ToLower() != "itemid")
                             {
-                                string caption = FormXml.SelectSingleNode("/form/field[@column='" + c.ColumnName + "']").Attributes["fieldcaption"].Value;
+                                XmlNode columnNode = FormXml.SelectSingleNode("/form/field[@column='" + c.ColumnName + "']");
+                                string caption = (columnNode != null) ? columnNode.Attributes["fieldcaption"].Value : c.ColumnName;
 
                                 BoundColumn coldata = new BoundColumn();
                                 coldata.DataField = c.ColumnName;
