@@ -56,7 +56,7 @@ namespace Kentico.CMS.CMSDesk
             FileInfo fi = null;
 
             fi = new FileInfo(Functions.GetFilesPath() + Microsoft.VisualBasic.Strings.Replace(AbsolutePath + "", "/", "\\"));
-            this.lblFileNameValue.Text = fi.Name;
+            this.lblFileNameValue.Text = HttpUtility.HtmlEncode(fi.Name);
             this.lblFileLastModifiedValue.Text = fi.LastWriteTime.ToString();
 
             if ((fi.Attributes & FileAttributes.Directory) != FileAttributes.Directory) 

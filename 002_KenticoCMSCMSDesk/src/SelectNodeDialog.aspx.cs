@@ -65,7 +65,7 @@ namespace Kentico.CMS.CMSDesk
                         aliasPath = Functions.RemoveBaseAliasPath(aliasPath);
                         
                         // AliasPath
-                        url = Functions.AddWebApplicationPath("/GetFile.aspx?aliaspath=") + HttpUtility.UrlEncode(aliasPath); 
+                        url = Functions.AddWebApplicationPath("/GetFile.aspx?aliaspath=") + HttpUtility.UrlEncode(aliasPath).Replace("'", "%27"); 
                     }
 
                     this.ltlButton.Text = "<input onclick=\"window.top.opener.SetUrl('" + url + "');window.top.opener.focus();window.top.close();\" type=\"button\" value=\"" + ResMan.GetString("SelectNodeDialog.SelectNode") + "\" class=\"FormButton\">";	

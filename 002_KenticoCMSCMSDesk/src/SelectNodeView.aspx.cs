@@ -166,14 +166,15 @@ namespace Kentico.CMS.CMSDesk
 			this.CMSDataGrid1.Visible = false;
 
 			// Display data
-			this.lblFileNameValue.Text = Convert.ToString(node.GetValue("FileName"));
+			this.lblFileNameValue.Text = HttpUtility.HtmlEncode(Convert.ToString(node.GetValue("FileName")));
 			string NodeAliasPath = Functions.RemoveCultureFromAliasPath(node.GetParentPath(TreePathTypeEnum.AliasPath));
 			if (!NodeAliasPath.EndsWith("/"))
 			{
 				NodeAliasPath += "/";
 			}
 
-			this.lblFilePathValue.Text = NodeAliasPath + Convert.ToString(node.GetValue("FileName"));
+			string filePathValue = NodeAliasPath + Convert.ToString(node.GetValue("FileName"));
+			this.lblFilePathValue.Text = HttpUtility.HtmlEncode(filePathValue);
 			this.lblFileSizeValue.Text = Convert.ToInt32(node.GetValue("FileSize")).ToString();
 
 			// Generate soft links for pasting in FTB editor.
@@ -194,7 +195,7 @@ namespace Kentico.CMS.CMSDesk
 						aliasPath = Functions.RemoveCultureFromAliasPath(aliasPath);
 					}
 					aliasPath = Functions.RemoveBaseAliasPath(aliasPath);
-					fileUrl = getFileUrl + "?aliaspath=" + HttpUtility.UrlEncode(aliasPath);
+					fileUrl = getFileUrl + "?aliaspath=" + HttpUtility.UrlEncode(aliasPath).Replace("'", "%27");
 				}
 
 				// FREETEXTBOX INSERT IMAGE
@@ -233,10 +234,10 @@ namespace Kentico.CMS.CMSDesk
 					}
 					else
 					{
-						this.ltlViewFileValue.Text += EncodeScriptString(lblFilePathValue.Text);
+						this.ltlViewFileValue.Text += EncodeScriptString(filePathValue);
 						this.ltlViewFileValue.Text += "';";
 
-						this.ltlViewFileValue.Text += "if (top.window.opener.document.getElementById('" + ImageObject + "') != null) {top.window.opener.document.getElementById('" + ImageObject + "').src = '" + getFileUrl + "?filepath=" + HttpUtility.UrlEncode(lblFilePathValue.Text.Replace("'", "'")) + "';";
+						this.ltlViewFileValue.Text += "if (top.window.opener.document.getElementById('" + ImageObject + "') != null) {top.window.opener.document.getElementById('" + ImageObject + "').src = '" + getFileUrl + "?filepath=" + HttpUtility.UrlEncode(filePathValue).Replace("'", "%27") + "';";
 					}
 
 					this.ltlViewFileValue.Text += "top.window.opener.document.getElementById('" + ImageObject + "').style.display = 'block';}";
@@ -305,7 +306,7 @@ namespace Kentico.CMS.CMSDesk
 						aliasPath = Functions.RemoveCultureFromAliasPath(aliasPath);
 					}
 					aliasPath = Functions.RemoveBaseAliasPath(aliasPath);
-					url = getFileUrl + "?aliaspath=" + HttpUtility.UrlEncode(aliasPath);
+					url = getFileUrl + "?aliaspath=" + HttpUtility.UrlEncode(aliasPath).Replace("'", "%27");
 				}
 
 				e.Item.Cells[2].Text = Functions.RemoveCultureFromAliasPath(Functions.GetParentPath(e.Item.Cells[2].Text));
@@ -335,7 +336,7 @@ namespace Kentico.CMS.CMSDesk
 						resulHtmlSelect += EncodeScriptString(e.Item.Cells[2].Text);
 						resulHtmlSelect += "';";
 
-						resulHtmlSelect += "if (top.window.opener.document.getElementById('" + ImageObject + "') != null) {top.window.opener.document.getElementById('" + ImageObject + "').src = '" + getFileUrl + "?filepath=" + HttpUtility.UrlEncode(e.Item.Cells[2].Text.Replace("'", "'")) + "';";
+						resulHtmlSelect += "if (top.window.opener.document.getElementById('" + ImageObject + "') != null) {top.window.opener.document.getElementById('" + ImageObject + "').src = '" + getFileUrl + "?filepath=" + HttpUtility.UrlEncode(e.Item.Cells[2].Text).Replace("'", "%27") + "';";
 					}
 
 					resulHtmlSelect += "top.window.opener.document.getElementById('" + ImageObject + "').style.display = 'block';}";

@@ -111,7 +111,7 @@ namespace Kentico.CMS.CMSDesk
                     // Get default version
                     node = tree.SelectSingleNode(idPath, TreePathTypeEnum.Explicit);
                     // Redirect to create version dialog
-                    Response.Redirect("NewCultureVersion.aspx?idpath=" + idPath + "&aliaspath=" + Convert.ToString(node.GetValue("aliaspath")) + "&culture=" + culture);
+                    Response.Redirect("NewCultureVersion.aspx?idpath=" + idPath + "&aliaspath=" + (node == null ? "" : Convert.ToString(node.GetValue("aliaspath"))) + "&culture=" + culture);
                     return;
                 }
 
@@ -141,14 +141,15 @@ namespace Kentico.CMS.CMSDesk
 				}
 			}
 
-			lblFileNameValue.Text = Convert.ToString(node.GetValue("FileName"));
+			lblFileNameValue.Text = HttpUtility.HtmlEncode(Convert.ToString(node.GetValue("FileName")));
 
 			string filePath = Functions.RemoveCultureFromAliasPath(node.GetParentPath(TreePathTypeEnum.Implicit));
 			if (!filePath.EndsWith("/"))
 			{
 				filePath = filePath + "/";
 			}
-			lblFilePathValue.Text = filePath + Convert.ToString(node.GetValue("FileName"));
+			string filePathValue = filePath + Convert.ToString(node.GetValue("FileName"));
+			lblFilePathValue.Text = HttpUtility.HtmlEncode(filePathValue);
 			lblFileSizeValue.Text = Convert.ToInt32(node.GetValue("FileSize")).ToString();
 
 			if (Request.QueryString["style"] + "" != "")
@@ -169,7 +170,7 @@ namespace Kentico.CMS.CMSDesk
 					}
 					path = Functions.RemoveBaseAliasPath(path);
 					
-					pictureUrl = imagePath + "?aliaspath=" + HttpUtility.UrlEncode(path);
+					pictureUrl = imagePath + "?aliaspath=" + HttpUtility.UrlEncode(path).Replace("'", "%27");
 				}
 
 				if (((ConfigurationSettings.AppSettings["CMSWysiwygEditor"] + "").ToLower().Trim() == "freetextbox") && (Strings.LCase(Request.QueryString["style"] + "") == "selectimage"))
@@ -200,13 +201,13 @@ namespace Kentico.CMS.CMSDesk
 					}
 					else
 					{
-						ltlViewFileValue.Text += HttpUtility.UrlEncode(lblFilePathValue.Text.Replace("'", "\\'"));
+						ltlViewFileValue.Text += HttpUtility.UrlEncode(filePathValue).Replace("'", "%27");
 					}
 					ltlViewFileValue.Text += "';";
 					
 					ltlViewFileValue.Text += "if (top.window.opener.document.getElementById('" + imgControlID + "') != null) {" +
 												"top.window.opener.document.getElementById('" + imgControlID + "').src = '" + imagePath + "?filepath=" +
-												HttpUtility.UrlEncode(lblFilePathValue.Text.Replace("'", "\\'")) + "';";
+												HttpUtility.UrlEncode(filePathValue).Replace("'", "%27") + "';";
 					ltlViewFileValue.Text += "top.window.opener.document.getElementById('" + imgControlID + "').style.display = 'block';}";
 					
 					ltlViewFileValue.Text += "top.window.close();\" " +
