@@ -57,6 +57,11 @@ namespace Kentico.CMS.CMSDesk
 			TreeNode node = null;
 			tree = Functions.GetTreeProvider();
 			node = tree.SelectSingleNode(idpath, TreePathTypeEnum.ItemID);
+			if (node == null)
+			{
+				QueryDataGrid1.Visible = false;
+				return;
+			}
 
 
 			if ((Functions.UseMultilingualSupport() && (("" + culture) != "")))

@@ -89,7 +89,7 @@ namespace Kentico.CMS.CMSDesk
             tree = Functions.GetTreeProvider();
             node = tree.SelectSingleNode(idPath, TreePathTypeEnum.Explicit);
 
-			if (Functions.UseMultilingualSupport() && (Strings.LCase(Strings.Trim(culture)) != Strings.LCase(Strings.Trim(ConfigurationSettings.AppSettings["CMSDefaultCultureCode"] + ""))) && (culture + "" != ""))
+			if ((node != null) && Functions.UseMultilingualSupport() && (Strings.LCase(Strings.Trim(culture)) != Strings.LCase(Strings.Trim(ConfigurationSettings.AppSettings["CMSDefaultCultureCode"] + ""))) && (culture + "" != ""))
 			{
 				aliasPath = "/" + culture + Functions.RemoveCultureFromAliasPath(Convert.ToString(node.GetValue("AliasPath")));
                 node = tree.SelectSingleNode(("/" + culture + Functions.RemoveCultureFromAliasPath(aliasPath)), TreePathTypeEnum.Implicit);
