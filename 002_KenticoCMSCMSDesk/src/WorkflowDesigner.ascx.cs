@@ -441,7 +441,7 @@ namespace Kentico.CMS.CMSDesk
 
             // The first listed step cannot move up. The swap only exchanges StepOrder values with
             // the neighbour shown in the list.
-            if (lstSteps.Items.Count == 0 || lstSteps.SelectedIndex == 0)
+            if (lstSteps.Items.Count == 0 || lstSteps.SelectedIndex == 0 || lstSteps.SelectedValue == "0")
             {
                 return;
             }
@@ -491,7 +491,7 @@ namespace Kentico.CMS.CMSDesk
 
             // The last listed step cannot move down; the published step stays after every listed
             // step.
-            if (lstSteps.Items.Count == 0 || lstSteps.SelectedIndex == lstSteps.Items.Count - 1)
+            if (lstSteps.Items.Count == 0 || lstSteps.SelectedIndex == lstSteps.Items.Count - 1 || lstSteps.Items[lstSteps.SelectedIndex + 1].Value == "0")
             {
                 return;
             }

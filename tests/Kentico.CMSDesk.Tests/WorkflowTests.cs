@@ -145,6 +145,11 @@ namespace Kentico.CMSDesk.Tests
             string found = Post(addRole, "txtSearch", "Edit", "btnSearch", "Search");
             Assert.Contains("CloseAndRefresh();", desk.App.Request(addRole, WebApplication.PostBack(found, "lstItems", "2", "btnOK", "OK")));
             Assert.Contains("<option value=\"2\">Editors</option>", desk.Open(edit));
+
+            // The new step, not saved yet, stays last: it does not move up, nor the step above it down
+            page = Post(edit, "WorkflowDesigner1$lstSteps", step, "WorkflowDesigner1$btnNewStep.x", "1", "WorkflowDesigner1$btnNewStep.y", "1");
+            Assert.StartsWith("200", desk.App.Request(edit, WebApplication.PostBack(page, "WorkflowDesigner1$lstSteps", "0", "WorkflowDesigner1$btnUpStep.x", "1", "WorkflowDesigner1$btnUpStep.y", "1")));
+            Assert.StartsWith("200", desk.App.Request(edit, WebApplication.PostBack(page, "WorkflowDesigner1$lstSteps", step, "WorkflowDesigner1$btnDownStep.x", "1", "WorkflowDesigner1$btnDownStep.y", "1")));
         }
 
         string Post(string url, params string[] fields)
