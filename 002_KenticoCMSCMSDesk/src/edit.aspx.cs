@@ -137,6 +137,11 @@ namespace Kentico.CMS.CMSDesk
 					lblHeader.Text = ResMan.GetString("ContentEdit.Header");
 
 					node = tree.SelectSingleNode(idpath, TreeEngine.TreePathTypeEnum.SingleNode);
+					if (node == null)
+					{
+						CMSForm1.Visible = false;
+						return;
+					}
 					if (Functions.UseMultilingualSupport() & "" + nodeculture != "")
 					{
 						originalAliasPath = Convert.ToString(node.GetValue("AliasPath"));
