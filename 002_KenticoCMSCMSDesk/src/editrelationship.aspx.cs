@@ -69,7 +69,7 @@ namespace Kentico.CMS.CMSDesk
             // Store the return page
             if (!Page.IsPostBack)
             {
-                ViewState["ReturnPage"] = Request.UrlReferrer.ToString();
+                ViewState["ReturnPage"] = Convert.ToString(Request.UrlReferrer);
             }
 
             mainNodeID = int.Parse(String.Concat("", Request.QueryString["MainNodeID"]));
