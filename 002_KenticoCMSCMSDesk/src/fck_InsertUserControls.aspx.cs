@@ -147,12 +147,27 @@ namespace Kentico.CMS.CMSDesk {
                 }
                 parameter += "%%";
 
-                RunScript("insertUserControl(\"" + parameter + "\");");
+                RunScript("insertUserControl(\"" + EncodeScriptString(parameter) + "\");");
 
             }
             else {
                 RunScript("window.parent.Cancel();");
             }
+        }
+
+
+        private static string EncodeScriptString(string value) {
+
+            System.Text.StringBuilder sb = new System.Text.StringBuilder();
+            foreach (char c in value) {
+                if (char.IsLetterOrDigit(c)) {
+                    sb.Append(c);
+                }
+                else {
+                    sb.Append("\\u" + ((int)c).ToString("x4"));
+                }
+            }
+            return sb.ToString();
         }
 
 
