@@ -165,6 +165,7 @@ namespace Kentico.CMS.CMSDesk
                 // ProcessRequestQuery must run before SetFormValues because it sets
                 // mSelectionType, which SetFormValues switches on.
                 this.SetFormValues(this.ProcessRequestQuery());
+                this.ViewState["SelectionType"] = this.mSelectionType;
                 // Runs after SetFormValues because it reads mShowForm and the error text that
                 // SetFormValues sets.
                 this.SetFormInitialState();
@@ -189,6 +190,11 @@ namespace Kentico.CMS.CMSDesk
             {
                 // Save changes;
                 this.mForum = this.CurrentForum;
+
+                if (this.ViewState["SelectionType"] != null)
+                {
+                    this.mSelectionType = (Kentico.CMS.Forums.ForumFunctions.SelectionTypeEnum)this.ViewState["SelectionType"];
+                }
 
                 // Decide inserting new node (new page) to the tree, or inserting into the db
                 // or updating the whole node, or updating the db only
@@ -223,9 +229,8 @@ namespace Kentico.CMS.CMSDesk
                 }
                 else
                 {
-                    // mSelectionType is not kept in view state, so on postback it holds its
-                    // default value and this database branch is the one taken unless the default
-                    // happens to be TreePath.
+                    // mSelectionType is restored from view state, so this database branch is
+                    // taken for forums that are not kept in the document tree.
                     if (this.StateID == 0)
                     {
                         // Insert new data to the db
@@ -372,6 +377,7 @@ namespace Kentico.CMS.CMSDesk
                                 
                                 // Prepare The empty form for insert
                                 this.mForum = this.CurrentForum;
+                                this.mForum.ForumGroupID = Convert.ToInt32(node.DataRow["GroupID"]);
                             }
                             else
                             {
@@ -446,11 +452,11 @@ namespace Kentico.CMS.CMSDesk
             this.lblForumIDValue.Text = this.mForum.ForumID.ToString();
             this.txtForumDisplayName.Text = this.mForum.ForumDisplayName;
             this.txtForumCodeName.Text = this.mForum.ForumCodeName;
-            this.txtForumDescription.Text = this.mForum.ForumDescription;
+            this.txtForumDescription.Text = this.Server.HtmlDecode(this.mForum.ForumDescription);
             this.lblForumGroupIDValue.Text = this.mForum.ForumGroupID.ToString();
             this.cbForumOpen.Checked = this.mForum.ForumOpen;
             this.cbForumModerated.Checked = this.mForum.ForumModerated;
-            this.txtForumSendEmailsTo.Text = this.mForum.ForumSendEmailsTo;
+            this.txtForumSendEmailsTo.Text = this.Server.HtmlDecode(this.mForum.ForumSendEmailsTo);
             this.cbForumDisplayEmails.Checked = this.mForum.ForumDisplayEmails;
             this.cbForumRequireEmail.Checked = this.mForum.ForumRequireEmail;
         }
@@ -465,9 +471,8 @@ namespace Kentico.CMS.CMSDesk
             this.mForum.ForumID = this.StateID;
             this.mForum.ForumDisplayName = this.txtForumDisplayName.Text;
             this.mForum.ForumCodeName = this.txtForumCodeName.Text;
-            // The description and e-mail list are stored HTML encoded, but LoadObjectToForm puts
-            // them back unchanged, so each edit-and-save encodes them again; for example "&"
-            // becomes "&amp;" and then "&amp;amp;".
+            // The description and e-mail list are stored HTML encoded; LoadObjectToForm decodes
+            // them for editing.
             this.mForum.ForumDescription = this.Server.HtmlEncode(this.txtForumDescription.Text);
             // Throws FormatException when the label does not hold an integer, such as the "no ID"
             // resource text or a group code name.
