@@ -149,6 +149,11 @@ namespace Kentico.CMS.CMSDesk
             {
                 this.SetFormValues(this.ProcessRequestQuery());
                 this.SetFormInitialState();
+                ViewState["SelectionType"] = this.mSelectionType;
+            }
+            else if (ViewState["SelectionType"] != null)
+            {
+                this.mSelectionType = (Kentico.CMS.Forums.ForumFunctions.SelectionTypeEnum)ViewState["SelectionType"];
             }
         }
 
