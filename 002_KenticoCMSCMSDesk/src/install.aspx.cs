@@ -282,13 +282,12 @@ namespace Kentico.CMS.CMSDesk
             // Compose connection string
             string connectionString = InstallerFunctions.GetConnectionString(authenticationType, txtServerName.Text.Trim(), txtExistingDatabaseName.Text.Trim(), txtUsername.Text.Trim(), pass, 120);
 
-            SetConfigValue(Server.MapPath("~/web.config"), "CMSConnectionString", connectionString);
-
             // Create database objects if the option is checked
             if (chkCreateDatabaseObjects.Checked)
             {
                 if (InstallDatabase(connectionString, Server.MapPath("~/cmsdesk/SQL")))
                 {
+                    SetConfigValue(Server.MapPath("~/web.config"), "CMSConnectionString", connectionString);
                     pnlStepDatabase.Visible = false;
                     pnlFinished.Visible = true;
                 }
@@ -300,6 +299,7 @@ namespace Kentico.CMS.CMSDesk
             }
             else   // Functions sepcified -> on to next step
             {
+                SetConfigValue(Server.MapPath("~/web.config"), "CMSConnectionString", connectionString);
                 pnlStepDatabase.Visible = false;
                 pnlFinished.Visible = true;
             }
