@@ -100,15 +100,15 @@ namespace Kentico.CMS.CMSDesk
         // Show cancel button
         this.btnCancel.Visible = true;
 
-        if ((Microsoft.VisualBasic.Strings.InStr(Request.UrlReferrer.ToString().ToLower(), "edit.aspx", Microsoft.VisualBasic.CompareMethod.Binary) > 0) & (Microsoft.VisualBasic.Strings.InStr(Request.UrlReferrer.ToString().ToLower(), "action=insert", Microsoft.VisualBasic.CompareMethod.Binary) > 0))
+        if (Request.UrlReferrer != null && (Microsoft.VisualBasic.Strings.InStr(Request.UrlReferrer.ToString().ToLower(), "edit.aspx", Microsoft.VisualBasic.CompareMethod.Binary) > 0) & (Microsoft.VisualBasic.Strings.InStr(Request.UrlReferrer.ToString().ToLower(), "action=insert", Microsoft.VisualBasic.CompareMethod.Binary) > 0))
         {
           this.ViewState["returnback"] = "edit.aspx?idpath=" + idpath + "&culture=" + culture;
         }
-        else if ("" + Request.QueryString["returnurl"] + "" != "")
+        else if ("" + Request.QueryString["returnurl"] + "" != "" && IsLocalUrl("" + Request.QueryString["returnurl"]))
         {
             this.ViewState["returnback"] = "" + Request.QueryString["returnurl"];
         }
-        else
+        else if (Request.UrlReferrer != null)
         {
           this.ViewState["returnback"] = Request.UrlReferrer.ToString();
         }
@@ -130,7 +130,7 @@ namespace Kentico.CMS.CMSDesk
         if (this.node == null)
         {
             this.node = tree.SelectSingleNode(idpath, TreePathTypeEnum.Single);
-          Response.Redirect("NewCultureVersion.aspx?idpath=" + idpath + "&aliaspath=" + node.GetValue("aliaspath") + "&culture=" + culture);
+          Response.Redirect("NewCultureVersion.aspx?idpath=" + idpath + "&aliaspath=" + (node != null ? node.GetValue("aliaspath") : "") + "&culture=" + culture);
           return;
         }
         idpath = Convert.ToString(this.node.GetValue("idpath"));
@@ -352,6 +352,18 @@ namespace Kentico.CMS.CMSDesk
     private void btnCancel_Click(object sender, System.EventArgs e)
     {
       Response.Redirect(Convert.ToString(this.ViewState["returnback"]));
+    }
+
+
+    private static bool IsLocalUrl(string url)
+    {
+      Uri uri;
+      string u = url.Trim();
+      if (u.IndexOfAny(new char[] { '\t', '\r', '\n' }) >= 0 || u.StartsWith("//") || u.StartsWith("/\\") || u.StartsWith("\\"))
+      {
+        return false;
+      }
+      return Uri.TryCreate(u, UriKind.Relative, out uri);
     }
 
     #endregion
