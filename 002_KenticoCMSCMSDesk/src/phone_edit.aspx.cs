@@ -159,6 +159,12 @@ namespace Kentico.CMS.CMSDesk {
 				ErrorMessage += "Please enter a numeric value in the \"Phone Price\" field.";
 			}
 
+			// PhonePhotoPath
+			FileName = this.upload.PostedFile == null ? "" : GetUploadFileName(this.upload.PostedFile.FileName);
+			if (FileName != "" && !IsImageFileName(FileName)) {
+				ErrorMessage += "Please upload an image file (jpg, jpeg, gif, png or bmp) as the phone photo.";
+			}
+
 			// Error detected
 			if (("" + ErrorMessage + "") != "") {
 				this.lblError.Text = ErrorMessage;
@@ -240,6 +246,11 @@ namespace Kentico.CMS.CMSDesk {
 				this.ViewState["action"] = "edit";
 				this.ViewState["IDPath"] = node.GetValue("IDPath");
 			}
+		}
+
+		private static bool IsImageFileName(string name) {
+			string ext = Path.GetExtension(name).ToLower();
+			return ext == ".jpg" || ext == ".jpeg" || ext == ".gif" || ext == ".png" || ext == ".bmp";
 		}
 
 		private static string GetUploadFileName(string postedName) {
