@@ -261,6 +261,10 @@ namespace Kentico.CMS.CMSDesk
             xml = GetFormXML();
             column = lstAttributes.SelectedValue;
             field = xml.SelectSingleNode("/form/field[@column='" + column + "']");
+            if (field == null)
+            {
+                return;
+            }
             field.ParentNode.InsertBefore(field, field.PreviousSibling);
             xml.Save(GetFormFilePath());
 
@@ -1120,9 +1124,11 @@ namespace Kentico.CMS.CMSDesk
                 xml.Save(GetFormFilePath());
                 trans.Commit();
             }
-            catch
+            catch (System.Exception ex)
             {
                 trans.Rollback();
+                lblErrorMessage.Text = ex.Message;
+                return;
             }
             finally
             {
@@ -1244,9 +1250,14 @@ namespace Kentico.CMS.CMSDesk
                         return;
                     }
                 }
+                string dropError = AlterTableDropColumn(lstAttributes.SelectedValue);
+                if ((dropError + "") != "")
+                {
+                    lblErrorMessage.Text = dropError;
+                    return;
+                }
                 xml.DocumentElement.RemoveChild(field);
                 xml.Save(GetFormFilePath());
-                AlterTableDropColumn(lstAttributes.SelectedValue);
             }
 
             if (lstAttributes.SelectedIndex > 0)
@@ -1698,13 +1709,14 @@ namespace Kentico.CMS.CMSDesk
                     }
                     if ((txtTextAreaSize.Text.Trim() + "") != "")
                     {
-                        if (!Information.IsNumeric(txtTextAreaSize.Text))
+                        int textAreaSize;
+                        if (!Information.IsNumeric(txtTextAreaSize.Text) || !int.TryParse(txtTextAreaSize.Text, out textAreaSize))
                         {
                             errorString += ResMan.GetString("TemplateDesigner.ErrorTextAreaSizeNotNumber");
                         }
                         else
                         {
-                            if (int.Parse(txtTextAreaSize.Text) <= 0)
+                            if (textAreaSize <= 0)
                             {
                                 errorString += ResMan.GetString("TemplateDesigner.ErrorTextAreaSizeLessThanZero");
                             }
@@ -1728,13 +1740,14 @@ namespace Kentico.CMS.CMSDesk
                     }
                     if ((txtHTMLAreaSize.Text.Trim() + "") != "")
                     {
-                        if (!Information.IsNumeric(txtHTMLAreaSize.Text))
+                        int htmlAreaSize;
+                        if (!Information.IsNumeric(txtHTMLAreaSize.Text) || !int.TryParse(txtHTMLAreaSize.Text, out htmlAreaSize))
                         {
                             errorString += ResMan.GetString("TemplateDesigner.ErrorHTMLAreaSizeNotNumber");
                         }
                         else
                         {
-                            if (int.Parse(txtHTMLAreaSize.Text) <= 0)
+                            if (htmlAreaSize <= 0)
                             {
                                 errorString += ResMan.GetString("TemplateDesigner.ErrorHTMLAreaSizeLessThanZero");
                             }
