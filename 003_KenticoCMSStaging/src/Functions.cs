@@ -100,6 +100,7 @@ namespace Kentico.CMS.Staging
             }
 
             // Get the user's culture and store it in the session
+            HttpContext.Current.Session.Remove("CMSUserPreferredUICulture");
             GetPreferredUICulture();
             GetPreferredContentCultureCode();
         }
