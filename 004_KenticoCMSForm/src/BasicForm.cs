@@ -55,6 +55,11 @@ namespace Kentico.CMS.Form
         protected DataSet mDataSet;
 
         /// <summary>
+        /// DataRow holding the data to be displayed on the form.
+        /// </summary>
+        private DataRow mDataRow;
+
+        /// <summary>
         /// TreeProvider
         /// </summary>
         protected TreeProvider mTree;
@@ -288,6 +293,10 @@ namespace Kentico.CMS.Form
         {
             get
             {
+                if (this.mDataRow != null)
+                {
+                    return this.mDataRow;
+                }
                 if (this.mDataSet != null)
                 {
                     return this.mDataSet.Tables[0].Rows[0];
@@ -296,6 +305,7 @@ namespace Kentico.CMS.Form
             }
             set
             {
+                this.mDataRow = value;
                 this.mDataSet = value.Table.DataSet;
             }
         }
@@ -1673,7 +1683,7 @@ namespace Kentico.CMS.Form
 
                                 // Get file name from posted file
                                 string newFileName = null;
-                                newFileName = fileUploader.PostedFile.FileName.Split('\\')[fileUploader.PostedFile.FileName.Split('\\').GetUpperBound(0)].Trim();
+                                newFileName = fileUploader.PostedFile.FileName.Split('\\', '/')[fileUploader.PostedFile.FileName.Split('\\', '/').GetUpperBound(0)].Trim();
 
                                 // Create image full path
                                 string newFilePath = null;
@@ -1720,6 +1730,7 @@ namespace Kentico.CMS.Form
                                 {
                                     errorLbl.Text += " " + ex.Message;
                                     validationOK = false;
+                                    break;
                                 }
 
                                 fileName = (rootPart + newFilePath).Replace('\\', '/');
@@ -1764,6 +1775,11 @@ namespace Kentico.CMS.Form
                         }
                     }
                 }
+            }
+
+            if (!validationOK)
+            {
+                return;
             }
 
             if (this.OnAfterSaveEvent != null)
