@@ -181,11 +181,14 @@ namespace Kentico.CMS.Form
                 OnBeforeDataLoad();
             }
             // mBasicForm is still null here on the first build, so a cancel from OnBeforeDataLoad
-            // sets StopProcessing on a null BasicForm and throws. After a rebuild, the flag goes
+            // only passes the flag on when a form exists. After a rebuild, the flag goes
             // to the form from the previous build.
             if (StopProcessing)
             {
-                this.BasicForm.StopProcessing = true;
+                if (this.BasicForm != null)
+                {
+                    this.BasicForm.StopProcessing = true;
+                }
                 return;
             }
 
@@ -561,6 +564,10 @@ namespace Kentico.CMS.Form
                     this.FormMode = FormModeEnum.Update;
                 }
 
+            }
+            catch (System.Threading.ThreadAbortException)
+            {
+                throw;
             }
             catch (Exception ex)
             {
