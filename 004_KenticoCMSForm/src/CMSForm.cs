@@ -394,7 +394,10 @@ namespace Kentico.CMS.Form
             // Stops the processing if it is desired by the event handler
             if (StopProcessing)
             {
-                BasicForm.StopProcessing = true;
+                if (BasicForm != null)
+                {
+                    BasicForm.StopProcessing = true;
+                }
                 return;
             }
 
