@@ -332,7 +332,7 @@ namespace Kentico.CMS.Form
                                 arrEmptyColumns[i] = 0;
                                 break;
                             case TypeCode.Char:
-                                arrEmptyColumns[i] = "";
+                                arrEmptyColumns[i] = Char.MinValue;
                                 break;
                             case TypeCode.DateTime:
                                 // A required date column starts at the current date and time
