@@ -26,17 +26,19 @@ namespace Kentico.CMS.Form
             }
         }
 
+        private System.Data.DataRow mDataDR = null;
+
         public virtual System.Data.DataRow DataDR
         {
             get
             {
-                // Kept in ViewState, so the row and its values must be serializable; a missing
+                // Held for the current request only, as a data row cannot be serialized; a missing
                 // value gives null.
-                return (System.Data.DataRow)this.ViewState["DataDR"];
+                return this.mDataDR;
             }
             set
             {
-                this.ViewState["DataDR"] = value;
+                this.mDataDR = value;
             }
         }
 
