@@ -353,7 +353,7 @@ namespace Kentico.CMS.UrlRewritingEngine
 					}
 				}
 
-				if (ds.Tables[0].Rows.Count > 0)
+				if ((ds != null) && (ds.Tables[0].Rows.Count > 0))
 				{
 					dr = ds.Tables[0].Rows[0];
 					// A returned row is kept when its alias path is an ancestor of the requested
@@ -399,7 +399,7 @@ namespace Kentico.CMS.UrlRewritingEngine
 					{
 						newQueryString += "&";
 					}
-					newQueryString += HttpContext.Current.Request.QueryString.GetKey(i) + "=" + HttpContext.Current.Request.QueryString[i];
+					newQueryString += HttpUtility.UrlEncode(HttpContext.Current.Request.QueryString.GetKey(i)) + "=" + HttpUtility.UrlEncode(HttpContext.Current.Request.QueryString[i]);
 					j++;
 				}
 			}
