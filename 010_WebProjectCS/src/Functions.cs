@@ -169,11 +169,11 @@ namespace WebProjectCS
             // parameter is null, so it takes the else branch.
             if ((HttpContext.Current.Request.QueryString["aliaspath"] == "")) 
             {
-                dr = GetPageInfoDR(defaultAliasPath);
+                dr = GetPageInfoDR(ConfigurationSettings.AppSettings["CMSWebSiteBaseAliasPath"] + defaultAliasPath);
             }
             else
             {
-                dr = GetPageInfoDR(GetAliasPath());
+                dr = GetPageInfoDR(HttpContext.Current.Request.QueryString["aliaspath"] + "");
             }
 
             // A missing row or a DB null column yields an empty title rather than an error.
@@ -202,11 +202,11 @@ namespace WebProjectCS
             DataRow dr;
             if ((HttpContext.Current.Request.QueryString["aliaspath"] == ""))
             {
-                dr = GetPageInfoDR(defaultAliasPath);
+                dr = GetPageInfoDR(ConfigurationSettings.AppSettings["CMSWebSiteBaseAliasPath"] + defaultAliasPath);
             }
             else
             {
-                dr = GetPageInfoDR(GetAliasPath());
+                dr = GetPageInfoDR(HttpContext.Current.Request.QueryString["aliaspath"] + "");
             }
 
             if (((dr != null))
@@ -234,11 +234,11 @@ namespace WebProjectCS
             DataRow dr;
             if ((HttpContext.Current.Request.QueryString["aliaspath"] == ""))
             {
-                dr = GetPageInfoDR(defaultAliasPath);
+                dr = GetPageInfoDR(ConfigurationSettings.AppSettings["CMSWebSiteBaseAliasPath"] + defaultAliasPath);
             }
             else
             {
-                dr = GetPageInfoDR(GetAliasPath());
+                dr = GetPageInfoDR(HttpContext.Current.Request.QueryString["aliaspath"] + "");
             }
 
             if (((dr != null))
@@ -278,9 +278,8 @@ namespace WebProjectCS
                 GeneralConnection cn = new GeneralConnection(WebProjectCS.Functions.GetConnectionString());
 
                 parameters[0, 0] = "@AliasPath";
-                // The base alias path is prepended again here, so a path from GetAliasPath carries
-                // the base prefix twice.
-                parameters[0, 1] = ConfigurationSettings.AppSettings["CMSWebSiteBaseAliasPath"] + aliasPath;
+                // Callers pass the full alias path.
+                parameters[0, 1] = aliasPath;
 
                 DataSet pageInfoData = cn.ExecuteQuery("cms.menuitem.selectmenuitemfromaliaspath", parameters);
 

@@ -135,7 +135,7 @@ Public Class Functions
         If HttpContext.Current.Request.QueryString("aliaspath") & "" = "" Then
             dr = GetPageInfoDR(defaultAliasPath)
         Else
-            dr = GetPageInfoDR(GetAliasPath())
+            dr = GetPageInfoDR(HttpContext.Current.Request.QueryString("aliaspath") & "")
         End If
         If Not dr Is Nothing AndAlso Not dr("MenuItemPageTitle") Is DBNull.Value Then
             title = CType(dr("MenuItemPageTitle"), String)
@@ -151,7 +151,7 @@ Public Class Functions
         If HttpContext.Current.Request.QueryString("aliaspath") & "" = "" Then
             dr = GetPageInfoDR(defaultAliasPath)
         Else
-            dr = GetPageInfoDR(GetAliasPath())
+            dr = GetPageInfoDR(HttpContext.Current.Request.QueryString("aliaspath") & "")
         End If
         If Not dr Is Nothing AndAlso Not dr("MenuItemPageDescription") Is DBNull.Value Then
             desc = CType(dr("MenuItemPageDescription"), String)
@@ -167,7 +167,7 @@ Public Class Functions
         If HttpContext.Current.Request.QueryString("aliaspath") & "" = "" Then
             dr = GetPageInfoDR(defaultAliasPath)
         Else
-            dr = GetPageInfoDR(GetAliasPath())
+            dr = GetPageInfoDR(HttpContext.Current.Request.QueryString("aliaspath") & "")
         End If
         If Not dr Is Nothing AndAlso Not dr("MenuItemPageKeyWords") Is DBNull.Value Then
             kw = CType(dr("MenuItemPageKeyWords"), String)
