@@ -87,11 +87,11 @@ namespace WebProjectCS
                 this.Response.Write("<p>An error occurred when processing your request. Please contact your administrator for help.<p>");
 
                 // Show reader expressive error if on localhost
-                if ((xmlDoc.SelectSingleNode("/configuration/system.web/customErrors[@mode='RemoteOnly']") != null && (this.Request.Url.Host.ToLower() == "localhost")))
+                if ((xmlDoc.SelectSingleNode("/configuration/system.web/customErrors[@mode='RemoteOnly']") != null && this.Request.IsLocal))
                 {
                     // Show details message
                     this.Response.Write("<p><span style=\"color:blue;cursor:hand\" onclick=\"if (document.getElementById('error').style.display == 'none') {document.getElementById('error').style.display='block'} else {document.getElementById('error').style.display = 'none'};\">Show error details</span>");
-                    this.Response.Write("<span id=\"error\" style=\"display:none\"><pre>" + this.Server.GetLastError().ToString() + "</pre></span></p>");
+                    this.Response.Write("<span id=\"error\" style=\"display:none\"><pre>" + this.Server.HtmlEncode(this.Server.GetLastError().ToString()) + "</pre></span></p>");
                 }
 
                 this.Response.Write("</body></html>");
