@@ -108,15 +108,22 @@ namespace Kentico.CMS.DataProviderOLEDB
 
             // Prepare the adapter
             cmd.Connection = (OleDbConnection)NativeConnection;
+            cmd.Transaction = mSqlTransaction;
             adapter.SelectCommand = cmd;
 
             // If connection is not open, open it
             if (!IsOpen())
             {
                 Open();
-                adapter.Fill(ds);
-                // If Fill throws, this line is skipped and the connection opened above stays open.
-                Close();
+                try
+                {
+                    adapter.Fill(ds);
+                }
+                finally
+                {
+                    // The connection opened above is closed even if Fill throws.
+                    Close();
+                }
             }
             else
             {
@@ -162,7 +169,7 @@ namespace Kentico.CMS.DataProviderOLEDB
         /// </summary>
         public virtual void BeginTransaction()
         {
-            // The connection must already be open. The transaction is not attached to commands
+            // The connection must already be open. The transaction is attached to commands
             // built by ExecuteQuery.
             mSqlTransaction = (OleDbTransaction)NativeConnection.BeginTransaction();
         }
