@@ -10,12 +10,12 @@ namespace Kentico.DirectoryUtilities
     public class DirectoryHelper
     {
         /// <summary>
-        /// With no CharSet given, strings are marshalled as ANSI.
+        /// Strings are marshalled as Unicode to the wide-character entry point.
         /// </summary>
-        [DllImport("msvcrt.dll",SetLastError=true)]
+        [DllImport("msvcrt.dll",SetLastError=true, EntryPoint="_wmkdir", CharSet=CharSet.Unicode)]
         private static extern int _mkdir(string path);
 
-        [DllImport("msvcrt.dll", SetLastError = true)]
+        [DllImport("msvcrt.dll", SetLastError = true, EntryPoint = "_wrmdir", CharSet = CharSet.Unicode)]
         private static extern int _rmdir(string path);
 
         /// <summary>
