@@ -251,6 +251,8 @@ namespace Kentico.CMS.TreeEngine
                 // The root has no parent, so nothing is restored for it.
                 if (path == "/")
                 {
+                    mTree.Connection.DataConnection.CommitTransaction();
+                    mTree.Connection.DataConnection.Close();
                     return;
                 }
                 else
@@ -686,8 +688,8 @@ namespace Kentico.CMS.TreeEngine
                 // starts with its IDPath.
                 if (Convert.ToString(nai["InheritedACLs"]).Trim() + "" == "" & Convert.ToInt32(nai["NodeID"]) == Convert.ToInt32(nai["OwnerNodeID"]))
                 {
-                    lastNoPermIdPath = Convert.ToString(nai["IDPath"]);
-                    while (!(i >= nodesAcls.Tables[0].Rows.Count || !Convert.ToString(nodesAcls.Tables[0].Rows[i]["IDPath"]).StartsWith(lastNoPermIdPath)))
+                    lastNoPermIdPath = Convert.ToString(nai["IDPath"]).TrimEnd('/') + "/";
+                    while (!(i >= nodesAcls.Tables[0].Rows.Count || !(Convert.ToString(nodesAcls.Tables[0].Rows[i]["IDPath"]) + "/").StartsWith(lastNoPermIdPath)))
                     {
                         i = i + 1;
                     }
