@@ -94,17 +94,24 @@ namespace Kentico.CMS.TreeEngine
 		{
 			// The count is checked again after the lock is taken so only one thread loads the
 			// class table.
-			if (mclassTables.Tables.Count == 0)
+			DataSet tables = mclassTables;
+			if (tables.Tables.Count == 0)
 			{
-				Monitor.Enter(mclassTables);
-				if (mclassTables.Tables.Count == 0)
+				Monitor.Enter(tables);
+				try
 				{
-					// Get all classes
-					DataTable classTable = treeProvider.Connection.ExecuteQuery("CMS.Class.SelectAll", null).Tables[0].Copy();				
-					mclassTables.Tables.Add(classTable);
+					if (tables.Tables.Count == 0)
+					{
+						// Get all classes
+						DataTable classTable = treeProvider.Connection.ExecuteQuery("CMS.Class.SelectAll", null).Tables[0].Copy();				
+						tables.Tables.Add(classTable);
+					}
 				}
-				// If the query throws, Monitor.Exit is never reached and the lock stays held.
-				Monitor.Exit(mclassTables);
+				finally
+				{
+					// The lock is released even if the query throws.
+					Monitor.Exit(tables);
+				}
 			}
 		}
 	}
