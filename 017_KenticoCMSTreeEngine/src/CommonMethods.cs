@@ -224,7 +224,7 @@ namespace Kentico.CMS.TreeEngine
             {
                 node.DataRow.Table.Columns.Remove("OldAliasPath");
             }
-            if (isProduct)
+            if (isProduct && node.DataRow.Table.Columns.Contains("ComProductData"))
             {
                 node.DataRow.Table.Columns.Remove("ComProductData");
             }
