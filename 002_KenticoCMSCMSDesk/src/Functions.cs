@@ -161,6 +161,7 @@ namespace Kentico.CMS.CMSDesk
             }
 
             // Set the UI cutlture and preferred content culture
+            HttpContext.Current.Session.Remove("CMSUserPreferredUICulture");
             GetPreferredUICulture();
             GetPreferredContentCultureCode();
           }

@@ -99,6 +99,7 @@ namespace Kentico.CMS.TreeEngine
             {
                 return;
             }
+            HttpContext.Current.Session.Remove("CMSUserPreferredUICulture");
             GetPreferredUICulture();
             GetPreferredContentCultureCode();
         }
@@ -274,7 +275,7 @@ namespace Kentico.CMS.TreeEngine
                             }
                         }
                         // Copy files folder contents...
-                        if (Directory.Exists(GetFileFolderPath(sourceAliasPath + "\\NOTHING")))
+                        if (Directory.Exists(GetFileFolderPath(sourceAliasPath + "/NOTHING")))
                         {
                             EnsureDiskPath(GetFileFolderPath(targetAliasPath) + "\\nothing.txt", GetAttachmentBaseDiskPath());
                             CopyFolder(GetFileFolderPath(sourceAliasPath + "/NOTHING"), GetFileFolderPath(targetAliasPath + "/NOTHING"));

@@ -131,6 +131,7 @@ namespace Kentico.CMS.SyncWebService
             }
 
             // Set preferred UI culture
+            HttpContext.Current.Session.Remove("CMSUserPreferredUICulture");
             GetPreferredUICulture();
 
             // Test, if is set the culture in users table, if not, set it!
