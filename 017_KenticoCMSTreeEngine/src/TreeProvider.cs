@@ -401,7 +401,7 @@ public class TreeProvider {
 		int cnt = 0;
 
 		if (classNames == null) {
-			ds = SelectNodes(path, pathType, "", where, orderBy, maxRelativeLevel);
+			ds = SelectNodes(path, pathType, "", where, orderBy, maxRelativeLevel, selectOnlyPublished);
 		} else {
 			//loop trough all classnames
 			for (cnt = classNames.GetLowerBound(0); cnt <= classNames.GetUpperBound(0); cnt++) {
@@ -514,6 +514,12 @@ public class TreeProvider {
 			//Test the source path
 			sourceNode = SelectSingleNode(sourcePath, pathType);
 			if (sourceNode == null) {
+				if (hasTransaction) {
+					Connection.DataConnection.RollbackTransaction();
+				}
+				if (hasConnection) {
+					Connection.DataConnection.Close();
+				}
 				return null;
 			}
 
@@ -524,6 +530,12 @@ public class TreeProvider {
 			//Test the target path
 			targetNode = SelectSingleNode(targetPath, pathType);
 			if (targetNode == null) {
+				if (hasTransaction) {
+					Connection.DataConnection.RollbackTransaction();
+				}
+				if (hasConnection) {
+					Connection.DataConnection.Close();
+				}
 				return null;
 			}
 
@@ -1487,7 +1499,9 @@ public class TreeProvider {
 		}
 		// Rows are removed after the loop because a table's rows cannot change during enumeration.
 		foreach (DataRow dr3 in _results) {
-			searchResultDS.Tables[0].Rows.Remove(dr3);
+			if (dr3.RowState != DataRowState.Detached) {
+				searchResultDS.Tables[0].Rows.Remove(dr3);
+			}
 		}
 
 		searchResultDS.Tables[0].AcceptChanges();
