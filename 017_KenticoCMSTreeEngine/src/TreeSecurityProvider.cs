@@ -532,9 +532,9 @@ namespace Kentico.CMS.TreeEngine
 						}
 					}
 
-					// When no ACL passes, rows allowed only by class permission are dropped as
-					// well, because the import loop is skipped.
-					if (filteredIdArray != ";")
+					// When no ACL passes, rows allowed only by class permission are still
+					// imported.
+					if (sourceNodeTable.Rows.Count > 0)
 					{
 						foreach (DataRow tableRow_loopVariable in sourceNodeTable.Rows)
 						{
