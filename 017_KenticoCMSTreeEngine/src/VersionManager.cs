@@ -865,7 +865,7 @@ namespace Kentico.CMS.TreeEngine
                 actualNode.Update();
 
                 // restore the file from the filesystem, if available
-                if (actualNode.ClassName.ToLower() == "cms.file")
+                if (actualNode.ClassName.ToLower() == "cms.file" && Convert.ToInt32(actualNode.GetValue("PublishedVersionHistoryID")) == versionHistoryId)
                 {
                     // The version is reloaded by its original ID, whose XML is the same as the
                     // copy just inserted, so the file on disk matches the rolled-back content.
