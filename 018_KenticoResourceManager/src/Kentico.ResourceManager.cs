@@ -14,7 +14,7 @@ namespace Kentico.ResourceManager
             // The base file is loaded first, so its entries are in place before the culture files
             // matching "name.*.resx" are added.
             LoadFile(resourceFilePath);
-            string[] files = System.IO.Directory.GetFiles(System.IO.Path.GetDirectoryName(resourceFilePath), (System.IO.Path.GetFileNameWithoutExtension(resourceFilePath) + ".*.resx"));
+            string[] files = System.IO.Directory.GetFiles(System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(resourceFilePath)), (System.IO.Path.GetFileNameWithoutExtension(resourceFilePath) + ".*.resx"));
             int i = 0;
             for (i = 0; (i <= files.GetUpperBound(0)); i = (i + 1))
             {
