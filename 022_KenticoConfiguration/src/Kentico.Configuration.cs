@@ -86,11 +86,13 @@ public class ConfigManager {
             // Load all keys (first start of application)
             ReloadSettings();
         }
-        // A missing key is reported as XmlException rather than returning null.
-        if (!mConfig.Contains(keyId)) {
-            throw new XmlException(string.Format("The required configuration key {0} was not found.", keyId));
+        lock (mConfig.SyncRoot) {
+            // A missing key is reported as XmlException rather than returning null.
+            if (!mConfig.Contains(keyId)) {
+                throw new XmlException(string.Format("The required configuration key {0} was not found.", keyId));
+            }
+            return Convert.ToString(mConfig[keyId]);
         }
-        return Convert.ToString(mConfig[keyId]);
     }
 
     public static void ReloadSettings() {
