@@ -179,10 +179,15 @@ namespace Kentico.CMS.DataProviderSQL
                 if (!IsOpen())
                 {
                     this.Open();
-                    da.Fill(ds);
-                    // Close is skipped if Fill throws, so a connection opened by this call stays
-                    // open after an error.
-                    this.Close();
+                    try
+                    {
+                        da.Fill(ds);
+                    }
+                    finally
+                    {
+                        // A connection opened by this call is closed again even when Fill throws.
+                        this.Close();
+                    }
                 }
                 else
                 {
