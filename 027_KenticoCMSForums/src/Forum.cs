@@ -353,7 +353,7 @@ namespace Kentico.CMS.Forums
         {
             // Here the code name is a forum group's code name. GetIDByCodeName returns
             // int.MinValue when no row matches.
-            int parentId = ForumFunctions.GetIDByCodeName(this, forumGroupCodeName);
+            int parentId = ForumFunctions.GetIDByCodeName(ForumGroup.CMSCLASSNAME, forumGroupCodeName, Connection);
             if (parentId != int.MinValue)
             {
                 // The group ID is set only after the lookup succeeds, so a failed lookup leaves
