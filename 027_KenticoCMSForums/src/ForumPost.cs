@@ -331,9 +331,12 @@ namespace Kentico.CMS.Forums
         /// </summary>
         public override void Delete()
         {
-            // Only approved children are counted, so a post whose only replies are unapproved can
-            // still be deleted.
-            if (GetChildPosts().Tables[0].Rows.Count == 0)
+            // All children are counted, approved or not, so a post with any replies cannot be
+            // deleted.
+            object[,] parameters = new object[1, 3];
+            parameters[0, 0] = "@PostID";
+            parameters[0, 1] = PostID;
+            if (Connection.ExecuteQuery("CMSForums.ForumPost.SelectList", parameters, "ParentPostID = @PostID").Tables[0].Rows.Count == 0)
             {
                 // The forum ID is read before the delete so stats can still be refreshed for the
                 // right forum afterwards.

@@ -218,6 +218,16 @@ namespace Kentico.CMSDesk.Tests
         }
 
         [Fact]
+        public void PostWithAnUnapprovedReplyIsNotDeleted()
+        {
+            const string posts = "cmsdesk/tools/Forums/ForumGroupList.aspx?forumid=1";
+            string page = desk.Open(posts);
+            string button = Regex.Match(page, "Battery life of the 6680</b>.*?name=\"([^\"]*btnForumPostDelete)\"", RegexOptions.Singleline).Groups[1].Value;
+            desk.App.Request(posts, WebApplication.PostBack(page, button + ".x", "1", button + ".y", "1"));
+            Assert.Contains("Battery life of the 6680", desk.Open(posts));
+        }
+
+        [Fact]
         public void PostToAModeratedForumShowsAfterApproval()
         {
             const string posts = "cmsdesk/tools/Forums/ForumGroupList.aspx?forumid=1";
