@@ -369,7 +369,7 @@ namespace Kentico.CMS.CMSControls
             string NewPath = null;
             string SelectPath = null;
 
-            if ((DisplayNewButton & !(DisplayEditButton && DisplayDeleteButton && DisplayPropertiesButton))) {
+            if ((DisplayNewButton & !(DisplayEditButton || DisplayDeleteButton || DisplayPropertiesButton))) {
                 if (((SelectedNodeClassName + "") != "") && ((SelectedNodePath + "") != "")) {
                     TreeProvider tree = new TreeProvider();
                     DataRow child = ClassInformationProvider.GetClassRow(SelectedNodeClassName, tree);
