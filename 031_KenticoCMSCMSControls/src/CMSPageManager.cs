@@ -84,8 +84,7 @@ namespace Kentico.CMS.CMSControls
         /// <returns>List of editable regions</returns>
         private List<CMSEditableRegion> CollectEditableRegions(Control parent, string aliasPath, int currentDepth)
         {
-            aliasPath = CommonControlFunctions.RemoveCultureFromAliasPath(aliasPath);
-            string[] path = aliasPath.Trim('/').Split('/');
+            string[] path = CommonControlFunctions.RemoveCultureFromAliasPath(aliasPath).Trim('/').Split('/');
             string tempAliasPath = GetRootPath(aliasPath);
 
             List<CMSEditableRegion> regions = new List<CMSEditableRegion>();
@@ -229,7 +228,10 @@ namespace Kentico.CMS.CMSControls
             {
                 foreach (CMSEditableRegion region in EditableRegions)
                 {
-                    regions.Add(region);
+                    if (String.Compare(region.CurrentPageAliasPath, aliasPath, true) == 0)
+                    {
+                        regions.Add(region);
+                    }
                 }
             }
 
