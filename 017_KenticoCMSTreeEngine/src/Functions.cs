@@ -839,7 +839,7 @@ namespace Kentico.CMS.TreeEngine
         }
         public static string AddBaseAliasPath(string aliasPath)
         {
-            if (aliasPath.ToLower().StartsWith((ConfigurationManager.AppSettings["CMSWebSiteBaseAliasPath"] + "/").ToLower()))
+            if (aliasPath.ToLower().StartsWith((ConfigurationManager.AppSettings["CMSWebSiteBaseAliasPath"] + "/").ToLower()) || aliasPath.ToLower() == (ConfigurationManager.AppSettings["CMSWebSiteBaseAliasPath"] + "").ToLower())
             {
                 return aliasPath;
             }

@@ -155,7 +155,7 @@ namespace Kentico.CMS.CMSControls
             lowerBoundGroups = selects.GetLowerBound(0);
             for (i = lowerBoundGroups; i <= selects.GetUpperBound(0); i++)
             {
-                if (selects[i] + "" != "")
+                if (selects[i] + "" != "" && dr.Table.Columns.Contains(selects[i]))
                 {
                     results[i, 0] = selects[i];
                     results[i, 1] = System.Convert.ToString(dr[selects[i]]) + "";
@@ -452,7 +452,7 @@ namespace Kentico.CMS.CMSControls
             {
                 return aliasPath;
             }
-            else if (!aliasPath.ToLower().StartsWith((System.Configuration.ConfigurationManager.AppSettings["CMSWebSiteBaseAliasPath"] + "/").ToLower()))
+            else if (!aliasPath.ToLower().StartsWith((System.Configuration.ConfigurationManager.AppSettings["CMSWebSiteBaseAliasPath"] + "/").ToLower()) && aliasPath.ToLower() != (System.Configuration.ConfigurationManager.AppSettings["CMSWebSiteBaseAliasPath"] + "").ToLower())
             {
                 return System.Configuration.ConfigurationManager.AppSettings["CMSWebSiteBaseAliasPath"] + aliasPath;
             }
