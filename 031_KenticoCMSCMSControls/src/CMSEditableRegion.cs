@@ -439,7 +439,7 @@ namespace Kentico.CMS.CMSControls
 								}
 								this.Controls.Add(item);
 							}
-							catch (HttpParseException ex)
+							catch (HttpException ex)
 							{
 								this.Controls.Add(new LiteralControl("Error when loading control: " + ex.Message));
 							}

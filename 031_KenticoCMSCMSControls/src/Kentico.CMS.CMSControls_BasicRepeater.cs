@@ -188,7 +188,7 @@ namespace Kentico.CMS.CMSControls
                                             UC.Controls.AddAt(j, C);
 
                                         }
-                                        catch (HttpParseException ex)
+                                        catch (HttpException ex)
                                         {
                                             j++;
                                             UC.Controls.AddAt(j, new LiteralControl("Error when loading control: " + ex.Message));
