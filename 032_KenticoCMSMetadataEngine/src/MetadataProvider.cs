@@ -132,6 +132,10 @@ namespace Kentico.CMS.MetadataEngine
             // Check if the file already exists
             if (!System.IO.File.Exists(aspxFile))
             {
+                // Create the directories if not exist
+                EnsureApplicationFolder(queryName.Split('.')[0]);
+                EnsureClassFolder(queryName.Split('.')[0] + "." + queryName.Split('.')[1]);
+
                 doc.LoadXml("<queries></queries>");
             }
             else
