@@ -179,10 +179,9 @@ namespace Kentico.CMS.MetadataEngine
 							}
 							catch
 							{
-								// On failure, the queries loaded so far become the cache before
-								// the throw. Queries from this file added before the bad element
-								// are kept, and loading is not retried until the table is cleared.
-								queries = queriesTmp;
+								// On failure, no table is cached before the throw, so a later
+								// call loads the queries again.
+								queries = null;
 								throw new Exception("Failed to load the queries for class: " + name + ", please check the file " + path);
 							}
 						}

@@ -104,8 +104,8 @@ namespace Kentico.CMS.MetadataEngine
                                 }
                                 catch
                                 {
-                                    // Enable the settings
-                                    settings = tempCol;
+                                    // No settings are cached, so a later call loads them again
+                                    settings = null;
                                     // Throw the new error
                                     throw new Exception("Failed to load the settings for class: " + classNamespace + ", please check the file " + fileName);
                                 }

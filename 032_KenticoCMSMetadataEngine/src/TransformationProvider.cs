@@ -130,8 +130,8 @@ namespace Kentico.CMS.MetadataEngine
                                     }
                                     catch
                                     {
-                                        // Enable the transformations
-                                        transformations = tempCol;
+                                        // No transformations are cached, so a later call loads them again
+                                        transformations = null;
                                         // Throw the new error
                                         throw new Exception("Failed to load the transformation: " + transName + ", please check the file " + xsltDI.FullName);
                                     }

@@ -93,10 +93,9 @@ namespace Kentico.CMS.MetadataEngine
 							}
 							catch
 							{
-								// On failure, the classes loaded so far become the cache before
-								// the throw. Later calls then use that partial table without
-								// retrying until the table is cleared.
-								schemes = schemeTmp;
+								// On failure, no table is cached before the throw, so a later
+								// call loads the schemes again.
+								schemes = null;
 								throw new Exception("Failed to load the schema for class: " + name + ", please check the file " + path);
 							}
 						}
