@@ -82,8 +82,8 @@ namespace Kentico.CMS.Forums
         public ForumPost(string forumPostCodeName)
             : base(CMSCLASSNAME)
         {
-            // The given string is resolved as a code name, but SelectData takes an ID path, so the
-            // ID is passed on as that path.
+            // The given string is resolved as a code name; its ID selects the post by primary key
+            // through the base class's SelectData(object).
             SelectData(ForumFunctions.GetIDByCodeName(this, forumPostCodeName));
         }
 
