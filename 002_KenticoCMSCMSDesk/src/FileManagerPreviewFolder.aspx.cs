@@ -72,9 +72,7 @@ namespace Kentico.CMS.CMSDesk {
 			DirectoryInfo di = null;
 
 			FilePath = Functions.GetFilesPath() + Microsoft.VisualBasic.Strings.Replace(relativePath + "", "/", "\\");
-			string RootPath = Path.GetFullPath(Functions.GetFilesPath()).TrimEnd(Path.DirectorySeparatorChar);
-			string FullPath = Path.GetFullPath(FilePath).TrimEnd(Path.DirectorySeparatorChar);
-			if (!string.Equals(FullPath, RootPath, StringComparison.OrdinalIgnoreCase) && !FullPath.StartsWith(RootPath + Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase))
+			if (!Functions.IsInFilesPath(FilePath))
 			{
 				return new FileSystemInfo[0];
 			}

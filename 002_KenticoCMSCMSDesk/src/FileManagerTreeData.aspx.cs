@@ -411,11 +411,8 @@ namespace Kentico.CMS.CMSDesk
 
         private static string GetPathInFilesFolder(string relativePath)
         {
-            string basePath = "" + Functions.GetFilesPath();
-            string diskPath = basePath + Strings.Replace(relativePath, "/", "\\", 1, -1, 0);
-            string fullBase = Path.GetFullPath(basePath.Length == 0 ? "\\" : basePath).TrimEnd(Path.DirectorySeparatorChar);
-            string fullPath = Path.GetFullPath(diskPath).TrimEnd(Path.DirectorySeparatorChar);
-            if (!string.Equals(fullPath, fullBase, StringComparison.OrdinalIgnoreCase) && !fullPath.StartsWith(fullBase + Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase))
+            string diskPath = Functions.GetFilesPath() + Strings.Replace(relativePath, "/", "\\", 1, -1, 0);
+            if (!Functions.IsInFilesPath(diskPath))
             {
                 throw new UnauthorizedAccessException("The path is outside of the files folder.");
             }

@@ -80,6 +80,19 @@ namespace Kentico.CMS.CMSDesk
 
 
         /// <summary>
+        /// Returns true if the physical path is the files folder or lies inside it.
+        /// </summary>
+        /// <param name="path">Physical path</param>
+        public static bool IsInFilesPath(string path)
+        {
+            string basePath = "" + GetFilesPath();
+            string fullBase = Path.GetFullPath(basePath.Length == 0 ? "\\" : basePath).TrimEnd(Path.DirectorySeparatorChar);
+            string fullPath = Path.GetFullPath(path).TrimEnd(Path.DirectorySeparatorChar);
+            return string.Equals(fullPath, fullBase, StringComparison.OrdinalIgnoreCase) || fullPath.StartsWith(fullBase + Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase);
+        }
+
+
+        /// <summary>
         /// Returns the physical path to the metadata.
         /// </summary>
         /// <returns>The path</returns>
