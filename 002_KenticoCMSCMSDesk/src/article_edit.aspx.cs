@@ -121,7 +121,7 @@ namespace Kentico.CMS.CMSDesk {
 			this.ltlScript.Text = "<" + "script language=\"javascript\">";
 
 			if (Convert.ToString(this.ViewState["action"]) == "insert") {
-				this.ltlScript.Text += (" parent.frames['header'].RefreshAfterInsert('" + EscapeScriptString(Convert.ToString(node.GetValue("idpath"))) + "', '" + EscapeScriptString(Convert.ToString(this.ViewState["IDPath"])) + "'); ");
+				this.ltlScript.Text += (" parent.frames['header'].RefreshAfterInsert('" + HttpUtility.JavaScriptStringEncode(Convert.ToString(node.GetValue("idpath"))) + "', '" + HttpUtility.JavaScriptStringEncode(Convert.ToString(this.ViewState["IDPath"])) + "'); ");
 			} else {
 				this.ltlScript.Text += (" parent.frames['header'].ReloadSelectedNode(); ");
 			}
@@ -133,13 +133,6 @@ namespace Kentico.CMS.CMSDesk {
 				this.ViewState["IDPath"] = node.GetValue("IDPath");
 			}
 		}
-		private static string EscapeScriptString(string value) {
-			if (value == null) {
-				return "";
-			}
-			return value.Replace("\\", "\\\\").Replace("'", "\\'").Replace("\"", "\\\"").Replace("<", "\\x3C").Replace(">", "\\x3E").Replace("\r", "\\r").Replace("\n", "\\n");
-		}
-
 		private void btnCancel_Click(object sender, System.EventArgs e) {
 			this.ltlScript.Text = "<" + "script language=\"javascript\">";
 			this.ltlScript.Text += (" history.go(-2); ");

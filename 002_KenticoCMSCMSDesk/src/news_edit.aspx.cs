@@ -152,7 +152,7 @@ namespace Kentico.CMS.CMSDesk {
 			this.ltlScript.Text = "<" + "script language=\"javascript\">";
 
 			if (Convert.ToString(this.ViewState["action"]) == "insert") {
-				this.ltlScript.Text += (" parent.frames['header'].RefreshAfterInsert('" + EscapeJs(Convert.ToString(node.GetValue("idpath"))) + "', '" + EscapeJs(Convert.ToString(this.ViewState["IDPath"])) + "'); ");
+				this.ltlScript.Text += (" parent.frames['header'].RefreshAfterInsert('" + HttpUtility.JavaScriptStringEncode(Convert.ToString(node.GetValue("idpath"))) + "', '" + HttpUtility.JavaScriptStringEncode(Convert.ToString(this.ViewState["IDPath"])) + "'); ");
 			} else {
 				this.ltlScript.Text += (" parent.frames['header'].ReloadSelectedNode(); ");
 			}
@@ -168,13 +168,6 @@ namespace Kentico.CMS.CMSDesk {
 			this.ltlScript.Text = "<" + "script language=\"javascript\">";
 				this.ltlScript.Text += (" history.go(-2); ");
 			this.ltlScript.Text += ("</script>");
-		}
-
-		private static string EscapeJs(string value) {
-			if (value == null) {
-				return "";
-			}
-			return value.Replace("\\", "\\\\").Replace("'", "\\'").Replace("\"", "\\\"").Replace("<", "\\x3C").Replace(">", "\\x3E").Replace("\r", "\\r").Replace("\n", "\\n");
 		}
 
 		#region Web Form Designer generated code
