@@ -534,17 +534,14 @@ namespace Kentico.CMS.TreeEngine
 
 					// When no ACL passes, rows allowed only by class permission are still
 					// imported.
-					if (sourceNodeTable.Rows.Count > 0)
+					foreach (DataRow tableRow_loopVariable in sourceNodeTable.Rows)
 					{
-						foreach (DataRow tableRow_loopVariable in sourceNodeTable.Rows)
+						tableRow = tableRow_loopVariable;
+						// A row is kept if its class was permitted by pre-filtering or its ACL
+						// grants the permission.
+						if ((Convert.ToInt32(tableRow["##PermissionResult##"]) == 1) || (Strings.InStr(filteredIdArray, ";" + Convert.ToString(tableRow["aclid"]) + ";", CompareMethod.Binary) > 0))
 						{
-							tableRow = tableRow_loopVariable;
-							// A row is kept if its class was permitted by pre-filtering or its ACL
-							// grants the permission.
-							if ((Convert.ToInt32(tableRow["##PermissionResult##"]) == 1) || (Strings.InStr(filteredIdArray, ";" + Convert.ToString(tableRow["aclid"]) + ";", CompareMethod.Binary) > 0))
-							{
-								resultNodeTable.ImportRow(tableRow);
-							}
+							resultNodeTable.ImportRow(tableRow);
 						}
 					}
 				}
