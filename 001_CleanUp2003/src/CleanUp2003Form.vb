@@ -91,8 +91,15 @@ Public Class CleanUp2003Form
                             TextBoxProgres.Text = "Processing file: " & xmlread("RelPath") & vbNewLine & TextBoxProgres.Text
                             'We read files
                             If System.IO.File.Exists(System.IO.Path.GetDirectoryName(TextBoxProject.Text) & "\" & xmlread("RelPath")) Then
-                                Dim myFile As New System.IO.StreamReader(System.IO.Path.GetDirectoryName(TextBoxProject.Text) & "\" & xmlread("RelPath"))
+                                Dim fileEncoding As System.Text.Encoding = New System.Text.UTF8Encoding(False, True)
+                                Try
+                                    fileEncoding.GetString(System.IO.File.ReadAllBytes(System.IO.Path.GetDirectoryName(TextBoxProject.Text) & "\" & xmlread("RelPath")))
+                                Catch exDecode As System.Text.DecoderFallbackException
+                                    fileEncoding = System.Text.Encoding.Default
+                                End Try
+                                Dim myFile As New System.IO.StreamReader(System.IO.Path.GetDirectoryName(TextBoxProject.Text) & "\" & xmlread("RelPath"), fileEncoding, True)
                                 Dim strHtml As String = myFile.ReadToEnd
+                                fileEncoding = myFile.CurrentEncoding
                                 myFile.Close()
 
                                 'We convert the file.
@@ -111,7 +118,7 @@ Public Class CleanUp2003Form
                                 If CheckBoxInitializeVariables.Checked Then strHtml = InitializeVariables(strHtml)
 
                                 'We write the file.
-                                Dim myWriter As New System.IO.StreamWriter(System.IO.Path.GetDirectoryName(TextBoxProject.Text) & "\" & xmlread("RelPath"))
+                                Dim myWriter As New System.IO.StreamWriter(System.IO.Path.GetDirectoryName(TextBoxProject.Text) & "\" & xmlread("RelPath"), False, fileEncoding)
                                 myWriter.Write(strHtml)
                                 myWriter.Close()
 
@@ -214,7 +221,7 @@ Public Class CleanUp2003Form
 
         ' Runs after the code blocks are hidden, so only markup strings are left. Hiding "<" and
         ' ">" in quoted values keeps the tag patterns from ending a tag early.
-        re = New Regex("(""[^""]*"")|('[^']*')", RegexOptions.IgnoreCase)
+        re = New Regex("(""[^""]*"")|(=\s*'[^']*')", RegexOptions.IgnoreCase)
         text = re.Replace(text, New MatchEvaluator(AddressOf PreFormatMatch2))
         Return text
     End Function
@@ -347,13 +354,13 @@ Public Class CleanUp2003Form
         If m.ToString.ToLower.StartsWith("<%") Or m.ToString.ToLower.StartsWith("<!") Then
             Return m.ToString
         Else
-            Dim temp As String = m.ToString.Replace(m.Groups(1).Value, m.Groups(1).Value.ToString.ToLower)
+            Dim temp As String = m.ToString.Remove(m.Groups(1).Index - m.Index, m.Groups(1).Length).Insert(m.Groups(1).Index - m.Index, m.Groups(1).Value.ToString.ToLower)
             Dim myRegex As Regex = New Regex("\s+([^\s,^=,^>]+)\s*=\s*((""[^"",^>]*"")|([^\s,^>,^]+))", RegexOptions.IgnoreCase)
             Return myRegex.Replace(temp, New MatchEvaluator(AddressOf LowerCaseMatch2))
         End If
     End Function
     Private Function LowerCaseMatch2(ByVal m As Match) As String
-        Return m.ToString.Replace(m.Groups(1).Value, m.Groups(1).Value.ToString.ToLower)
+        Return m.ToString.Remove(m.Groups(1).Index - m.Index, m.Groups(1).Length).Insert(m.Groups(1).Index - m.Index, m.Groups(1).Value.ToString.ToLower)
     End Function
     ''' <summary>
     ''' Only void elements get "/&gt;". Replacing every "&gt;" is enough because PreFormat hid
