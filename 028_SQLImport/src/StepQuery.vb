@@ -58,7 +58,7 @@ Public Class StepQuery
         End Try
 
         'No results were returned for this query.
-        If (ds.Tables(0).Rows.Count = 0) Then
+        If (ds.Tables.Count = 0) OrElse (ds.Tables(0).Rows.Count = 0) Then
             MsgBox(ResMan.GetString("StepQuery.ErrorNoResults"))
             Return False
         End If
