@@ -354,7 +354,7 @@ Public Class CleanUp2003Form
         If m.ToString.ToLower.StartsWith("<%") Or m.ToString.ToLower.StartsWith("<!") Then
             Return m.ToString
         Else
-            Dim temp As String = m.ToString.Remove(m.Groups(1).Index - m.Index, m.Groups(1).Length).Insert(m.Groups(1).Index - m.Index, m.Groups(1).Value.ToString.ToLower)
+            Dim temp As String = LowerCaseMatch2(m)
             Dim myRegex As Regex = New Regex("\s+([^\s,^=,^>]+)\s*=\s*((""[^"",^>]*"")|([^\s,^>,^]+))", RegexOptions.IgnoreCase)
             Return myRegex.Replace(temp, New MatchEvaluator(AddressOf LowerCaseMatch2))
         End If
