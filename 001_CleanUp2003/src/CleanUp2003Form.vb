@@ -91,13 +91,14 @@ Public Class CleanUp2003Form
                             TextBoxProgres.Text = "Processing file: " & xmlread("RelPath") & vbNewLine & TextBoxProgres.Text
                             'We read files
                             If System.IO.File.Exists(System.IO.Path.GetDirectoryName(TextBoxProject.Text) & "\" & xmlread("RelPath")) Then
+                                Dim fileBytes As Byte() = System.IO.File.ReadAllBytes(System.IO.Path.GetDirectoryName(TextBoxProject.Text) & "\" & xmlread("RelPath"))
                                 Dim fileEncoding As System.Text.Encoding = New System.Text.UTF8Encoding(False, True)
                                 Try
-                                    fileEncoding.GetString(System.IO.File.ReadAllBytes(System.IO.Path.GetDirectoryName(TextBoxProject.Text) & "\" & xmlread("RelPath")))
+                                    fileEncoding.GetString(fileBytes)
                                 Catch exDecode As System.Text.DecoderFallbackException
                                     fileEncoding = System.Text.Encoding.Default
                                 End Try
-                                Dim myFile As New System.IO.StreamReader(System.IO.Path.GetDirectoryName(TextBoxProject.Text) & "\" & xmlread("RelPath"), fileEncoding, True)
+                                Dim myFile As New System.IO.StreamReader(New System.IO.MemoryStream(fileBytes), fileEncoding, True)
                                 Dim strHtml As String = myFile.ReadToEnd
                                 fileEncoding = myFile.CurrentEncoding
                                 myFile.Close()
