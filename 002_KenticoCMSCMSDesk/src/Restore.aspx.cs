@@ -50,11 +50,19 @@ namespace Kentico.CMS.CMSDesk
                 int versionHistoryID = int.Parse("" + Request.QueryString["versionHistoryID"]);
                 VersionManager versionMan = new VersionManager(tree);
                 TreeNode verNode = versionMan.GetVersion(versionHistoryID);
-                TreeNode node = null;
+                TreeNode node = tree.SelectSingleNode(verNode.GetParentPath(TreePathTypeEnum.AliasPath), TreePathTypeEnum.AliasPath);
 
-                if (tree.SelectSingleNode(verNode.GetParentPath(TreePathTypeEnum.AliasPath), TreePathTypeEnum.AliasPath) == null)
+                if (node == null)
                 {
                     lblError.Text = ResMan.GetString("Restore.ErrorParentDoesNotExist") + " " + verNode.GetParentPath(TreePathTypeEnum.NamePath);
+                    return;
+                }
+
+                // The document is created again below its parent, so restoring needs the right to create it there
+                string parentIdPath = Convert.ToString(node.GetValue("IDPath"));
+                if (!(Functions.IsAuthorizedPerClass(verNode.ClassName, "Create") || Functions.IsAuthorizedPerResource("CMS.Content", "Create") || Functions.IsAuthorizedPerNode(parentIdPath, TreePathTypeEnum.IDPath, NodePermissionsEnum.Create)))
+                {
+                    Functions.RedirectToAccessDenied(parentIdPath, "Restore document (restore.aspx)");
                     return;
                 }
 

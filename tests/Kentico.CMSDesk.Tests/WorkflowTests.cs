@@ -119,6 +119,11 @@ namespace Kentico.CMSDesk.Tests
 
             string bin = desk.Open("cmsdesk/MyDesk/ListMyRecycleBin.aspx");
             string id = Regex.Match(bin, "Restore.aspx.versionHistoryID=(\\d+)' [^>]*>.*<td>/News/Our online store is open</td>").Groups[1].Value;
+            Post("cmsdesk/administration/EditUser.aspx", "txtUserName", "reader", "txtFullName", "Reader", "txtEmail", "reader@localhost", "btnOK", "OK");
+            Desk.SignIn(desk.App, "reader", "");
+            string denied = desk.App.Request("cmsdesk/content/Restore.aspx?versionHistoryID=" + id, null);
+            Desk.SignIn(desk.App, "administrator", "");
+            Assert.Contains("accessdenied.aspx", denied);
             Assert.Contains("The document was restored.", desk.Open("cmsdesk/content/Restore.aspx?versionHistoryID=" + id));
             Assert.Contains(">Our online store is open<", desk.Open("cmsdesk/MyDesk/ListMyDocuments.aspx"));
             Assert.DoesNotContain("Our online store is open", desk.Open("cmsdesk/MyDesk/ListMyRecycleBin.aspx"));
