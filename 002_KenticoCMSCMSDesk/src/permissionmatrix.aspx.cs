@@ -52,6 +52,12 @@ namespace Kentico.CMS.CMSDesk
                 return;
             }
 
+            // the matrix's own links carry this session's token, so a link from another site changes nothing
+            if (Session["PermissionMatrixToken"] == null)
+            {
+                Session["PermissionMatrixToken"] = Guid.NewGuid().ToString("N");
+            }
+
             // prepare message if id not set
             if ("" + Request.QueryString["id"] + "" == "")
             {
@@ -60,7 +66,7 @@ namespace Kentico.CMS.CMSDesk
             else
             {
                 // set permission if action is set
-                if ("" + Request.QueryString["action"] + "" != "")
+                if ("" + Request.QueryString["action"] + "" != "" && Request.QueryString["token"] == (string)Session["PermissionMatrixToken"])
                 {
                     SetPermission(int.Parse("" + Request.QueryString["action"] + ""), int.Parse("" + Request.QueryString["RoleID"] + ""), int.Parse("" + Request.QueryString["PermissionID"] + ""));
                 }
@@ -70,7 +76,7 @@ namespace Kentico.CMS.CMSDesk
             }
 
             // setup page url
-            ltlPageURL.Text = "<input type=\"hidden\" ID=\"pageURL\" value=\"" + HttpUtility.HtmlAttributeEncode(Page.Request.Path + "?id=" + Request.QueryString["id"]) + "\">";
+            ltlPageURL.Text = "<input type=\"hidden\" ID=\"pageURL\" value=\"" + HttpUtility.HtmlAttributeEncode(Page.Request.Path + "?id=" + Request.QueryString["id"] + "&token=" + Session["PermissionMatrixToken"]) + "\">";
         }
 
 

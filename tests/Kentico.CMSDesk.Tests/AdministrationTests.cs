@@ -100,10 +100,11 @@ namespace Kentico.CMSDesk.Tests
         [Fact]
         public void PermissionMatrixAllowsAndDenies()
         {
-            string allowed = desk.Open(Admin + "permissionmatrix.aspx?id=r2&action=1&RoleID=2&PermissionID=12");
+            string matrix = Admin + "permissionmatrix.aspx?id=r2&token=" + Regex.Match(desk.Open(Admin + "permissionmatrix.aspx?id=r2"), "token=(\\w+)").Groups[1].Value;
+            string allowed = desk.Open(matrix + "&action=1&RoleID=2&PermissionID=12");
             Assert.Contains("setPerm('2', '12', '0')", allowed);
 
-            string denied = desk.Open(Admin + "permissionmatrix.aspx?id=r2&action=0&RoleID=2&PermissionID=12");
+            string denied = desk.Open(matrix + "&action=0&RoleID=2&PermissionID=12");
             Assert.Contains("setPerm('2', '12', '1')", denied);
 
             Assert.Contains("location.href='permissionmatrix.aspx?id=r2'", Post(Admin + "permissionsmenu.aspx", "drpResource", "r2", "btnShow", "Show"));
