@@ -468,6 +468,11 @@ namespace Kentico.CMS.CMSDesk
 							lblError.Text = ResMan.GetString("FileManager.WriteError");
 							return;
 						}
+						if (Functions.IsServerCodeFile(newFilePath))
+						{
+							lblError.Text = ResMan.GetString("FileManager.ErrorExtensionNotAllowed");
+							return;
+						}
 						System.IO.File.Move(GetDiskPath(), newFilePath);
 						SetLastSavedName();
 						lblInfo.Text = ResMan.GetString("FileManagerEdit.FileRenamed");

@@ -115,6 +115,12 @@ namespace Kentico.CMS.CMSDesk {
                         FilePath = Functions.GetFilesPath() + Microsoft.VisualBasic.Strings.Replace(AbsolutePath + "", "..", "") + "/" + Path.GetFileName(upload.PostedFile.FileName);
                     }
 
+                    if (Functions.IsServerCodeFile(FilePath))
+                    {
+                        this.lblError.Text = ResMan.GetString("FileManager.ErrorExtensionNotAllowed");
+                        return;
+                    }
+
                     if(File.Exists(FilePath))
                     {
                         this.lblError.Text = ResMan.GetString("FileManagerNew.ErrorFileExists");

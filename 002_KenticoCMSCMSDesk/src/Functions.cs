@@ -93,6 +93,16 @@ namespace Kentico.CMS.CMSDesk
 
 
         /// <summary>
+        /// Returns true if the web server runs a file of this name as code, so it may not be stored in the files folder.
+        /// </summary>
+        /// <param name="path">File name or path</param>
+        public static bool IsServerCodeFile(string path)
+        {
+            return Array.IndexOf(new string[] { ".aspx", ".asmx", ".ashx", ".axd", ".asp", ".rem", ".soap", ".config" }, Path.GetExtension(path).ToLower()) >= 0;
+        }
+
+
+        /// <summary>
         /// Returns the physical path to the metadata.
         /// </summary>
         /// <returns>The path</returns>

@@ -102,6 +102,7 @@ namespace Kentico.CMSDesk.Tests
                 desk.Open(treeData + "copy&sourceIDPath=/sample.txt&idpath=/DesignerTest");
                 Assert.Contains("<td>sample.txt</td>", desk.Open("cmsdesk/filemanager/FileManagerListing.aspx?idpath=/DesignerTest"));
 
+                Assert.Contains("Files of this type are not allowed.", Post("cmsdesk/filemanager/FileManagerEdit.aspx?idpath=/DesignerTest/sample.txt", "FileAction", "radFileRename", "txtFileName", "copy.aspx", "btnFileOK", "OK"));
                 Assert.Contains("The file was renamed.", Post("cmsdesk/filemanager/FileManagerEdit.aspx?idpath=/DesignerTest/sample.txt", "FileAction", "radFileRename", "txtFileName", "copy.txt", "btnFileOK", "OK"));
                 desk.Open(treeData + "move&sourceIDPath=/DesignerTest/copy.txt&idpath=/");
                 Assert.Contains("<td>copy.txt</td>", desk.Open("cmsdesk/filemanager/FileManagerListing.aspx?idpath=/"));
@@ -116,6 +117,7 @@ namespace Kentico.CMSDesk.Tests
             finally
             {
                 System.IO.File.Delete(files + "/copy.txt");
+                System.IO.File.Delete(files + "/DesignerTest/copy.aspx");
                 if (System.IO.Directory.Exists(files + "/DesignerTest"))
                 {
                     System.IO.Directory.Delete(files + "/DesignerTest", true);
@@ -132,6 +134,7 @@ namespace Kentico.CMSDesk.Tests
                 const string newItem = "cmsdesk/filemanager/FileManagerNew.aspx?idpath=/";
                 Assert.Contains("The file was uploaded.", desk.App.Request(newItem, WebApplication.PostBack(desk.Open(newItem), "NewItem", "radFile", "btnOK", "OK"), "upload", "uploaded.txt", System.Text.Encoding.UTF8.GetBytes("first")));
                 Assert.Contains("<td>uploaded.txt</td>", desk.Open("cmsdesk/filemanager/FileManagerListing.aspx?idpath=/"));
+                Assert.Contains("Files of this type are not allowed.", desk.App.Request(newItem, WebApplication.PostBack(desk.Open(newItem), "NewItem", "radFile", "btnOK", "OK"), "upload", "uploaded.aspx", System.Text.Encoding.UTF8.GetBytes("first")));
 
                 const string edit = "cmsdesk/filemanager/FileManagerEdit.aspx?idpath=/uploaded.txt";
                 string page = desk.App.Request(edit, WebApplication.PostBack(desk.Open(edit), "__EVENTTARGET", "radFileUpdate", "FileAction", "radFileUpdate"));
@@ -141,6 +144,7 @@ namespace Kentico.CMSDesk.Tests
             finally
             {
                 System.IO.File.Delete(file);
+                System.IO.File.Delete(System.IO.Path.ChangeExtension(file, ".aspx"));
             }
         }
 
