@@ -311,7 +311,14 @@ namespace Kentico.CMS.CMSDesk {
                         }
                     }
 
-                    AlterTableColumn(this.txtFieldName.Text, strType, strSize, this.chkAllowEmpty.Checked, true, this.TableName, this.txtDefaultValue.Text);
+                    try {
+                        AlterTableColumn(this.txtFieldName.Text, strType, strSize, this.chkAllowEmpty.Checked, true, this.TableName, this.txtDefaultValue.Text);
+                    } catch (Exception ex) {
+                        // the form keeps no field whose column is missing
+                        this.lblError.Text = ResMan.GetString("EditBizFormField.ErrorColumnNotAdded") + " " + ex.Message;
+                        this.lblError.Visible = true;
+                        return;
+                    }
 
                     CreateFormFiles(this.FormName, this.TableName);
                 } else {
@@ -373,6 +380,9 @@ namespace Kentico.CMS.CMSDesk {
                             nodeFieldSettings.AppendChild(nodeQuery);
                         }
                     }
+
+                    // the table's column takes the changed allow-empty and default value too
+                    AlterTableColumn(this.FieldName, GetAttributeValue(nodeField, "columntype"), GetAttributeValue(nodeField, "columnsize"), this.chkAllowEmpty.Checked, false, this.TableName, this.txtDefaultValue.Text);
                 }
 
                 SetAttribute(FormXml, nodeField, "fieldcaption", txtFieldDisplayName.Text);
@@ -547,6 +557,8 @@ namespace Kentico.CMS.CMSDesk {
             try {
                 gc.DataConnection.ExecuteQuery(sql, null, MetadataQueryTypeEnum.SQLQuery);
             } catch {
+                if (newColumn)
+                    throw;
             }
 
             if (sqlConstraint != null) {

@@ -139,6 +139,15 @@ namespace Kentico.CMSDesk.Tests
         }
 
         [Fact]
+        public void FormFieldWhoseColumnCannotBeAddedIsRefused()
+        {
+            string page = Post(Forms + "EditBizFormField.aspx?id=1", "txtFieldDisplayName", "Mail", "txtFieldName", "email", "drpFieldType", "1", "txtMaxLength", "20", "chkAllowEmpty", "on", "btnOK", "OK");
+
+            Assert.Contains("The column could not be added to the form's table:", page);
+            Assert.DoesNotContain("EditField(1, 'email')", desk.Open(Forms + "EditBizForm.aspx?id=1"));
+        }
+
+        [Fact]
         public void FormPropertiesAreSaved()
         {
             string page = Post(Forms + "EditBizForm.aspx?id=1", "txtFormDisplayName", "Contact us", "radFormAction1", "radFormAction1", "txtFormDisplayText", "We will call you.", "btnOK", "OK");
