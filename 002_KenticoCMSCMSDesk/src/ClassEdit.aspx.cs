@@ -129,6 +129,14 @@ namespace Kentico.CMS.CMSDesk
                 chkUseVersioning.Checked = true;
                 drpWorkflow.Enabled = true;
                 lblClassIDValue.Text = ResMan.GetString("EditClass.NoClassIDValue");
+
+                // the new class's name begins with its application's name
+                holder_GC = new Kentico.CMS.DataEngine.GeneralConnection(Functions.GetConnectionString());
+                DC = new Kentico.CMS.DataEngine.DataClass("CMS.Application", ApplicationID, holder_GC);
+                if (!DC.IsEmpty())
+                {
+                    lblApplicationName.Text = Convert.ToString(DC.GetValue("ApplicationName"));
+                }
             }
         }
 

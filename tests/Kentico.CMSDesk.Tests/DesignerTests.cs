@@ -242,6 +242,8 @@ namespace Kentico.CMSDesk.Tests
         {
             Assert.Contains("The changes were saved.", Post("cmsdesk/metadesigner/ClassEdit.aspx?id=5&applicationid=1", "txtClassDisplayName", "Article page", "txtClassName", "article", "chkIsCoupledClass", "on", "chkUseVersioning", "on", "drpWorkflow", "1", "btnOK", "OK"));
             Assert.Contains("<td>Article page</td><td>cms.article</td>", desk.Open("cmsdesk/metadesigner/ClassList.aspx?applicationid=1"));
+            Assert.Contains("The class was created.", Post("cmsdesk/metadesigner/ClassEdit.aspx?applicationid=1", "txtClassDisplayName", "Gadget", "txtClassName", "gadget", "chkUseVersioning", "on", "drpWorkflow", "1", "btnOK", "OK"));
+            Assert.Contains("<td>Gadget</td><td>cms.gadget</td>", desk.Open("cmsdesk/metadesigner/ClassList.aspx?applicationid=1"));
 
             string found = Post("cmsdesk/metadesigner/AllowedAdd.aspx?classid=5", "txtSearch", "Folder", "btnSearch", "Search");
             desk.App.Request("cmsdesk/metadesigner/AllowedAdd.aspx?classid=5", WebApplication.PostBack(found, "lstClasses", "2", "btnOK", "OK"));
