@@ -298,13 +298,12 @@ namespace Kentico.CMS.CMSDesk
                         }
                         return;
                     case Forums.ForumFunctions.SelectionTypeEnum.InsertNewByForumGroupCodeName:
-                        // The group is selected by code name, but the label later parsed by
-                        // int.Parse in LoadFormToObject holds this code name, so a save from this
-                        // state needs a numeric value.
+                        // The group is selected by code name; the label takes its ID, which
+                        // LoadFormToObject parses on save.
                         if (ForumWebFunctions.ForumGroupExists(queryString))
                         {
                             lblForumIDValue.Text = ResMan.GetString("ForumEdit.NoForumIDValue");
-                            lblForumGroupIDValue.Text = this.Server.HtmlEncode(queryString);
+                            lblForumGroupIDValue.Text = ForumFunctions.GetIDByCodeName("CMSForums.ForumGroup", queryString, new GeneralConnection()).ToString();
                         }
                         else
                         {

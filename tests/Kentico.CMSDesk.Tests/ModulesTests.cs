@@ -200,7 +200,10 @@ namespace Kentico.CMSDesk.Tests
 
             string groupId = Regex.Match(groups, "ForumGroupEdit.aspx\\?forumgroupid=(\\d+)\"[^\n]*\\n[^\n]*\\n[^\n]*\\n[^\n]*Accessories|<b>Accessories</b>\\s*<a[^>]*forumgroupid=(\\d+)").Groups[2].Value;
             Post("cmsdesk/tools/Forums/ForumEdit.aspx?forumgroupid=" + groupId, "txtForumDisplayName", "Chargers", "txtForumCodeName", "Chargers", "cbForumOpen", "on", "btnOK", "OK");
-            Assert.Contains(">Chargers</a>", desk.Open("cmsdesk/tools/Forums/ForumGroupList.aspx"));
+            Post("cmsdesk/tools/Forums/ForumEdit.aspx?forumgroupcodename=Accessories", "txtForumDisplayName", "Cases", "txtForumCodeName", "Cases", "cbForumOpen", "on", "btnOK", "OK");
+            string forums = desk.Open("cmsdesk/tools/Forums/ForumGroupList.aspx");
+            Assert.Contains(">Chargers</a>", forums);
+            Assert.Contains(">Cases</a>", forums);
         }
 
         [Fact]
