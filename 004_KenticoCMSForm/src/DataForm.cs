@@ -612,6 +612,12 @@ namespace Kentico.CMS.Form
                     Controls.Clear();
                     CreateChildControls();
                 }
+                else if (FormMode == FormModeEnum.Insert)
+                {
+                    // The inserted record stays in the form, so the next save updates it
+                    ItemID = Convert.ToInt32(dataClass.DataRow[0]);
+                    FormMode = FormModeEnum.Update;
+                }
             }
             catch (Exception ex)
             {
