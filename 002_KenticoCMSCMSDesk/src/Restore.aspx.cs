@@ -50,16 +50,17 @@ namespace Kentico.CMS.CMSDesk
                 int versionHistoryID = int.Parse("" + Request.QueryString["versionHistoryID"]);
                 VersionManager versionMan = new VersionManager(tree);
                 TreeNode verNode = versionMan.GetVersion(versionHistoryID);
-                TreeNode node = tree.SelectSingleNode(verNode.GetParentPath(TreePathTypeEnum.AliasPath), TreePathTypeEnum.AliasPath);
+                TreeNode node = null;
+                TreeNode parent = tree.SelectSingleNode(verNode.GetParentPath(TreePathTypeEnum.AliasPath), TreePathTypeEnum.AliasPath);
 
-                if (node == null)
+                if (parent == null)
                 {
                     lblError.Text = ResMan.GetString("Restore.ErrorParentDoesNotExist") + " " + verNode.GetParentPath(TreePathTypeEnum.NamePath);
                     return;
                 }
 
                 // The document is created again below its parent, so restoring needs the right to create it there
-                string parentIdPath = Convert.ToString(node.GetValue("IDPath"));
+                string parentIdPath = Convert.ToString(parent.GetValue("IDPath"));
                 if (!(Functions.IsAuthorizedPerClass(verNode.ClassName, "Create") || Functions.IsAuthorizedPerResource("CMS.Content", "Create") || Functions.IsAuthorizedPerNode(parentIdPath, TreePathTypeEnum.IDPath, NodePermissionsEnum.Create)))
                 {
                     Functions.RedirectToAccessDenied(parentIdPath, "Restore document (restore.aspx)");
