@@ -1,6 +1,7 @@
 using System;
 using System.Diagnostics;
 using System.IO;
+using System.Linq;
 using System.Security.Cryptography;
 using System.Security.Cryptography.X509Certificates;
 using System.Text.RegularExpressions;
@@ -127,11 +128,18 @@ namespace Kentico.CMSDesk.Tests
         {
             string folder = Path.Combine(Path.GetTempPath(), "kentico-certificate-" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(folder);
-            foreach (string arguments in new[] { "req -x509 -newkey rsa:2048 -nodes -keyout key.pem -out cert.pem -days 2 -subj /CN=staging-client", "pkcs12 -export -in cert.pem -inkey key.pem -out client.pfx -passout pass:x -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1" })
+            RSAParameters parameters;
+            // Mono's store gives a certificate back without its private key when a part of the key begins with a zero byte: such a key is made again.
+            do
             {
-                Process.Start(new ProcessStartInfo("openssl", arguments) { WorkingDirectory = folder, UseShellExecute = false, RedirectStandardError = true }).WaitForExit();
+                foreach (string arguments in new[] { "req -x509 -newkey rsa:2048 -nodes -keyout key.pem -out cert.pem -days 2 -subj /CN=staging-client", "pkcs12 -export -in cert.pem -inkey key.pem -out client.pfx -passout pass:x -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1" })
+                {
+                    Process.Start(new ProcessStartInfo("openssl", arguments) { WorkingDirectory = folder, UseShellExecute = false, RedirectStandardError = true }).WaitForExit();
+                }
+                Certificate = new X509Certificate2(Path.Combine(folder, "client.pfx"), "x", X509KeyStorageFlags.Exportable);
+                parameters = ((RSA)Certificate.PrivateKey).ExportParameters(true);
             }
-            Certificate = new X509Certificate2(Path.Combine(folder, "client.pfx"), "x", X509KeyStorageFlags.Exportable);
+            while (new[] { parameters.D, parameters.P, parameters.Q, parameters.DP, parameters.DQ, parameters.InverseQ }.Any(part => part[0] == 0));
             X509Store store = new X509Store(StoreName.My, StoreLocation.LocalMachine);
             store.Open(OpenFlags.ReadWrite);
             store.Add(Certificate);
@@ -139,7 +147,7 @@ namespace Kentico.CMSDesk.Tests
             // Mono finds the private key of a stored certificate among the machine's key pairs, under the hex of the certificate's hash.
             CspParameters container = new CspParameters { KeyContainerName = BitConverter.ToString(new Mono.Security.X509.X509Certificate(Certificate.RawData).Hash).Replace("-", ""), Flags = CspProviderFlags.UseMachineKeyStore };
             key = new RSACryptoServiceProvider(container);
-            key.ImportParameters(((RSA)Certificate.PrivateKey).ExportParameters(true));
+            key.ImportParameters(parameters);
             key.PersistKeyInCsp = true;
             return Certificate;
         }
